@@ -1,0 +1,128 @@
+Imports System
+Imports System.Xml
+
+''' <summary>
+''' Wraps one XML settings file whose entries are children of configuration/appSettings, each with
+''' "key" and "value" attributes. Load and save failures are raised through ErrorEvent instead of
+''' being thrown.
+''' </summary>
+Public Class SetReader
+
+    Public Event ErrorEvent(ByVal subject As String, ByVal description As String)
+    Private xmlDoc As XmlDocument
+    Private sFileName As String
+
+    Public Sub loadFromConfig(ByVal sFile As String)
+        xmlDoc = New XmlDocument
+        ' With no resolver, loading does not fetch external DTDs or entities that the file refers
+        ' to.
+        xmlDoc.XmlResolver = Nothing
+        Try
+            xmlDoc.Load(sFile)
+            ' The path is stored only after a successful load, so after a failed load the next
+            ' save still targets the last file that loaded.
+            sFileName = sFile
+        Catch e As Exception
+            RaiseEvent ErrorEvent("SetReader.loadFromConfig", e.Message)
+        End Try
+    End Sub
+
+    Public Function KeyExists(ByVal strKey As String) As Boolean
+        Dim root As XmlNode = xmlDoc.SelectSingleNode("configuration/appSettings")
+        Dim xmlNode1 As XmlNode
+        For Each xmlNode1 In root
+            ' Nodes without attributes, such as comments, are skipped; the first entry whose key
+            ' matches decides the result.
+            If Not xmlNode1.Attributes Is Nothing Then
+                If xmlNode1.Attributes("key").Value = strKey Then
+                    Return True
+                End If
+            End If
+        Next
+        Return False
+    End Function
+
+    Public Sub AddKey(ByVal strKey As String, ByVal strValue As String)
+        Dim root As XmlNode = xmlDoc.SelectSingleNode("configuration/appSettings")
+        ' An existing key is updated instead, so this method never adds a second entry with the
+        ' same key.
+        If KeyExists(strKey) Then
+            UpdateKey(strKey, strValue)
+            Return
+        End If
+        Dim xmlNode1 As XmlNode
+        If root.HasChildNodes Then
+            ' A copy of the first entry serves as the template, so the new entry has the same
+            ' element name and attribute set.
+            xmlNode1 = root.FirstChild.Clone()
+        Else
+            xmlNode1 = root.FirstChild
+        End If
+        xmlNode1.Attributes("key").Value = strKey
+        xmlNode1.Attributes("value").Value = strValue
+        root.AppendChild(xmlNode1)
+        Try
+            ' Only this method writes to disk at once; UpdateKey and DeleteKey change the document
+            ' in memory until saveToConfig is called.
+            xmlDoc.Save(sFileName)
+        Catch e As Exception
+            RaiseEvent ErrorEvent("SetReader.AddKey", e.Message)
+        End Try
+    End Sub
+
+    Public Sub DeleteKey(ByVal strKey As String)
+        If KeyExists(strKey) Then
+            Dim root As XmlNode = xmlDoc.SelectSingleNode("configuration/appSettings")
+            Dim xmlNode1 As XmlNode
+            For Each xmlNode1 In root
+                If Not xmlNode1.Attributes Is Nothing Then
+                    If xmlNode1.Attributes("key").Value = strKey Then
+                        root.RemoveChild(xmlNode1)
+                    End If
+                End If
+            Next
+        End If
+    End Sub
+
+    Public Sub UpdateKey(ByVal strKey As String, ByVal newValue As String)
+        If Not KeyExists(strKey) Then
+            AddKey(strKey, newValue)
+        Else
+            Dim root As XmlNode = xmlDoc.SelectSingleNode("configuration/appSettings")
+            Dim xmlNode1 As XmlNode
+            For Each xmlNode1 In root
+                If Not xmlNode1.Attributes Is Nothing Then
+                    ' Every entry with this key gets the new value, not only the first.
+                    If xmlNode1.Attributes("key").Value = strKey Then
+                        xmlNode1.Attributes("value").Value = newValue
+                    End If
+                End If
+            Next
+        End If
+    End Sub
+
+    Public Sub saveToConfig()
+        Try
+            xmlDoc.Save(sFileName)
+        Catch e As Exception
+            RaiseEvent ErrorEvent("SetReader.saveToConfig", e.Message)
+        End Try
+    End Sub
+
+    Public Function GetValue(ByVal strKey As String) As String
+        Dim root As XmlNode = xmlDoc.SelectSingleNode("configuration/appSettings")
+        Dim xmlNode1 As XmlNode
+        For Each xmlNode1 In root
+            If Not xmlNode1.Attributes Is Nothing Then
+                If xmlNode1.Attributes("key").Value = strKey Then
+                    Return xmlNode1.Attributes("value").Value
+                End If
+            End If
+        Next
+        ' A missing key gives an empty string, which callers cannot tell apart from a key stored
+        ' with an empty value.
+        Return ""
+    End Function
+
+
+End Class
