@@ -1,0 +1,46 @@
+using System;
+using System.Diagnostics;
+using System.Windows.Forms;
+using RALVAVAN.Message;
+using Xunit;
+
+namespace Ralvavan.Tests
+{
+    // RALVAVAN.FlashMessage (005): the topmost notice hides itself after its time; a user close only hides it.
+    public class FlashMessageTests
+    {
+        static bool PumpUntil(Func<bool> done, int ms)
+        {
+            var sw = Stopwatch.StartNew();
+            while (!done() && sw.ElapsedMilliseconds < ms) { Application.DoEvents(); System.Threading.Thread.Sleep(20); }
+            return done();
+        }
+
+        [Fact]
+        public void ShowsTheWelcomeTopmostAndHidesAfterItsTime()
+        {
+            var m = new FlashMessage();
+            m.Show("Hello,\nWelcome to RALVAVAN.", 300, 0.8);
+            Assert.True(m.Visible);
+            Assert.True(m.TopMost);
+            Assert.Equal("RALVAVAN  Message", m.Text);
+            Assert.Contains("Welcome to RALVAVAN.", ((RichTextBox)m.Controls[0]).Text);
+            Assert.True(PumpUntil(() => !m.Visible, 5000));
+            Assert.Equal("", ((RichTextBox)m.Controls[0]).Text);
+
+            m.Show("again", 5000, 0.8);
+            m.Close();
+            Assert.False(m.Visible);
+            Assert.False(m.IsDisposed);
+            m.Dispose();
+        }
+
+        [Fact]
+        public void StartingTheProgramShowsTheNotice()
+        {
+            var p = Process.Start(new ProcessStartInfo("mono", "\"" + typeof(FlashMessage).Assembly.Location + "\"") { UseShellExecute = false });
+            try { Assert.False(p.WaitForExit(1500)); }
+            finally { if (!p.HasExited) p.Kill(); }
+        }
+    }
+}
