@@ -182,9 +182,15 @@ namespace SqlServerStandIn
             var db = Find(name);
             if (db == null) throw new SqlError(notFound, notFoundText);
             if (string.Equals(db.Name, "master", StringComparison.OrdinalIgnoreCase)) throw new SqlError(3708, "Cannot detach or drop the master database because it is a system database.");
-            List<Session> all;
-            lock (Sessions) all = Sessions.ToList();
-            if (all.Any(x => x.Db == db && (x != me || me.Db == db))) throw new SqlError(inUse, inUseText);
+            List<Session> all = null;
+            // A client that just closed its connection may still be listed for a moment.
+            for (int i = 0; i < 20; i++)
+            {
+                lock (Sessions) all = Sessions.ToList();
+                if (!all.Any(x => x.Db == db && (x != me || me.Db == db))) break;
+                if (i == 19) throw new SqlError(inUse, inUseText);
+                System.Threading.Thread.Sleep(100);
+            }
             foreach (var x in all)
                 if (x == me) x.CloseDb(db); else lock (x.Sync) x.CloseDb(db);
             lock (sync) { dbs.Remove(db); Save(); }
