@@ -152,8 +152,10 @@ namespace SqlServerStandIn
 
         public static List<DbInfo> All() { lock (sync) return dbs.ToList(); }
 
-        public static SqliteConnection Open(string mdf)
+        public static SqliteConnection Open(string mdf, bool create = false)
         {
+            if (!create && !File.Exists(mdf))
+                throw new SqlError(945, "Database cannot be opened due to inaccessible files: the file \"" + mdf + "\" is missing.", 14);
             var c = new SqliteConnection("Data Source=" + mdf + ";Version=3;Pooling=False");
             c.Open();
             using (var cmd = new SqliteCommand("PRAGMA busy_timeout=20000; CREATE TABLE IF NOT EXISTS __identity(tbl TEXT PRIMARY KEY COLLATE NOCASE, col TEXT, seed INTEGER, incr INTEGER, cur INTEGER)", c))
@@ -169,7 +171,7 @@ namespace SqlServerStandIn
                 string mdf = Path.Combine(DataDir, mdfName ?? name + ".mdf"), ldf = Path.Combine(DataDir, ldfName ?? name + "_log.ldf");
                 foreach (var f in new[] { mdf, ldf })
                     if (File.Exists(f)) throw new SqlError(5170, "Cannot create file '" + f + "' because it already exists. Change the file path or the file name, and retry the operation.");
-                using (Open(mdf)) { }
+                using (Open(mdf, true)) { }
                 File.WriteAllBytes(ldf, new byte[0]);
                 dbs.Add(new DbInfo { Name = name, Mdf = mdf, Ldf = ldf });
                 Save();

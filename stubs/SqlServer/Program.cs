@@ -4,7 +4,8 @@
 // data source (local) or (local)\SQLExpress, Integrated Security.
 //   mono bin/SqlServer.exe [--data DIR] [--schema FILE] [--port N]
 // Data folder: --data, else $RALVAVAN_SQL_DATA, else ~/.ralvavan-sql. PCSecretary is created from
-// db/PCSecretary.sql (or --schema / $RALVAVAN_SQL_SCHEMA) when the folder has none.
+// db/PCSecretary.sql (or --schema / $RALVAVAN_SQL_SCHEMA) when the folder has none. Errors are
+// logged to stdout; RALVAVAN_SQL_TRACE=1 logs every batch too.
 using System;
 using System.IO;
 using System.Net;
@@ -41,9 +42,14 @@ namespace SqlServerStandIn
                 {
                     while (true)
                     {
-                        var c = listener.AcceptTcpClient();
-                        c.NoDelay = true;
-                        new Thread(new TdsSession(c).Run) { IsBackground = true }.Start();
+                        try
+                        {
+                            var c = listener.AcceptTcpClient();
+                            c.NoDelay = true;
+                            var session = new TdsSession(c);
+                            new Thread(() => { try { session.Run(); } catch (Exception e) { Log("session ended: " + e); } }) { IsBackground = true }.Start();
+                        }
+                        catch (Exception e) { Log("accept: " + e.Message); Thread.Sleep(100); }
                     }
                 }) { IsBackground = true }.Start();
             }
@@ -52,6 +58,17 @@ namespace SqlServerStandIn
             Thread.Sleep(Timeout.Infinite);
             return 0;
         }
+
+        static readonly bool trace = Environment.GetEnvironmentVariable("RALVAVAN_SQL_TRACE") == "1";
+
+        /// <summary>Errors go to the log (stdout, server.log when started by stubs/SqlServer/start).</summary>
+        public static void Log(string line)
+        {
+            lock (typeof(Program)) Console.WriteLine(DateTime.Now.ToString("HH:mm:ss.fff") + " " + line);
+        }
+
+        /// <summary>Every batch, with RALVAVAN_SQL_TRACE=1.</summary>
+        public static void Trace(string line) { if (trace) Log(line); }
 
         /// <summary>SQL Browser (SSRP): answers instance queries with this server's TCP port.</summary>
         static void Browser(int port)
@@ -62,7 +79,8 @@ namespace SqlServerStandIn
             while (true)
             {
                 var from = new IPEndPoint(IPAddress.Any, 0);
-                byte[] req = udp.Receive(ref from);
+                byte[] req;
+                try { req = udp.Receive(ref from); } catch (SocketException) { continue; }
                 if (req.Length == 0 || req[0] < 0x02 || req[0] > 0x04) continue;
                 string inst = req[0] == 0x04 && req.Length > 1 ? Encoding.ASCII.GetString(req, 1, req.Length - 1).TrimEnd('\0') : "SQLEXPRESS";
                 if (inst == "") inst = "MSSQLSERVER";

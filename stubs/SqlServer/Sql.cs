@@ -110,7 +110,7 @@ namespace SqlServerStandIn
         public static List<Stmt> Parse(List<Tok> t)
         {
             int p = 0; var list = new List<Stmt>();
-            while (p < t.Count) list.Add(ParseStmt(t, ref p));
+            while (p < t.Count) { if (t[p].IsSym(";")) { p++; continue; } list.Add(ParseStmt(t, ref p)); }
             return list;
         }
 
@@ -129,7 +129,7 @@ namespace SqlServerStandIn
             if (k.Is("BEGIN") && !(p + 1 < t.Count && (t[p + 1].Is("TRAN") || t[p + 1].Is("TRANSACTION"))))
             {
                 p++; var b = new BlockStmt();
-                while (p < t.Count && !t[p].Is("END")) b.Body.Add(ParseStmt(t, ref p));
+                while (p < t.Count && !t[p].Is("END")) { if (t[p].IsSym(";")) { p++; continue; } b.Body.Add(ParseStmt(t, ref p)); }
                 if (p >= t.Count) throw new SqlError(102, "Incorrect syntax near the end of the batch.", 15);
                 p++;
                 return b;
@@ -164,6 +164,7 @@ namespace SqlServerStandIn
                 Tok x = t[p];
                 if (x.IsSym("(")) depth++;
                 else if (x.IsSym(")")) depth--;
+                else if (depth == 0 && x.IsSym(";")) { p++; break; }
                 else if (depth == 0 && x.Kind == TokKind.Word && StmtWords.Contains(x.U))
                 {
                     bool belongs = false;
@@ -445,7 +446,7 @@ namespace SqlServerStandIn
 
         static string ColName(string n)
         {
-            if (n == null) return "";
+            if (n == null || n.Equals("NULL", StringComparison.OrdinalIgnoreCase)) return "";
             if (n.IndexOfAny(new[] { '(', ' ', '\'', '@', '+', '*' }) >= 0 || (n.Length > 0 && char.IsDigit(n[0]))) return "";
             return n;
         }

@@ -239,12 +239,25 @@ namespace SqlServerStandIn
 
         void Handle(byte type, byte status, byte[] m)
         {
-            if ((status & 0x18) != 0 && type != 0x06)
+            if ((status & 0x18) != 0 && type != 0x06 && s.LoginDb != null)
             {
                 // RESETCONNECTION (0x08) / RESETCONNECTIONSKIPTRAN (0x10): a pooled connection reused.
                 if ((status & 0x08) != 0) s.Reset(); else { s.Db = Catalog.Find(s.LoginDb.Name) ?? Catalog.Find("master"); }
                 EnvChange(18, new byte[0], new byte[0]);
             }
+            try { Request(type, m); }
+            catch (Exception e)
+            {
+                // A request this server cannot read still gets an answer instead of a dropped connection.
+                outBuf = new MemoryStream();
+                Program.Log("error in request type " + type + ": " + e);
+                Error(e as SqlError ?? new SqlError(50000, e.Message)); Done(0xFD, 0x02, 0, 0);
+            }
+            Send();
+        }
+
+        void Request(byte type, byte[] m)
+        {
             switch (type)
             {
                 case 0x12: PreLogin(); break;
@@ -253,9 +266,8 @@ namespace SqlServerStandIn
                 case 0x03: Rpc(m); break;
                 case 0x0E: Tm(m); break;
                 case 0x06: outBuf = new MemoryStream(); Done(0xFD, 0x20, 0, 0); break;
-                default: Error(new SqlError(0, "Unsupported TDS packet type " + type)); Done(0xFD, 0x02, 0, 0); break;
+                default: throw new SqlError(0, "Unsupported TDS packet type " + type);
             }
-            Send();
         }
 
         void PreLogin()
@@ -322,9 +334,10 @@ namespace SqlServerStandIn
         void Exec(string sql, Dictionary<string, object> prm)
         {
             s.Command = "SELECT";
+            Program.Trace("spid " + s.Spid + " [" + (s.Db == null ? "" : s.Db.Name) + "] " + sql);
             try { new Executor(s, this, prm).Run(sql); }
-            catch (SqlError e) { Error(e); Done(StmtDone, 0x03, 0, 0); }
-            catch (Exception e) { Error(new SqlError(50000, e.Message)); Done(StmtDone, 0x03, 0, 0); }
+            catch (SqlError e) { Program.Log("spid " + s.Spid + " error " + e.Number + ": " + e.Message + " in: " + sql); Error(e); Done(StmtDone, 0x03, 0, 0); }
+            catch (Exception e) { Program.Log("spid " + s.Spid + " failed: " + e + " in: " + sql); Error(new SqlError(50000, e.Message)); Done(StmtDone, 0x03, 0, 0); }
             finally { s.Command = "AWAITING COMMAND"; }
         }
 
