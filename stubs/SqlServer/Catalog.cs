@@ -112,6 +112,7 @@ namespace SqlServerStandIn
             if (Find("master") == null) Create("master", "master.mdf", "mastlog.ldf");
             if (Find("PCSecretary") == null)
             {
+                if (!File.Exists(schemaFile)) throw new FileNotFoundException("PCSecretary schema not found", schemaFile);
                 Create("PCSecretary");
                 var s = new Session { Db = Find("PCSecretary") };
                 s.LoginDb = s.Db;
