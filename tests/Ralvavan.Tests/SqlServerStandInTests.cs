@@ -11,11 +11,17 @@ namespace Ralvavan.Tests
     // session/file commands that the backup, import and account jobs rest on, through System.Data.SqlClient.
     public class SqlServerStandInTests
     {
-        static string Cs(string db) { return "Persist Security Info=False;Integrated Security=SSPI;database=" + db + ";server=(local);Connect Timeout=30"; }
+        static string Cs(string db, bool pooled = false) { return "Persist Security Info=False;Integrated Security=SSPI;database=" + db + ";server=(local);Connect Timeout=30;Pooling=" + pooled; }
 
-        static string NewDatabase(string prefix)
+        // Test databases are named sqlt... (not pcsec...) so the backup jobs' own tests never pick them up.
+        static void Drop(string db)
         {
-            string name = prefix + Guid.NewGuid().ToString("N").Substring(0, 8);
+            using (var c = new SqlConnection(Cs("master"))) { c.Open(); new SqlCommand("DROP DATABASE " + db, c).ExecuteNonQuery(); }
+        }
+
+        static string NewDatabase()
+        {
+            string name = "sqlt" + Guid.NewGuid().ToString("N").Substring(0, 8);
             using (var c = new SqlConnection(Cs("master")))
             {
                 c.Open();
@@ -30,7 +36,7 @@ namespace Ralvavan.Tests
         [Fact]
         public void IfExistsElseTopLikeAndTypedParameters()
         {
-            string db = NewDatabase("sqlt");
+            string db = NewDatabase();
             using (var c = new SqlConnection(Cs(db)))
             {
                 c.Open();
@@ -65,12 +71,13 @@ namespace Ralvavan.Tests
                 Assert.Equal(2m, new SqlCommand("SELECT IDENT_CURRENT('FileTable')", c).ExecuteScalar());
                 Assert.IsType<short>(new SqlCommand("select @@spid", c).ExecuteScalar());
             }
+            Drop(db);
         }
 
         [Fact]
         public void RollbackKeepsNothingAndErrorsRaiseSqlException()
         {
-            string db = NewDatabase("sqlt");
+            string db = NewDatabase();
             using (var c = new SqlConnection(Cs(db)))
             {
                 c.Open();
@@ -82,13 +89,15 @@ namespace Ralvavan.Tests
                 Assert.Equal(6106, Assert.Throws<SqlException>(() => new SqlCommand("KILL 32000", c).ExecuteNonQuery()).Number);
                 Assert.Equal(1801, Assert.Throws<SqlException>(() => new SqlCommand("CREATE DATABASE " + db, c).ExecuteNonQuery()).Number);
             }
+            Drop(db);
         }
 
         [Fact]
         public void SpWhoKillDetachCopyAttach()
         {
-            string db = NewDatabase("pcsect");
-            using (var idle = new SqlConnection(Cs(db)))
+            string db = NewDatabase(), copy = db + "c";
+            List<string> files;
+            using (var idle = new SqlConnection(Cs(db, true)))
             {
                 idle.Open();
                 new SqlCommand("INSERT INTO FileTable(Path) VALUES ('kept')", idle).ExecuteNonQuery();
@@ -98,7 +107,7 @@ namespace Ralvavan.Tests
                 m.Open();
                 short me = (short)new SqlCommand("select @@spid", m).ExecuteScalar();
                 new SqlCommand("use [" + db + "]", m).ExecuteNonQuery();
-                var files = new List<string>();
+                files = new List<string>();
                 using (var r = new SqlCommand("exec sp_helpfile", m).ExecuteReader())
                     while (r.Read()) { files.Add(r.GetString(2)); Assert.EndsWith(" KB", r.GetString(4)); }
                 Assert.Equal(new[] { db + ".mdf", db + "_log.ldf" }, files.ConvertAll(Path.GetFileName));
@@ -119,7 +128,7 @@ namespace Ralvavan.Tests
                 new SqlCommand(detach, m).ExecuteNonQuery();
 
                 // The files are free: copy them under a new name and attach the copy (Windows-style path).
-                string copy = db + "c", dir = Path.GetDirectoryName(files[0]);
+                string dir = Path.GetDirectoryName(files[0]);
                 File.Copy(files[0], Path.Combine(dir, copy + ".mdf"));
                 File.Copy(files[1], Path.Combine(dir, copy + "_log.ldf"));
                 new SqlCommand("exec sp_attach_db @dbname='" + copy + "', @filename1='" + (dir + "\\" + copy + ".MDF") + "',@filename2='" + Path.Combine(dir, copy + "_log.ldf") + "'", m).ExecuteNonQuery();
@@ -133,6 +142,8 @@ namespace Ralvavan.Tests
                 new SqlCommand("use " + copy, m).ExecuteNonQuery();
                 Assert.Equal("kept", new SqlCommand("SELECT Path FROM FileTable", m).ExecuteScalar());
             }
+            Drop(copy);
+            files.ForEach(File.Delete);
         }
     }
 }
