@@ -14,12 +14,9 @@ public class CassiniRegister : Metabase
 	public CassiniRegister()
 		{
 	
-		// The static metabase is set only here, so an instance must be created before any static
-		// member that uses it.
-		metabase = CassiniConfiguration.Metabase.Load();
 		}
 
-	static private Metabase metabase;
+	static private Metabase metabase = CassiniConfiguration.Metabase.Load();
 
 	/// <summary>
 	/// The root changes only for a rooted path to an existing folder. Otherwise a message is shown
