@@ -115,7 +115,7 @@ namespace BelreTra
         private void LoadNoteRemotingInit()
         {
             RemotingConfiguration.RegisterWellKnownServiceType(typeof(RalvavanRemoteInterface.NoteRemotable),
-                                                                   "LoadNote",
+                                                                   "loadNote",
                                                                    WellKnownObjectMode.SingleCall);
         }
 
@@ -308,7 +308,7 @@ namespace BelreTra
                                 + "tempIFrame.setAttribute('src','" + serverLocation_ + "logout.aspx');" +
                                 "tempIFrame.style.display='none';IFrameObj = document.body.appendChild(tempIFrame);";
 
-            webBrowser1.Document.InvokeScript("myScript");
+            if (webBrowser1.Document != null) webBrowser1.Document.InvokeScript("myScript");
         }
         /// <summary>
         /// Invoke Javascript code to promt the user to save note

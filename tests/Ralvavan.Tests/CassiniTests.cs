@@ -7,6 +7,11 @@ using Xunit;
 
 namespace Ralvavan.Tests
 {
+    // Tests that share HKCU Software\Ralvavan\PCSecretary (ServerLocation, NoteLocation) or open note windows:
+    // one at a time, and not beside other windows.
+    [CollectionDefinition("PCSecretary registry", DisableParallelization = true)]
+    public class PCSecretaryRegistryCollection { }
+
     // RegisterCasini.exe (014) and CassiniConfiguration.dll (015) over the Cassini stand-in.
     [Collection("PCSecretary registry")]
     public class CassiniTests

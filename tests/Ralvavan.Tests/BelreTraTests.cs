@@ -1,0 +1,223 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Runtime.Remoting;
+using System.Runtime.Remoting.Channels;
+using System.Runtime.Remoting.Channels.Tcp;
+using System.Security.Cryptography;
+using System.Text;
+using System.Threading;
+using System.Windows.Forms;
+using BelreTra;
+using CassiniConfiguration;
+using RalvavanRemoteInterface;
+using Ralvavan.Config;
+using Xunit;
+
+namespace Ralvavan.Tests
+{
+    // BelreTra.exe (007), the Ralvavan Notebook, with RalvavanRemoteInterface.dll.
+    [Collection("PCSecretary registry")]
+    public class BelreTraTests
+    {
+        const string Key = @"Software\Ralvavan\PCSecretary";
+
+        static bool Pump(Func<bool> done, int ms)
+        {
+            var sw = System.Diagnostics.Stopwatch.StartNew();
+            while (!done() && sw.ElapsedMilliseconds < ms) { Application.DoEvents(); Thread.Sleep(20); }
+            return done();
+        }
+
+        static object Field(object o, string name)
+        {
+            return o.GetType().GetField(name, BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Static).GetValue(o);
+        }
+
+        // runs a step on this thread and closes each message box it shows; gives their texts
+        static List<string> Answering(Action step)
+        {
+            var texts = new List<string>();
+            var timer = new System.Windows.Forms.Timer { Interval = 100 };
+            timer.Tick += (s, e) =>
+            {
+                foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "MessageBoxForm").ToList())
+                {
+                    texts.Add(string.Join(" ", f.GetType().GetFields(BindingFlags.NonPublic | BindingFlags.Instance)
+                        .Where(x => x.FieldType == typeof(string)).Select(x => x.GetValue(f))));
+                    f.Close();
+                }
+            };
+            timer.Start();
+            try { step(); } finally { timer.Stop(); timer.Dispose(); }
+            return texts;
+        }
+
+        // Program.Main(args) on its own UI thread, as a start of BelreTra
+        static Thread StartMain(params string[] args)
+        {
+            MethodInfo main = typeof(Form1).Assembly.GetType("BelreTra.Program").GetMethod("Main", BindingFlags.NonPublic | BindingFlags.Static);
+            var t = new Thread(() => main.Invoke(null, new object[] { args }));
+            t.SetApartmentState(ApartmentState.STA);
+            t.IsBackground = true;
+            t.Start();
+            return t;
+        }
+
+        // Each BelreTra process registers its two single-call services once, and Mono refuses a
+        // second registration of a URI in one process: before a Form1 that stands for another process,
+        // drop the earlier registrations (and, for a whole new process, the note event handlers).
+        static void NewProcess(bool events)
+        {
+            var uris = (Hashtable)typeof(RemotingServices).GetField("uri_hash", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
+            lock (uris)
+                foreach (object uri in uris.Keys.Cast<object>().Where(k => uris[k].GetType().Name == "SingleCallIdentity").ToList())
+                    uris.Remove(uri);
+            if (events)
+                foreach (string e in new[] { "loadNote", "killNote" })
+                    typeof(NoteRemotable).GetField(e, BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, null);
+        }
+
+        static Form1 OpenNote(string noteId)
+        {
+            NewProcess(true);
+            var f = new Form1();
+            f.setNoteID(noteId);
+            f.Show();
+            Application.DoEvents();
+            return f;
+        }
+
+        [Fact]
+        public void StartNavigatesToTheNotePageAndClosingEndsTheProgram()
+        {
+            Registry2.SetValue(Key, "ServerLocation", "http://localhost/ralvavan/");
+            NewProcess(true);
+            Thread t = StartMain("noteid=5");
+            Form1 f = null;
+            Assert.True(Pump(() => (f = Application.OpenForms.OfType<Form1>().FirstOrDefault(x => x.Visible)) != null, 10000));
+            Assert.Equal("http://localhost/ralvavan/notes.aspx?noteid=5", Field(f, "myUrl_"));
+            f.Invoke(new MethodInvoker(() => ((Button)Field(f, "button1")).PerformClick()));
+            f.Invoke(new MethodInvoker(f.Close));
+            Assert.True(Pump(() => t.Join(0), 10000));
+        }
+
+        [Fact]
+        public void ASecondStartHandsItsNoteToTheFirstWindow()
+        {
+            Registry2.SetValue(Key, "ServerLocation", "http://localhost/ralvavan/");
+            bool created;
+            using (var mutex = new Mutex(true, "935C7FF0-AD21-4D90-919D-C873C69BB606", out created))
+            {
+                Form1 first = OpenNote("noteid=1");
+                NewProcess(false);
+                Thread second = StartMain("noteid=7");
+                Assert.True(Pump(() => second.Join(0), 15000));
+                Assert.Equal("http://localhost/ralvavan/notes.aspx?noteid=7", Field(first, "myUrl_"));
+                first.Close();
+                mutex.ReleaseMutex();
+            }
+        }
+
+        [Fact]
+        public void SaveNoteStaysInTheNoteLocationAndReadNoteGivesItBack()
+        {
+            Form1 f = OpenNote("");
+            string notes = f.readNoteLocation();
+            Assert.EndsWith(@"\Ralvavan Saved Files\Notes\", notes);
+            f.SaveNote("n1.htm", "<p>note</p>");
+            Assert.Equal("<p>note</p>", f.ReadNote("n1.htm"));
+            Assert.True(File.Exists(Path.GetFullPath(notes + "n1.htm")));
+
+            var shown = Answering(() => f.SaveNote(@"..\n2.htm", "x"));
+            Assert.Contains("is not inside the note location", Assert.Single(shown));
+            Assert.False(File.Exists(Path.GetFullPath(notes + @"..\n2.htm")));
+            Assert.Equal("", f.ReadNote(@"..\n1.htm"));
+            f.Close();
+        }
+
+        [Fact]
+        public void OpenObjectStartsTheDecryptedCommandOnlyForItsId()
+        {
+            string mark = Path.Combine(Path.GetTempPath(), "ralvavan-openobject");
+            File.Delete(mark);
+            byte[] message;
+            using (Aes aes = Aes.Create())
+            {
+                aes.Key = Ralvavan.Security.Client.Encryption.Key;
+                byte[] plain = Encoding.UTF8.GetBytes("touch|" + mark + "|42");
+                message = aes.IV.Concat(aes.CreateEncryptor().TransformFinalBlock(plain, 0, plain.Length)).ToArray();
+            }
+            Form1 f = OpenNote("");
+            f.OpenObject(Convert.ToBase64String(message), 41);
+            Thread.Sleep(500);
+            Assert.False(File.Exists(mark));
+            f.OpenObject(Convert.ToBase64String(message), 42);
+            Assert.True(Pump(() => File.Exists(mark), 5000));
+            f.Close();
+        }
+
+        [Fact]
+        public void ScreenCaptureSavesAnImageInTheNoteLocation()
+        {
+            Form1 f = OpenNote("");
+            string notes = Path.GetFullPath(f.readNoteLocation());
+            Directory.CreateDirectory(notes);
+            int before = Directory.GetFiles(notes, "*.png").Length;
+            f.ScreenCapture();
+            string[] after = Directory.GetFiles(notes, "*.png");
+            Assert.Equal(before + 1, after.Length);
+            using (var img = System.Drawing.Image.FromFile(after.OrderBy(File.GetLastWriteTime).Last()))
+                Assert.Equal(f.Width, img.Width);
+            f.Close();
+        }
+
+        class Browser : MarshalByRefObject, ObroNixInterface
+        {
+            public static List<string> Calls = new List<string>();
+            public void popUp(bool flag) { Calls.Add("popUp " + flag); }
+            public void inquiry(string item) { Calls.Add(item); }
+        }
+
+        [Fact]
+        public void NoteCallsReachTheBrowser()
+        {
+            var chan = new TcpChannel(new Hashtable { { "name", "browser" }, { "port", RemotingClass.BrowserRemotingPort } }, null, null);
+            ChannelServices.RegisterChannel(chan, false);
+            RemotingConfiguration.RegisterWellKnownServiceType(typeof(Browser), "inquiry", WellKnownObjectMode.Singleton);
+            RemotingConfiguration.RegisterWellKnownServiceType(typeof(Browser), "popUp", WellKnownObjectMode.Singleton);
+            try
+            {
+                Form1 f = OpenNote("noteid=3");
+                f.BelreTra("3", "99");
+                f.popupObroNix();
+                Assert.Equal(new[] { "type=254,localid=3,globalid=99", "popUp False" }, Browser.Calls);
+                Assert.Contains("This note has not yet been saved in any Magic Folders.", Assert.Single(Answering(() => f.BelreTra("", "99"))));
+                Assert.Equal(2, Browser.Calls.Count);
+                f.Close();
+            }
+            finally { ChannelServices.UnregisterChannel(chan); }
+        }
+
+        [Fact]
+        public void ACassiniServerLocationGoesThroughTheCassiniChecks()
+        {
+            Registry2.SetValue(Key, "ServerLocation", "http://localhost:7756/admin/");
+            CassiniRegister.unregister();
+            Form1 f = OpenNote("noteid=5");
+            Assert.True(CassiniRegister.isRalvavanRegistered());
+            Assert.Equal("http://localhost:7756/admin/notes.aspx?noteid=5", Field(f, "myUrl_"));
+            f.Close();
+
+            CassiniRegister.DotNet_Framework_version = "1.1";
+            List<string> shown = null;
+            try { shown = Answering(() => f = OpenNote("noteid=5")); }
+            finally { CassiniRegister.DotNet_Framework_version = "2.0"; }
+            Assert.Contains("currently running on .NET 2.0", Assert.Single(shown));
+            f.Close();
+        }
+    }
+}
