@@ -56,6 +56,14 @@ namespace MagicFolderCreator
             /// Uploading has been interrupted by user
             /// </summary>
             Interrupt_ByUser = 2,
+            /// <summary>
+            /// No account name was given
+            /// </summary>
+            NO_USER_ID_ENTER = 3,
+            /// <summary>
+            /// The account name is not a valid one
+            /// </summary>
+            INVALID_USER_ID = 4,
         }
 
         public static event MagicFolderUploadingEventDelegate magicFolderUploadingEvent;
