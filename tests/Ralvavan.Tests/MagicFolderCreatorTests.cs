@@ -1,0 +1,193 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Data.SqlClient;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Text.RegularExpressions;
+using System.Threading;
+using System.Windows.Forms;
+using MagicFolderCreator;
+using Xunit;
+
+namespace Ralvavan.Tests
+{
+    // MagicFolderCreator.dll (009 + 017) against the SQL Server stand-in: magic folders with topics,
+    // and the importer's upload of a magic-folder report into pcsec<UserID>.
+    public class MagicFolderCreatorTests
+    {
+        const string Server = "Integrated Security=SSPI;server=(local);Connect Timeout=30;";
+
+        static object Scalar(string db, string sql, params object[] args)
+        {
+            using (var c = new SqlConnection(Server + (db == null ? "" : "database=" + db)))
+            {
+                c.Open();
+                var cmd = new SqlCommand(sql, c);
+                for (int i = 0; i < args.Length; i++) cmd.Parameters.AddWithValue("@p" + i, args[i]);
+                return cmd.ExecuteScalar();
+            }
+        }
+
+        // An account in PCSecretary.UserTable and its database pcsec<UserID>, made by PSUmgr's own
+        // FormAdd script (013_part/src/FormAdd.cs, run batch by batch on GO as FormAdd does).
+        static long CreateAccount(string email)
+        {
+            Scalar("PCSecretary", "INSERT INTO UserTable(FirstName, LastName, Email, Password, Status, TOKEN, SecretToken) VALUES('T', 'U', @p0, 'X', 2147483647, 'T', 'S')", email);
+            long uid = Convert.ToInt64(Scalar("PCSecretary", "SELECT UserID FROM UserTable WHERE Email=@p0", email));
+            string root = Path.GetDirectoryName(Path.GetDirectoryName(typeof(MagicFolder).Assembly.Location));
+            string src = File.ReadAllText(Path.Combine(root, "013_part/src/FormAdd.cs"));
+            int start = src.IndexOf("sCreateDatabase = new String[]");
+            string block = src.Substring(start, src.IndexOf("};", start) - start);
+            using (var c = new SqlConnection(Server))
+            {
+                c.Open();
+                new SqlCommand("CREATE DATABASE pcsec" + uid, c).ExecuteNonQuery();
+                new SqlCommand("USE pcsec" + uid, c).ExecuteNonQuery();
+                string batch = "";
+                foreach (Match m in Regex.Matches(block, "\"((?:[^\"\\\\]|\\\\.)*)\""))
+                {
+                    string line = m.Groups[1].Value.Replace("\\\\", "\\");
+                    if (line.ToLower().Trim() != "go") { batch += line.Replace("%%COMPUTERNAME%%", Environment.MachineName) + "\n"; continue; }
+                    new SqlCommand(batch, c).ExecuteNonQuery();
+                    batch = "";
+                }
+            }
+            return uid;
+        }
+
+        // Runs the call, closing (and recording) the MessageBoxes it shows on this thread.
+        static List<string> ClosingDialogs(Action call)
+        {
+            var shown = new List<string>();
+            var timer = new System.Windows.Forms.Timer { Interval = 100 };
+            timer.Tick += (s, e) =>
+            {
+                foreach (Form f in Application.OpenForms.Cast<Form>().ToList())
+                    if (f.GetType().Name == "MessageBoxForm" && !f.InvokeRequired)
+                    {
+                        shown.Add((string)f.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f));
+                        f.Close();
+                    }
+            };
+            timer.Start();
+            try { call(); } finally { timer.Dispose(); }
+            return shown;
+        }
+
+        static string[] Paths(ArrayList found)
+        {
+            return found.Cast<MagicFileType>().Select(f => f.Path).OrderBy(p => p).ToArray();
+        }
+
+        [Fact]
+        public void MagicFolderWithTopicsStoresSearchesRenamesAndWipes()
+        {
+            long uid = CreateAccount("mf" + Guid.NewGuid().ToString("N") + "@example.org");
+            string db = "pcsec" + uid;
+            DBConnection.DatabaseName = db;
+
+            var folder = new MagicFolder();
+            folder.addTopic("Tax");
+            folder.addTopic("Docs");
+            folder.addTopic("Tax");
+            folder.Save();
+            Assert.NotNull(folder.ID);
+            var same = new MagicFolder();
+            same.addTopic("Docs");
+            same.addTopic("Tax");
+            same.Save();
+            Assert.Equal(folder.ID, same.ID);
+            var fewer = new MagicFolder();
+            fewer.addTopic("Tax");
+            fewer.Save();
+            Assert.NotEqual(folder.ID, fewer.ID);
+            Assert.Equal(2, Convert.ToInt32(Scalar(db, "SELECT COUNT(*) FROM GlobalID WHERE Type=3")));
+
+            folder.AddUri(@"C:\Docs\Tax");
+            folder.AddUri(@"C:\Docs\Tax\return 2009.pdf", "Return");
+            folder.AddUri("http://example.org/tax", "Tax office");
+            Assert.True(folder.SaveUriToDatabase());
+            // two topics, itself, and the three entries
+            Assert.Equal(6, Convert.ToInt32(Scalar(db, "SELECT COUNT(*) FROM Network WHERE FromGlobalID=@p0", Convert.ToInt64(folder.ID))));
+
+            Assert.Equal(new[] { @"C:\Docs\Tax\return 2009.pdf" }, Paths(folder.SearchFilesInDatabase("tax 2009")));
+            Assert.Empty(folder.SearchFilesInDatabase("tax 2010"));
+            Assert.Equal(new[] { @"C:\Docs\Tax" }, Paths(folder.SearchFoldersInDatabase("Docs")));
+            Assert.Equal(new[] { "http://example.org/tax" }, Paths(folder.SearchWebInDatabase("office")));
+            Assert.Null(folder.SearchFilesInDatabase(" tax"));
+
+            var rename = new MagicFolder();
+            rename.AddUri(@"C:\Docs\Taxes", "", @"C:\Docs\Tax");
+            Assert.True(rename.RenameUriToDatabase());
+            Assert.Equal(new[] { @"C:\Docs\Taxes" }, Paths(folder.SearchFoldersInDatabase("Docs")));
+            Assert.Equal(new[] { @"C:\Docs\Taxes\return 2009.pdf" }, Paths(folder.SearchFilesInDatabase("2009")));
+            rename = new MagicFolder();
+            rename.AddUri(@"C:\Docs\Taxes\return.pdf", "", @"C:\Docs\Taxes\return 2009.pdf");
+            Assert.True(rename.RenameUriToDatabase());
+            Assert.Equal(new[] { @"C:\Docs\Taxes\return.pdf" }, Paths(folder.SearchFilesInDatabase("return")));
+
+            var wipe = new MagicFolder();
+            wipe.AddUri("http://example.org/tax");
+            Assert.True(wipe.WipeUriFromDatabase());
+            Assert.Empty(folder.SearchWebInDatabase("office"));
+            Assert.Equal(5, Convert.ToInt32(Scalar(db, "SELECT COUNT(*) FROM Network WHERE FromGlobalID=@p0", Convert.ToInt64(folder.ID))));
+        }
+
+        [Fact]
+        public void UploadStoresTheReportOrReportsUnknownAccountAndStop()
+        {
+            string email = "up" + Guid.NewGuid().ToString("N") + "@example.org";
+            long uid = CreateAccount(email);
+            string xml = Path.GetTempFileName();
+            File.WriteAllText(xml, "<magicfolders>"
+                + @"<folder><path>C:\Docs\Tax</path><path name=""Tax office"">http://example.org/tax</path><topic>Docs</topic><topic>Tax</topic><file>a.txt</file></folder>"
+                + @"<folder><path>C:\Music</path><topic>Music</topic></folder>"
+                + "</magicfolders>");
+
+            var progress = new List<string>();
+            var errors = new List<UploadToRalvavan.ERROR>();
+            int completed = 0;
+            UploadToRalvavan.MagicFolderUploadingEventDelegate onProgress = (folders, files, path) => progress.Add(folders + " " + path);
+            UploadToRalvavan.MagicFolderUploadingErrorEventDelegate onError = e => errors.Add(e);
+            UploadToRalvavan.MagicFolderUploadingCompleteEventDelegate onComplete = () => completed++;
+            UploadToRalvavan.magicFolderUploadingEvent += onProgress;
+            UploadToRalvavan.magicFolderUploading_ErrorEvent += onError;
+            UploadToRalvavan.magicFolderUploadingCompleteEvent += onComplete;
+            try
+            {
+                Assert.Equal(new[] { "Upload completed" }, ClosingDialogs(() => UploadToRalvavan.Send(xml, email)));
+                Assert.Equal(1, completed);
+                Assert.Empty(errors);
+                Assert.Equal(new[] { @"1 C:\Docs\Tax", @"1 C:\Docs\Tax", @"2 C:\Music" }, progress);
+                Assert.Equal("pcsec" + uid, DBConnection.DatabaseName);
+                var found = new MagicFolder();
+                Assert.Equal(new[] { @"C:\Docs\Tax", @"C:\Music" }, Paths(found.SearchFoldersInDatabase(":")));
+                Assert.Equal(new[] { "http://example.org/tax" }, Paths(found.SearchWebInDatabase("office")));
+                Assert.Equal(3, Convert.ToInt32(Scalar("pcsec" + uid, "SELECT COUNT(*) FROM GlobalID WHERE Type=3")));
+
+                Assert.Equal(new[] { "Account name does not exist in the RALVAVAN database." },
+                    ClosingDialogs(() => UploadToRalvavan.Send(xml, "nobody" + email)));
+                Assert.Equal(new[] { UploadToRalvavan.ERROR.Account_NotExist }, errors);
+
+                errors.Clear();
+                var stopped = new ManualResetEvent(false);
+                new UploadToRalvavan(new ManualResetEvent(true), stopped);
+                Assert.Empty(ClosingDialogs(() => UploadToRalvavan.Send(xml, email)));
+                Assert.Equal(new[] { UploadToRalvavan.ERROR.Interrupt_ByUser }, errors);
+                Assert.True(stopped.WaitOne(0));
+                Assert.Equal(1, completed);
+            }
+            finally
+            {
+                UploadToRalvavan.StopUploading = null;
+                UploadToRalvavan.UploadingHasStopped = null;
+                UploadToRalvavan.magicFolderUploadingEvent -= onProgress;
+                UploadToRalvavan.magicFolderUploading_ErrorEvent -= onError;
+                UploadToRalvavan.magicFolderUploadingCompleteEvent -= onComplete;
+                File.Delete(xml);
+            }
+        }
+    }
+}
