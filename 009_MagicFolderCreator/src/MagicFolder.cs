@@ -1343,6 +1343,7 @@ namespace MagicFolderCreator
 
 								foreach (int localID in fileLocalIDArray)
 								{
+									if (localID == 0) continue; // the query's "no file" row
 									command.CommandText = "SELECT Path FROM FileTable WHERE LocalID=" + localID;
 									String oldFilePath = command.ExecuteScalar().ToString();
 									
