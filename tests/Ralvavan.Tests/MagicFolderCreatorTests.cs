@@ -36,7 +36,7 @@ namespace Ralvavan.Tests
         {
             Scalar("PCSecretary", "INSERT INTO UserTable(FirstName, LastName, Email, Password, Status, TOKEN, SecretToken) VALUES('T', 'U', @p0, 'X', 2147483647, 'T', 'S')", email);
             long uid = Convert.ToInt64(Scalar("PCSecretary", "SELECT UserID FROM UserTable WHERE Email=@p0", email));
-            string root = Path.GetDirectoryName(Path.GetDirectoryName(typeof(MagicFolder).Assembly.Location));
+            string root = Path.GetDirectoryName(Path.GetDirectoryName(new Uri(typeof(MagicFolder).Assembly.CodeBase).LocalPath));
             string src = File.ReadAllText(Path.Combine(root, "013_part/src/FormAdd.cs"));
             int start = src.IndexOf("sCreateDatabase = new String[]");
             string block = src.Substring(start, src.IndexOf("};", start) - start);
@@ -55,6 +55,13 @@ namespace Ralvavan.Tests
                 }
             }
             return uid;
+        }
+
+        static void DropAccount(long uid)
+        {
+            SqlConnection.ClearAllPools();
+            Scalar(null, "DROP DATABASE pcsec" + uid);
+            Scalar("PCSecretary", "DELETE FROM UserTable WHERE UserID=@p0", uid);
         }
 
         // Runs the call, closing (and recording) the MessageBoxes it shows on this thread.
@@ -106,22 +113,24 @@ namespace Ralvavan.Tests
             Assert.Equal(2, Convert.ToInt32(Scalar(db, "SELECT COUNT(*) FROM GlobalID WHERE Type=3")));
 
             folder.AddUri(@"C:\Docs\Tax");
+            folder.AddUri(@"C:\Docs\Empty");
             folder.AddUri(@"C:\Docs\Tax\return 2009.pdf", "Return");
             folder.AddUri("http://example.org/tax", "Tax office");
             Assert.True(folder.SaveUriToDatabase());
-            // two topics, itself, and the three entries
-            Assert.Equal(6, Convert.ToInt32(Scalar(db, "SELECT COUNT(*) FROM Network WHERE FromGlobalID=@p0", Convert.ToInt64(folder.ID))));
+            // two topics, itself, and the four entries
+            Assert.Equal(7, Convert.ToInt32(Scalar(db, "SELECT COUNT(*) FROM Network WHERE FromGlobalID=@p0", Convert.ToInt64(folder.ID))));
 
             Assert.Equal(new[] { @"C:\Docs\Tax\return 2009.pdf" }, Paths(folder.SearchFilesInDatabase("tax 2009")));
             Assert.Empty(folder.SearchFilesInDatabase("tax 2010"));
-            Assert.Equal(new[] { @"C:\Docs\Tax" }, Paths(folder.SearchFoldersInDatabase("Docs")));
+            Assert.Equal(new[] { @"C:\Docs\Empty", @"C:\Docs\Tax" }, Paths(folder.SearchFoldersInDatabase("Docs")));
             Assert.Equal(new[] { "http://example.org/tax" }, Paths(folder.SearchWebInDatabase("office")));
             Assert.Null(folder.SearchFilesInDatabase(" tax"));
 
             var rename = new MagicFolder();
             rename.AddUri(@"C:\Docs\Taxes", "", @"C:\Docs\Tax");
+            rename.AddUri(@"C:\Docs\Old", "", @"C:\Docs\Empty");
             Assert.True(rename.RenameUriToDatabase());
-            Assert.Equal(new[] { @"C:\Docs\Taxes" }, Paths(folder.SearchFoldersInDatabase("Docs")));
+            Assert.Equal(new[] { @"C:\Docs\Old", @"C:\Docs\Taxes" }, Paths(folder.SearchFoldersInDatabase("Docs")));
             Assert.Equal(new[] { @"C:\Docs\Taxes\return 2009.pdf" }, Paths(folder.SearchFilesInDatabase("2009")));
             rename = new MagicFolder();
             rename.AddUri(@"C:\Docs\Taxes\return.pdf", "", @"C:\Docs\Taxes\return 2009.pdf");
@@ -132,7 +141,8 @@ namespace Ralvavan.Tests
             wipe.AddUri("http://example.org/tax");
             Assert.True(wipe.WipeUriFromDatabase());
             Assert.Empty(folder.SearchWebInDatabase("office"));
-            Assert.Equal(5, Convert.ToInt32(Scalar(db, "SELECT COUNT(*) FROM Network WHERE FromGlobalID=@p0", Convert.ToInt64(folder.ID))));
+            Assert.Equal(6, Convert.ToInt32(Scalar(db, "SELECT COUNT(*) FROM Network WHERE FromGlobalID=@p0", Convert.ToInt64(folder.ID))));
+            DropAccount(uid);
         }
 
         [Fact]
@@ -169,13 +179,13 @@ namespace Ralvavan.Tests
 
                 Assert.Equal(new[] { "Account name does not exist in the RALVAVAN database." },
                     ClosingDialogs(() => UploadToRalvavan.Send(xml, "nobody" + email)));
-                Assert.Equal(new[] { UploadToRalvavan.ERROR.Account_NotExist }, errors);
+                Assert.Equal(new[] { UploadToRalvavan.ERROR.Account_NotExist }, errors.ToArray());
 
                 errors.Clear();
                 var stopped = new ManualResetEvent(false);
                 new UploadToRalvavan(new ManualResetEvent(true), stopped);
                 Assert.Empty(ClosingDialogs(() => UploadToRalvavan.Send(xml, email)));
-                Assert.Equal(new[] { UploadToRalvavan.ERROR.Interrupt_ByUser }, errors);
+                Assert.Equal(new[] { UploadToRalvavan.ERROR.Interrupt_ByUser }, errors.ToArray());
                 Assert.True(stopped.WaitOne(0));
                 Assert.Equal(1, completed);
             }
@@ -187,6 +197,7 @@ namespace Ralvavan.Tests
                 UploadToRalvavan.magicFolderUploading_ErrorEvent -= onError;
                 UploadToRalvavan.magicFolderUploadingCompleteEvent -= onComplete;
                 File.Delete(xml);
+                DropAccount(uid);
             }
         }
     }
