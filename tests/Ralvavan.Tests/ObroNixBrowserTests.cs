@@ -1,0 +1,116 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Text;
+using System.Windows.Forms;
+using ObroNix;
+using Xunit;
+
+namespace Ralvavan.Tests
+{
+    // ObroNix browser library (016): the browser window the tray program drives, and the portfolio list.
+    public class ObroNixBrowserTests
+    {
+        static object Call(object o, string name, params object[] args)
+        {
+            return o.GetType().GetMethod(name, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(o, args);
+        }
+
+        static string Field(object o, string name)
+        {
+            return (string)o.GetType().GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(o);
+        }
+
+        static bool PumpUntil(Func<bool> done, int ms)
+        {
+            var sw = Stopwatch.StartNew();
+            while (!done() && sw.ElapsedMilliseconds < ms) { Application.DoEvents(); System.Threading.Thread.Sleep(20); }
+            return done();
+        }
+
+        // a lower-case folder: the portfolio keeps lower-cased paths, and this file system keeps case
+        static string TempDir()
+        {
+            string d = Path.Combine(Path.GetTempPath(), "obronix-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(d);
+            return d;
+        }
+
+        static string[] Row(ListViewItem i)
+        {
+            return i.SubItems.Cast<ListViewItem.ListViewSubItem>().Select(s => s.Text).ToArray();
+        }
+
+        [Fact]
+        public void BrowserFollowsTheTrayCommands()
+        {
+            var b = new Form_browser();
+            int accounts = 0, servers = 0;
+            b.accountSelectClickEvent += () => accounts++;
+            b.selectServerEvent += () => servers++;
+            b.Show();
+
+            b.ConnectToServer("http://localhost:7756/admin/");
+            Assert.Equal("http://localhost:7756/admin/", Field(b, "currentURL"));
+            b.updateServerName("http://localhost:7756/");
+            Assert.Contains("http://localhost:7756/", b.Text);
+            b.logOut();
+            Assert.Equal("http://localhost:7756/admin/logout.aspx", Field(b, "currentURL"));
+            b.ConnectToServer("http://albums.example/admin/");
+            b.RefreshWeb();
+            Assert.Equal("http://albums.example/admin/", Field(b, "currentURL"));
+
+            b.toolboxPanel.Show();
+            foreach (ToolStripItem item in ((ToolStrip)b.toolboxPanel.Controls[0]).Items) item.PerformClick();
+            Assert.Equal(1, accounts);
+            Assert.Equal(1, servers);
+            b.HideThumbnails();
+
+            b.form4.Show();
+            b.form4.stopNagging();
+            b.form4.Visible = false;
+            b.Close();
+            Assert.False(b.Visible);
+            Assert.False(b.IsDisposed);
+            b.Dispose();
+        }
+
+        [Fact]
+        public void PortfolioShowsFilesFoldersAndLinksAndSortsByAHeader()
+        {
+            string d = TempDir();
+            File.WriteAllText(Path.Combine(d, "b.txt"), "x");
+            Directory.CreateDirectory(Path.Combine(d, "docs"));
+            var t = new ThumbNailControl_2_SpawnOff();
+            t.Show();
+
+            Assert.True(t.Add(Path.Combine(d, "b.txt")));
+            Assert.True(t.Show(Path.Combine(d, "docs")));
+            Assert.True(t.Add("http://albums.example/page", "Album", new DateTime(2020, 1, 2)));
+            Assert.True(t.Add(Path.Combine(d, "b.txt")));
+            Assert.Equal(3, t.listView1.Items.Count);
+            var file = t.listView1.Items.Cast<ListViewItem>().Single(i => i.Text == "b.txt");
+            Assert.Equal(new[] { "b.txt", DateTime.Now.ToShortDateString(), Path.Combine(d, "b.txt"), File.GetLastWriteTime(Path.Combine(d, "b.txt")).ToShortDateString() + " " + File.GetLastWriteTime(Path.Combine(d, "b.txt")).ToShortTimeString(), ".txt", "1 KB" }, Row(file));
+            Assert.Equal("folder", t.listView1.Items.Cast<ListViewItem>().Single(i => i.Text == "docs").SubItems[4].Text);
+            Assert.True(t.Contains("HTTP://albums.example/page"));
+
+            // opens sorted by Accessed, newest first; a click on that header reverses it, a second click again
+            Assert.Equal("Album", t.listView1.Items[2].Text);
+            Call(t, "listView1_ColumnClick", t, new ColumnClickEventArgs(1));
+            Assert.Equal("Album", t.listView1.Items[0].Text);
+            Call(t, "listView1_ColumnClick", t, new ColumnClickEventArgs(1));
+            Assert.Equal("Album", t.listView1.Items[2].Text);
+            Call(t, "listView1_ColumnClick", t, new ColumnClickEventArgs(0));
+            Assert.Equal(new[] { "Album", "b.txt", "docs" }, t.listView1.Items.Cast<ListViewItem>().Select(i => i.Text));
+
+            t.listView1.Items[0].Selected = true;
+            Assert.Equal(new[] { "http://albums.example/page" }, t.SelectedItems().Cast<string>());
+            t.Clear();
+            Assert.Empty(t.listView1.Items);
+            Assert.False(t.Contains(Path.Combine(d, "b.txt")));
+            t.Dispose();
+        }
+    }
+}
