@@ -1079,7 +1079,7 @@ namespace ObroNix
                         // lower-cases it again for the keys.
                         if (processData(paths_[i].ToLower(), name_[i], recentTime_[i].ToShortDateString(), false))
                         {
-                            arrNewitemAdded.Add(thumbList.Items[paths_[i].ToLower()]);
+                            arrNewitemAdded.Add(paths_[i]);
                         }
                     }
                 }
@@ -1089,7 +1089,7 @@ namespace ObroNix
                     {
                         if (processData(paths_[i].ToLower(), name_[i], null, false))
                         {
-                            arrNewitemAdded.Add(thumbList.Items[paths_[i].ToLower()]);
+                            arrNewitemAdded.Add(paths_[i]);
                         }
                     }
                 }
@@ -1099,7 +1099,7 @@ namespace ObroNix
                     {
                         if (processData(paths_[i].ToLower(), null, recentTime_[i].ToShortDateString(), false))
                         {
-                            arrNewitemAdded.Add(thumbList.Items[paths_[i].ToLower()]);
+                            arrNewitemAdded.Add(paths_[i]);
                         }
                     }
                 }
@@ -1109,7 +1109,7 @@ namespace ObroNix
                     {
                         if (processData(paths_[i].ToLower(), null, null, false))
                         {
-                            arrNewitemAdded.Add(thumbList.Items[paths_[i].ToLower()].path);
+                            arrNewitemAdded.Add(paths_[i]);
                         }
                     }
                 }

@@ -112,5 +112,47 @@ namespace Ralvavan.Tests
             Assert.False(t.Contains(Path.Combine(d, "b.txt")));
             t.Dispose();
         }
+
+        static DataObject LinkDrop(string title, string url)
+        {
+            var fgd = new byte[4 + 592];
+            fgd[0] = 1;
+            Encoding.Unicode.GetBytes(title).CopyTo(fgd, 4 + 72);
+            var d = new DataObject();
+            d.SetData("FileGroupDescriptorW", new MemoryStream(fgd));
+            d.SetData("UniformResourceLocator", new MemoryStream(Encoding.UTF8.GetBytes(url + "\0")));
+            return d;
+        }
+
+        [Fact]
+        public void DroppedFilesTextLinksAndNotesBecomeRows()
+        {
+            string d = TempDir();
+            File.WriteAllText(Path.Combine(d, "a.txt"), "a");
+            File.WriteAllText(Path.Combine(d, "c.txt"), "c");
+            var lnk = (IWshRuntimeLibrary.IWshShortcut)new IWshRuntimeLibrary.WshShellClass().CreateShortcut(Path.Combine(d, "to a.lnk"));
+            lnk.TargetPath = Path.Combine(d, "a.txt");
+            lnk.Save();
+            var t = new ThumbNailControl_2_SpawnOff();
+
+            // a shortcut outside Notes stands for its target, and the files after it are still added
+            Call(t, "doDragDrop", new DataObject(DataFormats.FileDrop, new[] { Path.Combine(d, "to a.lnk"), Path.Combine(d, "c.txt") }));
+            Assert.True(t.Contains(Path.Combine(d, "a.txt")));
+            Assert.True(t.Contains(Path.Combine(d, "c.txt")));
+            Call(t, "doDragDrop", new DataObject(DataFormats.Text, "http://news.example/today"));
+            Call(t, "doDragDrop", LinkDrop("Weather.url", "http://weather.example/"));
+            Assert.Equal(new[] { "a.txt", "c.txt", "http://news.example/today", "Weather" }, t.listView1.Items.Cast<ListViewItem>().Select(i => i.Text).OrderBy(x => x));
+            Assert.Equal("http://weather.example/", t.listView1.Items.Cast<ListViewItem>().Single(i => i.Text == "Weather").Tag);
+
+            // a dropped BelreTra note gets its shortcut under Notes, named by the note's title
+            string notes = Environment.GetFolderPath(Environment.SpecialFolder.Personal) + "/Ralvavan Saved Files/Notes/";
+            Directory.CreateDirectory(notes);
+            File.Delete(notes + "Tax_ 2020 .Lnk");
+            Call(t, "doDragDrop", new DataObject(DataFormats.Text, @"C:\Program Files\ralvavan\Album Client\belretra.exe[_|_]noteid=7[_|_]Tax: 2020?[_|_]http://s/icon.gif"));
+            Assert.Equal(@"\ralvavan\Album Client\BelreTra.exe", new ShellShortcut_2(notes + "Tax_ 2020 .Lnk").Path);
+            Assert.Equal(5, t.listView1.Items.Count);
+            Assert.True(t.Contains(Environment.GetFolderPath(Environment.SpecialFolder.Personal) + @"\Ralvavan Saved Files\Notes\Tax_ 2020 .Lnk"));
+            t.Dispose();
+        }
     }
 }
