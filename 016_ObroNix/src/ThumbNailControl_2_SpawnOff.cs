@@ -366,9 +366,9 @@ namespace ObroNix
                             return;
                         }
                         // The entry is re-keyed under the new path because thumbList is keyed by
-                        // path. The new key is not lower-cased here.
+                        // lower-case path.
                         thumbList.Items.Remove(ori_filenam);
-                        thumbList.Items.Add(new_fileName, thumbnail);
+                        thumbList.Items.Add(new_fileName.ToLower(), thumbnail);
                     }
                     else if (thumbnail.type == ThumbNailTypes.web)
                     {
@@ -1148,8 +1148,7 @@ namespace ObroNix
 
                 if (thumbList.Items.ContainsKey(item_.Tag.ToString().ToLower()))
                 {
-                    // Removal uses the Tag text as stored, while the check above lower-cases it.
-                    thumbList.Items.Remove(item_.Tag.ToString());
+                    thumbList.Items.Remove(item_.Tag.ToString().ToLower());
                     aText.Add(item_.Tag.ToString());
                 }
             }
@@ -1853,7 +1852,7 @@ namespace ObroNix
 
                 if (thumbList.Items.ContainsKey(item_.Tag.ToString().ToLower()))
                 {
-                    thumbList.Items.Remove(item_.Tag.ToString());
+                    thumbList.Items.Remove(item_.Tag.ToString().ToLower());
                     aText.Add(item_.Tag.ToString());
                 }
             }

@@ -154,5 +154,58 @@ namespace Ralvavan.Tests
             Assert.True(t.Contains(Environment.GetFolderPath(Environment.SpecialFolder.Personal) + @"\Ralvavan Saved Files\Notes\Tax_ 2020 .Lnk"));
             t.Dispose();
         }
+
+        static ListViewItem Select(ThumbNailControl_2_SpawnOff t, string name)
+        {
+            foreach (ListViewItem i in t.listView1.Items) i.Selected = i.Text == name;
+            return t.listView1.SelectedItems[0];
+        }
+
+        [Fact]
+        public void RowsRenameOpenAndDeleteTheirFiles()
+        {
+            string d = TempDir();
+            File.WriteAllText(Path.Combine(d, "old.txt"), "o");
+            File.WriteAllText(Path.Combine(d, "open.txt"), "p");
+            string log = Path.Combine(d, "explorer.log");
+            Environment.SetEnvironmentVariable("EXPLORER_LOG", log);
+            Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(d, "share"));
+            var t = new ThumbNailControl_2_SpawnOff();
+            t.Show();
+            t.Add(Path.Combine(d, "old.txt"));
+            t.Add(Path.Combine(d, "open.txt"));
+            t.Add("http://albums.example/");
+
+            // renaming a row renames the file; the entry stays findable under its new name
+            Call(t, "listView1_AfterLabelEdit", t, new LabelEditEventArgs(Select(t, "old.txt").Index, "New.txt"));
+            Assert.True(File.Exists(Path.Combine(d, "New.txt")));
+            Assert.False(File.Exists(Path.Combine(d, "old.txt")));
+            Assert.True(t.Contains(d + @"\New.txt"));
+            // deleting it from the list forgets it, so it can be added again
+            Call(t, "fromRALVAVANToolStripMenuItem_Click_1", t, EventArgs.Empty);
+            Assert.False(t.Contains(d + @"\New.txt"));
+            t.Add(d + @"\New.txt");
+            Assert.Equal(3, t.listView1.Items.Count);
+
+            // Open and "open the containing folder" go through explorer.exe
+            Select(t, "open.txt");
+            t.listView1.Items.Cast<ListViewItem>().Single(i => i.Text == "http://albums.example/").Selected = true;
+            Call(t, "openToolStripMenuItem_Click_1", t, EventArgs.Empty);
+            Select(t, "open.txt");
+            Call(t, "openTheContainningFolderToolStripMenuItem_Click_1", t, EventArgs.Empty);
+            Assert.True(PumpUntil(() => File.Exists(log) && File.ReadAllLines(log).Length == 3, 10000));
+            Assert.Equal(new[] { "/select," + Path.Combine(d, "open.txt"), Path.Combine(d, "open.txt"), "http://albums.example/" },
+                File.ReadAllLines(log).OrderBy(x => x));
+
+            // deleting the original moves it to the trash and drops its row
+            Select(t, "open.txt");
+            Call(t, "originalsToolStripMenuItem_Click_1", t, EventArgs.Empty);
+            Assert.False(File.Exists(Path.Combine(d, "open.txt")));
+            Assert.Equal("p", File.ReadAllText(Path.Combine(d, "share/Trash/files/open.txt")));
+            Assert.Contains("Path=" + Path.Combine(d, "open.txt"), File.ReadAllText(Path.Combine(d, "share/Trash/info/open.txt.trashinfo")));
+            Assert.False(t.Contains(Path.Combine(d, "open.txt")));
+            Assert.Equal(2, t.listView1.Items.Count);
+            t.Dispose();
+        }
     }
 }
