@@ -1,5 +1,8 @@
 using System;
 using System.Drawing;
+using System.Runtime.Remoting;
+using System.Runtime.Remoting.Channels;
+using System.Runtime.Remoting.Channels.Tcp;
 using System.Windows.Forms;
 
 namespace ObroNix
@@ -7,6 +10,7 @@ namespace ObroNix
     /// <summary>
     /// The RALVAVAN browser window: the pages of the selected RALVAVAN server, with its commands
     /// (select server, select account, portfolio), the tool box, the portfolio and the nag form.
+    /// It serves the notebook's remote calls (ObroNixInterface) on BrowserRemotingPort.
     /// </summary>
     public class Form_browser : Form
     {
@@ -33,6 +37,8 @@ namespace ObroNix
         private string serverURL = "";
         private string currentURL = "";
 
+        public TcpChannel chan;
+
         public Form_browser()
         {
             InitializeComponent();
@@ -40,6 +46,56 @@ namespace ObroNix
             toolboxPanel.FormClosing += new FormClosingEventHandler(hideOnUserClosing);
             thumbNails.FormClosing += new FormClosingEventHandler(hideOnUserClosing);
             webBrowser1.Navigated += new WebBrowserNavigatedEventHandler(webBrowser1_Navigated);
+
+            BrowserRemotable.popUpEvent += new BrowserRemotable.PopUpDelegate(browserRemotable_popUp);
+            BrowserRemotable.inquiryEvent += new BrowserRemotable.InquiryDelegate(browserRemotable_inquiry);
+            try
+            {
+                chan = new TcpChannel(RalvavanRemoteInterface.RemotingClass.BrowserRemotingPort);
+                ChannelServices.RegisterChannel(chan, false);
+            }
+            catch
+            {
+            }
+            RemotingConfiguration.RegisterWellKnownServiceType(typeof(BrowserRemotable), "popUp", WellKnownObjectMode.SingleCall);
+            RemotingConfiguration.RegisterWellKnownServiceType(typeof(BrowserRemotable), "inquiry", WellKnownObjectMode.SingleCall);
+        }
+
+        /// <summary>
+        /// Remote call: brings the browser forward.
+        /// </summary>
+        private void browserRemotable_popUp(bool flag)
+        {
+            if (this.InvokeRequired)
+            {
+                this.Invoke(new BrowserRemotable.PopUpDelegate(browserRemotable_popUp), new object[] { flag });
+                return;
+            }
+            this.Show();
+            this.WindowState = FormWindowState.Normal;
+            this.Activate();
+        }
+
+        /// <summary>
+        /// Remote call: brings the browser forward on the server's page for the item
+        /// ("type=254,localid=N,globalid=G" for a note).
+        /// </summary>
+        private void browserRemotable_inquiry(string item)
+        {
+            if (this.InvokeRequired)
+            {
+                this.Invoke(new BrowserRemotable.InquiryDelegate(browserRemotable_inquiry), new object[] { item });
+                return;
+            }
+            browserRemotable_popUp(false);
+            navigate(serverURL + "default.aspx?" + item);
+        }
+
+        protected override void Dispose(bool disposing)
+        {
+            BrowserRemotable.popUpEvent -= new BrowserRemotable.PopUpDelegate(browserRemotable_popUp);
+            BrowserRemotable.inquiryEvent -= new BrowserRemotable.InquiryDelegate(browserRemotable_inquiry);
+            base.Dispose(disposing);
         }
 
         /// <summary>
