@@ -237,5 +237,44 @@ namespace Ralvavan.Tests
             Assert.Equal(2, t.listView1.Items.Count);
             t.Dispose();
         }
+
+        [Fact]
+        public void CopyCutPasteAndTheMailPreview()
+        {
+            string d = TempDir();
+            File.WriteAllText(Path.Combine(d, "a.txt"), "a");
+            File.WriteAllText(Path.Combine(d, "mail.msg"), "m");
+            File.WriteAllText(Path.Combine(d, "mail_.txt"), "From: ann@example.com", Encoding.Unicode);
+            File.WriteAllText(Path.Combine(d, "mail.txt"), "See you at noon.", Encoding.Unicode);
+            var t = new ThumbNailControl_2_SpawnOff();
+            var other = new ThumbNailControl_2_SpawnOff();
+            t.Show();
+            other.Show();
+            t.Add(Path.Combine(d, "a.txt"));
+            t.Add("http://albums.example/");
+            t.Add(Path.Combine(d, "mail.msg"));
+
+            // hovering a saved mail shows its header and body; leaving the list hides them
+            Call(t, "listView1_ItemMouseHover", t, new ListViewItemMouseHoverEventArgs(Select(t, "mail.msg")));
+            var preview = (Form)t.GetType().GetField("outlookTips", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(t);
+            Assert.True(preview.Visible);
+            Assert.Equal(new[] { "See you at noon.", "From: ann@example.com" }, preview.Controls.Cast<Control>().Select(c => c.Text));
+            Call(t, "listView1_MouseLeave", t, EventArgs.Empty);
+            Assert.False(preview.Visible);
+
+            // copy a file and paste it into another list; cut a link: it leaves this list for the other
+            Select(t, "a.txt");
+            Call(t, "copyToolStripMenuItem_Click", t, EventArgs.Empty);
+            Call(other, "pasteToolStripMenuItem_Click_1", other, EventArgs.Empty);
+            Assert.True(other.Contains(Path.Combine(d, "a.txt")));
+            Select(t, "http://albums.example/");
+            Call(t, "cutToolStripMenuItem_Click", t, EventArgs.Empty);
+            Assert.False(t.Contains("http://albums.example/"));
+            Call(other, "pasteToolStripMenuItem_Click_1", other, EventArgs.Empty);
+            Assert.True(other.Contains("http://albums.example/"));
+            Assert.Equal(2, t.listView1.Items.Count);
+            t.Dispose();
+            other.Dispose();
+        }
     }
 }
