@@ -683,10 +683,9 @@ namespace ObroNix
             {
 
                 String tempstore = data.GetData(DataFormats.Text).ToString();
-                // Text drops are split on any single char of RALVAVAN_Separator, not on the whole
-                // "[_|_]" sequence. Each non-empty piece is tried as a path and empty pieces are
-                // rejected by processData.
-                String[] tempP = tempstore.Split(RALVAVAN_Separator);
+                // Text drops are split on the whole "[_|_]" sequence. Each non-empty piece is tried
+                // as a path and empty pieces are rejected by processData.
+                String[] tempP = split(tempstore, UrlInfoSeparator);
 
                 return processData(tempP, true);
 
@@ -856,7 +855,7 @@ namespace ObroNix
 
                 String tempstore = data.GetData(DataFormats.UnicodeText).ToString();
                 // Same splitting as processTextDrop, for the Unicode text format.
-                String[] tempP = tempstore.Split(RALVAVAN_Separator);
+                String[] tempP = split(tempstore, UrlInfoSeparator);
                 return processData(tempP, true);
 
             }

@@ -169,9 +169,9 @@ namespace Ralvavan.Tests
             Call(t, "doDragDrop", new DataObject(DataFormats.FileDrop, new[] { Path.Combine(d, "to a.lnk"), Path.Combine(d, "c.txt") }));
             Assert.True(t.Contains(Path.Combine(d, "a.txt")));
             Assert.True(t.Contains(Path.Combine(d, "c.txt")));
-            Call(t, "doDragDrop", new DataObject(DataFormats.Text, "http://news.example/today"));
+            Call(t, "doDragDrop", new DataObject(DataFormats.Text, "http://news.example/my_page"));
             Call(t, "doDragDrop", LinkDrop("Weather.url", "http://weather.example/"));
-            Assert.Equal(new[] { "a.txt", "c.txt", "http://news.example/today", "Weather" }, t.listView1.Items.Cast<ListViewItem>().Select(i => i.Text).OrderBy(x => x));
+            Assert.Equal(new[] { "a.txt", "c.txt", "http://news.example/my_page", "Weather" }, t.listView1.Items.Cast<ListViewItem>().Select(i => i.Text).OrderBy(x => x));
             Assert.Equal("http://weather.example/", t.listView1.Items.Cast<ListViewItem>().Single(i => i.Text == "Weather").Tag);
 
             // a dropped BelreTra note gets its shortcut under Notes, named by the note's title
