@@ -47,6 +47,9 @@ namespace ObroNix
             thumbNails.FormClosing += new FormClosingEventHandler(hideOnUserClosing);
             webBrowser1.Navigated += new WebBrowserNavigatedEventHandler(webBrowser1_Navigated);
 
+            // remote calls arrive on other threads and are handed to this window's thread, which
+            // needs a handle even while the browser has never been shown
+            this.CreateHandle();
             BrowserRemotable.popUpEvent += new BrowserRemotable.PopUpDelegate(browserRemotable_popUp);
             BrowserRemotable.inquiryEvent += new BrowserRemotable.InquiryDelegate(browserRemotable_inquiry);
             try
