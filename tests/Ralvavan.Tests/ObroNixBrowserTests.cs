@@ -122,7 +122,8 @@ namespace Ralvavan.Tests
             Assert.True(t.Add(Path.Combine(d, "b.txt")));
             Assert.Equal(3, t.listView1.Items.Count);
             var file = t.listView1.Items.Cast<ListViewItem>().Single(i => i.Text == "b.txt");
-            Assert.Equal(new[] { "b.txt", DateTime.Now.ToShortDateString(), Path.Combine(d, "b.txt"), File.GetLastWriteTime(Path.Combine(d, "b.txt")).ToShortDateString() + " " + File.GetLastWriteTime(Path.Combine(d, "b.txt")).ToShortTimeString(), ".txt", "1 KB" }, Row(file));
+            DateTime w = File.GetLastWriteTime(Path.Combine(d, "b.txt"));
+            Assert.Equal(new[] { "b.txt", DateTime.Now.ToShortDateString(), Path.Combine(d, "b.txt"), w.ToShortDateString() + " " + w.ToShortTimeString(), ".txt", "1 KB" }, Row(file));
             Assert.Equal("folder", t.listView1.Items.Cast<ListViewItem>().Single(i => i.Text == "docs").SubItems[4].Text);
             Assert.True(t.Contains("HTTP://albums.example/page"));
 
