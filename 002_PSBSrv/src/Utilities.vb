@@ -10,7 +10,7 @@ Imports System.Text
 ''' <summary>
 ''' Shared state for the log, report and help file paths, with one reader-writer lock per file.
 ''' </summary>
-Module Utilities
+Public Module Utilities
 
 
     Public Const MAX_PATH As Integer = 260

@@ -229,7 +229,7 @@ Module ModuleMain
                             If sCmd = "SIGNAL HANDLER" Then
                                 Continue While
                             End If
-                            If sCmd = " KILLED/ROLLBACK" Then
+                            If sCmd = "KILLED/ROLLBACK" Then
                                 Continue While
                             End If
 
