@@ -1,8 +1,99 @@
+Imports System.Data.SqlClient
 Imports System.IO
 Imports PSBackup
 
-' PSBackup.exe (010): the settings it reads back keep the previous value when a new one is wrong.
+' PSBackup.exe (010), started as a process: -install writes the initial settings; a plain start backs up
+' every pcsec* database. The settings it reads back keep the previous value when a new one is wrong.
+' The install test needs the SQL Server stand-in on (local) (test.sh starts it); the backup test runs
+' its own stand-in on another port, so detaching does not touch the shared one.
 Public Class PSBackupTests
+
+    Private Shared ReadOnly BinDir As String = AppDomain.CurrentDomain.BaseDirectory
+
+    Private Shared Function NewDir(ByVal name As String) As String
+        Dim d As String = Path.Combine(Path.GetTempPath(), name & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(d)
+        Return d
+    End Function
+
+    Private Shared Function Mono(ByVal exe As String, ByVal args As String, ByVal dir As String, ByVal home As String) As Process
+        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(BinDir, exe) & """ " & args)
+        psi.WorkingDirectory = dir
+        psi.UseShellExecute = False
+        psi.EnvironmentVariables("HOME") = home
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Return Process.Start(psi)
+    End Function
+
+    Private Shared Function RunPSBackup(ByVal args As String, ByVal dir As String, ByVal home As String) As String
+        Using p As Process = Mono("PSBackup.exe", args, dir, home)
+            Assert.True(p.WaitForExit(120000))
+        End Using
+        Return File.ReadAllText(Path.Combine(dir, "PSBackup.log"))
+    End Function
+
+    Private Shared Function ReadConfig(ByVal dir As String) As BackupSettings
+        Dim s As New BackupSettings()
+        s.sSettingsName = Path.Combine(dir, "PSBSrv.exe.config")
+        s.ReadSettings(False)
+        Return s
+    End Function
+
+    <Fact>
+    Public Sub InstallWritesTheInitialSettings()
+        Dim dir As String = NewDir("psbinst"), home As String = NewDir("psbhome")
+        Dim log As String = RunPSBackup("-install", dir, home)
+        Assert.Contains("Initial settings succesfully filled", log)
+        Dim s As BackupSettings = ReadConfig(dir)
+        Assert.Equal(home & "\RALVAVAN Saved Files\SQL backup\", s.sBackupFolder)
+        Assert.True(Directory.Exists(Path.Combine(home, "RALVAVAN Saved Files", "SQL backup")))
+        Assert.Equal("(local)", s.sSQLServer)
+        Assert.Equal(Now.AddDays(-7).Date, s.dBackupDate.Date)
+        Assert.False(s.bBackupSuccess)
+    End Sub
+
+    <Fact>
+    Public Sub BackupCopiesEveryPcsecDatabaseAndKillsItsSessions()
+        Dim data As String = NewDir("psbdata"), dir As String = NewDir("psbrun"), bk As String = NewDir("psbbk")
+        Dim server As Process = Mono("SqlServer.exe", "--data """ & data & """ --port 14330", dir, dir)
+        Try
+            Dim cs As String = "integrated security=SSPI;data source=127.0.0.1,14330;Pooling=false"
+            Dim c As New SqlConnection(cs)
+            For i As Integer = 1 To 50
+                Try
+                    c.Open()
+                    Exit For
+                Catch ex As SqlException
+                    Threading.Thread.Sleep(200)
+                End Try
+            Next
+            For Each db As String In New String() {"pcsec1", "pcsec2"}
+                Call New SqlCommand("CREATE DATABASE " & db, c).ExecuteNonQuery()
+                Call New SqlCommand("use " & db & "; CREATE TABLE Notes (ID int); INSERT INTO Notes VALUES (7)", c).ExecuteNonQuery()
+            Next
+            ' c stays open on pcsec2: the session the backup has to end.
+            File.WriteAllText(Path.Combine(dir, "PSBSrv.exe.config"), "<?xml version=""1.0"" encoding=""utf-8""?><configuration><appSettings>" & _
+                "<add key=""Backup.SQLServer"" value=""127.0.0.1,14330"" /><add key=""Backup.BackupFolder"" value=""" & bk & """ /></appSettings></configuration>")
+
+            Dim log As String = RunPSBackup("", dir, dir)
+            Assert.Contains("Backup: KILL: Session", log)
+            Dim s As BackupSettings = ReadConfig(dir)
+            Assert.True(s.bBackupSuccess)
+            Assert.Equal(Now.Date, s.dBackupDate.Date)
+            For Each f As String In New String() {"pcsec1.mdf", "pcsec1_log.ldf", "pcsec2.mdf", "pcsec2_log.ldf", "PCSecretary.mdf"}
+                Dim copy As String = Path.Combine(bk, f.Split("."c, "_"c)(0) & Now.ToString("_yyyy_MM_dd", Globalization.CultureInfo.InvariantCulture), f)
+                Assert.Equal(File.ReadAllBytes(Path.Combine(data, f)), File.ReadAllBytes(copy))
+            Next
+            Assert.ThrowsAny(Of Exception)(Sub() Call New SqlCommand("select 1", c).ExecuteScalar())
+            Using c2 As New SqlConnection(cs)
+                c2.Open()
+                Assert.Equal(7, CInt(New SqlCommand("use pcsec2; select ID from Notes", c2).ExecuteScalar()))
+            End Using
+        Finally
+            server.Kill()
+            server.Dispose()
+        End Try
+    End Sub
 
     Private Shared Sub WriteConfig(ByVal f As String, ByVal days As String, ByVal time As String, ByVal folder As String)
         File.WriteAllText(f, "<?xml version=""1.0"" encoding=""utf-8""?><configuration><appSettings>" & _
