@@ -215,7 +215,7 @@ Public Class FormMain
             Dim sqlCmd3 = New SqlCommand("use master", conn)
             Try
                 'Get my spid
-                spid = Convert.ToInt16(sqlCmd.ExecuteScalar())
+                spid = Convert.ToInt16(sqlCmd2.ExecuteScalar())
                 ' Moves this connection to master so that it is not itself a session in the
                 ' database about to be detached.
                 sqlCmd3.ExecuteNonQuery()
@@ -942,7 +942,7 @@ Reattach:
                 Exit Sub
             End If
             Try
-                Dim sqlAttach As New SqlCommand(db.AttachScript, SQLconn)
+                Dim sqlAttach As New SqlCommand(sql, SQLconn)
                 sqlAttach.ExecuteNonQuery()
                 Utilities.LogWrite(Utilities.LogEventType.Information, _
                              "wpBrowse_CloseFromNext: " + db.Database + " attached")
