@@ -101,7 +101,7 @@ namespace Gui.Wizard
     public class InfoContainer : UserControl
     {
         readonly PictureBox picture = new PictureBox { Location = new Point(0, 0), Size = new Size(164, 352), SizeMode = PictureBoxSizeMode.StretchImage };
-        readonly Label title = new Label { Location = new Point(176, 8), Size = new Size(352, 48), Font = new Font("Tahoma", 12f, FontStyle.Bold) };
+        readonly Label title = new Label { Location = new Point(176, 8), Size = new Size(352, 32), Font = new Font("Tahoma", 12f, FontStyle.Bold) };
 
         public InfoContainer()
         {
