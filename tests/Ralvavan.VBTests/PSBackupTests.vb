@@ -32,8 +32,8 @@ Public Class PSBackupTests
         Return File.ReadAllText(Path.Combine(dir, "PSBackup.log"))
     End Function
 
-    Private Shared Function ReadConfig(ByVal dir As String) As BackupSettings
-        Dim s As New BackupSettings()
+    Private Shared Function ReadConfig(ByVal dir As String) As PSBackup.BackupSettings
+        Dim s As New PSBackup.BackupSettings()
         s.sSettingsName = Path.Combine(dir, "PSBSrv.exe.config")
         s.ReadSettings(False)
         Return s
@@ -44,7 +44,7 @@ Public Class PSBackupTests
         Dim dir As String = NewDir("psbinst"), home As String = NewDir("psbhome")
         Dim log As String = RunPSBackup("-install", dir, home)
         Assert.Contains("Initial settings succesfully filled", log)
-        Dim s As BackupSettings = ReadConfig(dir)
+        Dim s As PSBackup.BackupSettings = ReadConfig(dir)
         Assert.Equal(home & "\RALVAVAN Saved Files\SQL backup\", s.sBackupFolder)
         Assert.True(Directory.Exists(Path.Combine(home, "RALVAVAN Saved Files", "SQL backup")))
         Assert.Equal("(local)", s.sSQLServer)
@@ -77,7 +77,7 @@ Public Class PSBackupTests
 
             Dim log As String = RunPSBackup("", dir, dir)
             Assert.Contains("Backup: KILL: Session", log)
-            Dim s As BackupSettings = ReadConfig(dir)
+            Dim s As PSBackup.BackupSettings = ReadConfig(dir)
             Assert.True(s.bBackupSuccess)
             Assert.Equal(Now.Date, s.dBackupDate.Date)
             For Each f As String In New String() {"pcsec1.mdf", "pcsec1_log.ldf", "pcsec2.mdf", "pcsec2_log.ldf", "PCSecretary.mdf"}
@@ -106,7 +106,7 @@ Public Class PSBackupTests
     Public Sub WrongDaysTimeOrMissingFolderKeepThePreviousValue()
         Dim dir As String = Path.Combine(Path.GetTempPath(), "psbset" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
-        Dim s As New BackupSettings()
+        Dim s As New PSBackup.BackupSettings()
         s.sSettingsName = Path.Combine(dir, "PSBSrv.exe.config")
 
         WriteConfig(s.sSettingsName, "monday; Friday", "02:30:00", dir)
