@@ -30,7 +30,7 @@ Public Interface IProgressCallback
 
 End Interface
 
-Module Utilities
+Public Module Utilities
 
     Public Enum CryptoAction
         actionEncrypt
