@@ -18,6 +18,8 @@ Public Class BackupSettings
     Public sBackupTime As String
     Public bBackupSuccess As Boolean
     Public dBackupDate As DateTime
+    Public sDayTokens() As String
+    Public sBoolTokens() As String
     ''' <summary>
     ''' The invariant culture and the "g" format are used both to write and to parse
     ''' Backup.BackupDate, so the stored text reads back the same on any machine locale.

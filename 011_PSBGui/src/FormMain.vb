@@ -155,6 +155,7 @@ Public Class FormMain
                 End If
                 fs += DataRead
             End While
+            Return True
         Catch ex As Exception
             RLogWrite(LogEventType.SingleError, "FileCopy: " + ex.Message)
         Finally
@@ -595,10 +596,10 @@ Public Class FormMain
                     Dim dbFileCopy As String = bkpCopyFolder + IO.Path.GetFileName(curFile.FileName)
                     RLogWrite(LogEventType.Information, "  Backup: Backup folder " + bkpCopyFolder)
                     Try
-                        bCancel = FileCopy(curFile.FileName, dbFileCopy, j)
+                        bCancel = Not FileCopy(curFile.FileName, dbFileCopy, j)
                         If bCancel Then
                             RLogWrite(LogEventType.Information, "User cancel backup")
-                            Exit For
+                            GoTo AttachDatabase
                         End If
                         RLogWrite(LogEventType.Information, "  Backup: File " + IO.Path.GetFileName(dbFileCopy) + " successfully copied")
                         curFile.IsBackuped = True
