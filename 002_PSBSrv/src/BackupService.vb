@@ -10,7 +10,7 @@ Public Class BackupService
     Inherits ServiceBase
 
     Public Const sServiceName As String = "Ralvavan Backup Service"
-    Private sFolder As String = IO.Path.GetDirectoryName(GetType(BackupService).Assembly.Location) & "\"
+    Private sFolder As String = IO.Path.GetDirectoryName(GetType(BackupService).Assembly.Location)
     Private WithEvents tmrCheck As New Timers.Timer(60000)
     Private WithEvents bs As BackupSettings
 
@@ -23,7 +23,7 @@ Public Class BackupService
     End Sub
 
     Protected Overrides Sub OnStart(ByVal args() As String)
-        LogPath(sFolder & "PSBSrv.log")
+        LogPath(IO.Path.Combine(sFolder, "PSBSrv.log"))
         LogWrite(LogEventType.Information, "Service started")
         tmrCheck.Start()
     End Sub
@@ -41,7 +41,7 @@ Public Class BackupService
         tmrCheck.Stop()
         Try
             bs = New BackupSettings
-            bs.sSettingsName = sFolder & "PSBSrv.exe.config"
+            bs.sSettingsName = IO.Path.Combine(sFolder, "PSBSrv.exe.config")
             bs.ReadSettings(False, False)
             Dim dtNow As DateTime = Now
             Dim bToday As Boolean = False

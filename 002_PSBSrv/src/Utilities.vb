@@ -50,6 +50,7 @@ Public Module Utilities
         Information = 1
         Warning = 2
         SingleError = 3
+        [Error] = SingleError
         CriticalError = 4
     End Enum
 

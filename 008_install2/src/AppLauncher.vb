@@ -12,7 +12,8 @@ Public Class AppLauncher
     ' Launches the external program
     Public Function Run() As Process
         Dim app As New ProcessStartInfo(app2Launch)
-        app.WorkingDirectory = app2LaunchDir
+        ' Without its trailing backslash, which Mono keeps as part of the folder name.
+        app.WorkingDirectory = app2LaunchDir.TrimEnd("\"c)
         ' Shell execute must be off for output redirection to work; callers must then drain
         ' StandardOutput.
         app.UseShellExecute = False

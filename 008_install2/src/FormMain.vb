@@ -109,8 +109,8 @@ Public Class FormMain
             ' Change cursor
             Me.Cursor = Cursors.Default
             ' Closing in Finally ends the program after success or an error; OnClosing then logs
-            ' the stop.
-            Me.Close()
+            ' the stop. Posted, so the form is not disposed while it is still being shown.
+            Me.BeginInvoke(New MethodInvoker(AddressOf Me.Close))
         End Try
 
     End Sub
