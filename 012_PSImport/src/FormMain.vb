@@ -247,7 +247,7 @@ Public Class FormMain
                     If cmd = "SIGNAL HANDLER" Then
                         Continue While
                     End If
-                    If cmd = " KILLED/ROLLBACK" Then
+                    If cmd = "KILLED/ROLLBACK" Then
                         Continue While
                     End If
                     If dbsession.spid <> spid Then
