@@ -152,8 +152,10 @@ namespace SqlServerStandIn
 
         public static List<DbInfo> All() { lock (sync) return dbs.ToList(); }
 
-        public static SqliteConnection Open(string mdf)
+        public static SqliteConnection Open(string mdf, bool create = false)
         {
+            if (!create && !File.Exists(mdf))
+                throw new SqlError(945, "Database cannot be opened due to inaccessible files: the file \"" + mdf + "\" is missing.", 14);
             var c = new SqliteConnection("Data Source=" + mdf + ";Version=3;Pooling=False");
             c.Open();
             using (var cmd = new SqliteCommand("PRAGMA busy_timeout=20000; CREATE TABLE IF NOT EXISTS __identity(tbl TEXT PRIMARY KEY COLLATE NOCASE, col TEXT, seed INTEGER, incr INTEGER, cur INTEGER)", c))
@@ -169,7 +171,7 @@ namespace SqlServerStandIn
                 string mdf = Path.Combine(DataDir, mdfName ?? name + ".mdf"), ldf = Path.Combine(DataDir, ldfName ?? name + "_log.ldf");
                 foreach (var f in new[] { mdf, ldf })
                     if (File.Exists(f)) throw new SqlError(5170, "Cannot create file '" + f + "' because it already exists. Change the file path or the file name, and retry the operation.");
-                using (Open(mdf)) { }
+                using (Open(mdf, true)) { }
                 File.WriteAllBytes(ldf, new byte[0]);
                 dbs.Add(new DbInfo { Name = name, Mdf = mdf, Ldf = ldf });
                 Save();
@@ -182,9 +184,15 @@ namespace SqlServerStandIn
             var db = Find(name);
             if (db == null) throw new SqlError(notFound, notFoundText);
             if (string.Equals(db.Name, "master", StringComparison.OrdinalIgnoreCase)) throw new SqlError(3708, "Cannot detach or drop the master database because it is a system database.");
-            List<Session> all;
-            lock (Sessions) all = Sessions.ToList();
-            if (all.Any(x => x.Db == db && (x != me || me.Db == db))) throw new SqlError(inUse, inUseText);
+            List<Session> all = null;
+            // A client that just closed its connection may still be listed for a moment.
+            for (int i = 0; i < 20; i++)
+            {
+                lock (Sessions) all = Sessions.ToList();
+                if (!all.Any(x => x.Db == db && (x != me || me.Db == db))) break;
+                if (i == 19) throw new SqlError(inUse, inUseText);
+                System.Threading.Thread.Sleep(100);
+            }
             foreach (var x in all)
                 if (x == me) x.CloseDb(db); else lock (x.Sync) x.CloseDb(db);
             lock (sync) { dbs.Remove(db); Save(); }
