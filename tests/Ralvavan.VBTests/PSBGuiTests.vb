@@ -5,7 +5,7 @@ Imports System.Windows.Forms
 Imports PSBGui
 
 ' PSBGui.exe (011, with App.dll from 018 and the Pabo.MozBar stand-in): start and status, Scheduler,
-' Backup Now against the SQL Server stand-in, log/about/refresh/close.
+' Backup Now against the SQL Server stand-in, log/help/about/refresh/close.
 Public Class PSBGuiTests
 
     Private Shared ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "psbgui" & Guid.NewGuid().ToString("N"))
@@ -174,10 +174,11 @@ Public Class PSBGuiTests
     End Sub
 
     <Fact>
-    Public Sub LogAboutRefreshAndCloseDoTheirWork()
+    Public Sub LogHelpAboutRefreshAndCloseDoTheirWork()
         Dim s As BackupSettings = Setup("(local)", "")
         Dim record As String = Path.Combine(Dir, "opened.txt")
         Environment.SetEnvironmentVariable("NOTEPAD_RECORD", record)
+        Environment.SetEnvironmentVariable("XDG_OPEN_RECORD", record)
         Dim f As New FormMain()
         f.Show()
         Assert.True(CType(Ctl(f, "PictureBox3"), PictureBox).Visible)
@@ -185,6 +186,8 @@ Public Class PSBGuiTests
         ClickItem(f, 2)
         Dim logFile As String = Path.ChangeExtension(Application.ExecutablePath.ToLower(), ".log")
         Assert.True(WaitFor(Function() File.Exists(record) AndAlso File.ReadAllText(record).Trim() = logFile))
+        ClickItem(f, 3)
+        Assert.True(WaitFor(Function() File.ReadAllText(record).Contains("http://www.backuptools.example/site/tools.shtml")))
         Dim about As Boolean = False
         WhenOpen(Of FormAbout)(Sub(d)
                                    about = True
