@@ -113,12 +113,12 @@ Public Class PSBGuiTests
         f.Dispose()
     End Sub
 
-    ' Its own SQL Server stand-in (port 14330, own data folder) with one pcsec database.
+    ' Its own SQL Server stand-in (port 14332, own data folder) with one pcsec database.
     Private Shared Function StartServer(ByVal data As String) As Process
         Dim exe As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(FormMain).Assembly.CodeBase).LocalPath), "SqlServer.exe")
         Directory.CreateDirectory(data)
-        Dim p As Process = Process.Start(New ProcessStartInfo("mono", """" & exe & """ --port 14330 --data """ & data & """") With {.UseShellExecute = False})
-        Dim c As New SqlConnection("integrated security=SSPI;data source=127.0.0.1,14330;pooling=false;")
+        Dim p As Process = Process.Start(New ProcessStartInfo("mono", """" & exe & """ --port 14332 --data """ & data & """") With {.UseShellExecute = False})
+        Dim c As New SqlConnection("integrated security=SSPI;data source=127.0.0.1,14332;pooling=false;")
         Assert.True(WaitFor(Function()
                                 Try
                                     If c.State = Global.System.Data.ConnectionState.Closed Then c.Open()
@@ -137,7 +137,7 @@ Public Class PSBGuiTests
 
     <Fact>
     Public Sub BackupNowCopiesEveryPcsecDatabaseAndCancelIsNotASuccess()
-        Dim s As BackupSettings = Setup("127.0.0.1,14330", Nothing)
+        Dim s As BackupSettings = Setup("127.0.0.1,14332", Nothing)
         s.SaveSettings()
         Dim server As Process = StartServer(Path.Combine(Dir, "sql"))
         Try
@@ -162,7 +162,7 @@ Public Class PSBGuiTests
             Assert.False(File.Exists(Path.Combine(copy, "pcsec41.mdf")))
             Assert.Contains("User cancel backup", File.ReadAllText(Main.sReportName))
             Assert.DoesNotContain("Backup succesfully completed", File.ReadAllText(Main.sReportName))
-            Dim c As New SqlConnection("integrated security=SSPI;data source=127.0.0.1,14330;")
+            Dim c As New SqlConnection("integrated security=SSPI;data source=127.0.0.1,14332;")
             c.Open()
             Call New SqlCommand("use pcsec41", c).ExecuteNonQuery()
             Assert.Equal(41, CInt(New SqlCommand("select a from T", c).ExecuteScalar()))
