@@ -113,11 +113,14 @@ Public Class PSBGuiTests
         f.Dispose()
     End Sub
 
-    ' Its own SQL Server stand-in (port 14332, own data folder) with one pcsec database.
+    ' Its own SQL Server stand-in (port 14332, own data folder), then one pcsec database in it.
     Private Shared Function StartServer(ByVal data As String) As Process
         Dim exe As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(FormMain).Assembly.CodeBase).LocalPath), "SqlServer.exe")
         Directory.CreateDirectory(data)
-        Dim p As Process = Process.Start(New ProcessStartInfo("mono", """" & exe & """ --port 14332 --data """ & data & """") With {.UseShellExecute = False})
+        Return Process.Start(New ProcessStartInfo("mono", """" & exe & """ --port 14332 --data """ & data & """") With {.UseShellExecute = False})
+    End Function
+
+    Private Shared Sub MakeDatabase()
         Dim c As New SqlConnection("integrated security=SSPI;data source=127.0.0.1,14332;pooling=false;")
         Assert.True(WaitFor(Function()
                                 Try
@@ -132,8 +135,7 @@ Public Class PSBGuiTests
             cmd.ExecuteNonQuery()
         Next
         c.Close()
-        Return p
-    End Function
+    End Sub
 
     <Fact>
     Public Sub BackupNowCopiesEveryPcsecDatabaseAndCancelIsNotASuccess()
@@ -141,6 +143,7 @@ Public Class PSBGuiTests
         s.SaveSettings()
         Dim server As Process = StartServer(Path.Combine(Dir, "sql"))
         Try
+            MakeDatabase()
             Dim shown As Boolean = False
             WhenOpen(Of FormProgress)(Sub(d) shown = True)
             Dim f As New FormMain()
