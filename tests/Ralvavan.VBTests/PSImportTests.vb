@@ -111,13 +111,13 @@ Public Class PSImportTests
     <Fact>
     Public Sub ConnectListsTheUsersThatHaveADatabaseAndStaysOnEachRefusal()
         Dim server As Process = Nothing
-        Dim c As SqlConnection = StartServer(14331, NewDir("psimpc"), server, False)
+        Dim c As SqlConnection = StartServer(14334, NewDir("psimpc"), server, False)
         Try
             Using f As New FormMain()
                 Dim shown As New List(Of String)
                 [Get](Of ComboBox)(f, "ComboBox1").Text = ""
                 Assert.Equal("wpConnect", [Next](f, "wpConnect", "wpEnum", shown))
-                [Get](Of ComboBox)(f, "ComboBox1").Text = "127.0.0.1,14331"
+                [Get](Of ComboBox)(f, "ComboBox1").Text = "127.0.0.1,14334"
                 Assert.Equal("wpConnect", [Next](f, "wpConnect", "wpEnum", shown))
                 AddUsers(c)
                 Assert.Equal("wpConnect", [Next](f, "wpConnect", "wpEnum", shown))
@@ -141,12 +141,12 @@ Public Class PSImportTests
     Public Sub BackupDetachesCopiesIntoADatedFolderAndReattachesTheChosenUsersDatabase()
         Dim server As Process = Nothing, data As String = NewDir("psimpb"), bk As String = NewDir("psimpbk")
         ' c is the server's first session and stays in pcsec1: the session the backup has to end.
-        Dim c As SqlConnection = StartServer(14332, data, server)
+        Dim c As SqlConnection = StartServer(14335, data, server)
         Exec(c, "use pcsec1")
         Try
             Using f As New FormMain()
                 Dim shown As New List(Of String)
-                [Get](Of ComboBox)(f, "ComboBox1").Text = "127.0.0.1,14332"
+                [Get](Of ComboBox)(f, "ComboBox1").Text = "127.0.0.1,14335"
                 Assert.Equal("wpEnum", [Next](f, "wpConnect", "wpEnum", shown))
                 [Get](Of TextBox)(f, "TextBox4").Text = Path.Combine(bk, "missing")
                 Assert.Equal("wpEnum", [Next](f, "wpEnum", "wpBrowse", shown))
@@ -174,7 +174,7 @@ Public Class PSImportTests
     <Fact>
     Public Sub ImportReplacesTheUsersFilesRenamedToItsIdAndAttachesThemAfterTheQuestion()
         Dim server As Process = Nothing, data As String = NewDir("psimpi"), saved As String = NewDir("psimpsv")
-        Dim c As SqlConnection = StartServer(14333, data, server)
+        Dim c As SqlConnection = StartServer(14336, data, server)
         Try
             ' Saved files of user 2 under other names than user 1's database files.
             Exec(c, "use master; exec sp_detach_db @dbname='pcsec2'")
@@ -183,7 +183,7 @@ Public Class PSImportTests
             Exec(c, "exec sp_attach_db @dbname='pcsec2', @filename1='" & Path.Combine(data, "pcsec2.mdf") & "'")
             Using f As New FormMain()
                 Dim shown As New List(Of String)
-                [Get](Of ComboBox)(f, "ComboBox1").Text = "127.0.0.1,14333"
+                [Get](Of ComboBox)(f, "ComboBox1").Text = "127.0.0.1,14336"
                 Assert.Equal("wpEnum", [Next](f, "wpConnect", "wpEnum", shown))
                 [Get](Of CheckBox)(f, "CheckBox1").Checked = False
                 Assert.Equal("wpBrowse", [Next](f, "wpEnum", "wpBrowse", shown))
