@@ -53,6 +53,8 @@ namespace TerminateProcesses
                     Directory.CreateDirectory(folderName);
 
                 folderName = pathName + @"\Emails\";
+                if (!Directory.Exists(folderName))
+                    Directory.CreateDirectory(folderName);
             }
             catch
             { }
@@ -104,6 +106,7 @@ namespace TerminateProcesses
 
             // Cleared so that getFolders lists only this tree.
             ARRAY.RemoveRange(0, ARRAY.Count);
+            ARRAY.Add(debugstr);
             getFolders(debugstr);
 
             DialogResult d = MessageBox.Show("Found an old RALVAVAN application folder \n(" + debugstr + ")\n that was not cleanup by Windows Installer. Do you want to remove it?",
@@ -114,8 +117,9 @@ namespace TerminateProcesses
                 return;
             }
 
-            // getFolders adds each parent before its children, so parents are reached in this loop
-            // before their subfolders.
+            // getFolders adds each parent before its children; reversed, each folder is emptied
+            // and deleted after its subfolders.
+            ARRAY.Reverse();
             foreach (string s in ARRAY)
             {
                 if (Directory.Exists(s))
@@ -298,7 +302,7 @@ namespace TerminateProcesses
 
                             if (!b1)
                             {
-                                DialogResult d = MessageBox.Show("An old RALVAVAN database \"" + f + "\" is found but it is not registered in the database.\nIt will cause a problem in the future.\nOk to rename it as \"" + f + "\"?",
+                                DialogResult d = MessageBox.Show("An old RALVAVAN database \"" + f + "\" is found but it is not registered in the database.\nIt will cause a problem in the future.\nOk to rename it as \"" + Path.GetFileNameWithoutExtension(f) + "_old" + Path.GetExtension(f) + "\"?",
                                     "Unregistered RALVAVAN database file found", MessageBoxButtons.YesNo);
                                 // Only Yes or No can be returned, so any answer other than No
                                 // proceeds with the move.

@@ -31,8 +31,12 @@ namespace Ralvavan.SQL
 
             switch (type_)
             {
+                case sqlTypes.DB:
                 case sqlTypes.sql2000:
                     _string = "Persist Security Info=False;Integrated Security=SSPI;database=PCSecretary;server=(local);Connect Timeout=30; Connection LifeTime=60;";
+                    break;
+                case sqlTypes.Express:
+                    _string = @"Persist Security Info=False;Integrated Security=SSPI;database=PCSecretary;server=(local)\SQLExpress;Connect Timeout=30; Connection LifeTime=60;";
                     break;
                 case sqlTypes.vistaDB:
                     _string = "Data Source =pcsecretary.vdb3; Open Mode = NonexclusiveReadWrite";
@@ -71,7 +75,9 @@ namespace Ralvavan.SQL
 	{
 		sql2000 = 1,
         sql2005 = 2,
-        vistaDB = 3
+        vistaDB = 3,
+        Express = 4,   // (local)\SQLExpress
+        DB = 5         // (local)
 	}
 	/// <summary>
 	/// Instance form of the default connection strings, bound to one server type chosen at
