@@ -153,6 +153,7 @@ namespace Ralvavan.Tests
             finally
             {
                 foreach (Process p in flash()) p.Kill();
+                Environment.SetEnvironmentVariable("EXPLORER_LOG", null);
                 RemoveAccount(kept); RemoveAccount(missing);
                 if (data != null) using (var c = Open("master")) new SqlCommand("DROP DATABASE pcsec" + kept, c).ExecuteNonQuery();
                 Sh("rm -rf /RALVAVAN \"/Microsoft SQL Server\" \"" + saved + "\" " + explorerLog + (data == null ? "" : " \"" + data + "\"/pcsec0.mdf \"" + data + "\"/RALVAVAN\\ Saved-*"));
