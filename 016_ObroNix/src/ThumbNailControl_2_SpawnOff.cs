@@ -366,9 +366,9 @@ namespace ObroNix
                             return;
                         }
                         // The entry is re-keyed under the new path because thumbList is keyed by
-                        // path. The new key is not lower-cased here.
+                        // lower-case path.
                         thumbList.Items.Remove(ori_filenam);
-                        thumbList.Items.Add(new_fileName, thumbnail);
+                        thumbList.Items.Add(new_fileName.ToLower(), thumbnail);
                     }
                     else if (thumbnail.type == ThumbNailTypes.web)
                     {
@@ -683,10 +683,9 @@ namespace ObroNix
             {
 
                 String tempstore = data.GetData(DataFormats.Text).ToString();
-                // Text drops are split on any single char of RALVAVAN_Separator, not on the whole
-                // "[_|_]" sequence. Each non-empty piece is tried as a path and empty pieces are
-                // rejected by processData.
-                String[] tempP = tempstore.Split(RALVAVAN_Separator);
+                // Text drops are split on the whole "[_|_]" sequence. Each non-empty piece is tried
+                // as a path and empty pieces are rejected by processData.
+                String[] tempP = split(tempstore, UrlInfoSeparator);
 
                 return processData(tempP, true);
 
@@ -856,7 +855,7 @@ namespace ObroNix
 
                 String tempstore = data.GetData(DataFormats.UnicodeText).ToString();
                 // Same splitting as processTextDrop, for the Unicode text format.
-                String[] tempP = tempstore.Split(RALVAVAN_Separator);
+                String[] tempP = split(tempstore, UrlInfoSeparator);
                 return processData(tempP, true);
 
             }
@@ -1079,7 +1078,7 @@ namespace ObroNix
                         // lower-cases it again for the keys.
                         if (processData(paths_[i].ToLower(), name_[i], recentTime_[i].ToShortDateString(), false))
                         {
-                            arrNewitemAdded.Add(thumbList.Items[paths_[i].ToLower()]);
+                            arrNewitemAdded.Add(paths_[i]);
                         }
                     }
                 }
@@ -1089,7 +1088,7 @@ namespace ObroNix
                     {
                         if (processData(paths_[i].ToLower(), name_[i], null, false))
                         {
-                            arrNewitemAdded.Add(thumbList.Items[paths_[i].ToLower()]);
+                            arrNewitemAdded.Add(paths_[i]);
                         }
                     }
                 }
@@ -1099,7 +1098,7 @@ namespace ObroNix
                     {
                         if (processData(paths_[i].ToLower(), null, recentTime_[i].ToShortDateString(), false))
                         {
-                            arrNewitemAdded.Add(thumbList.Items[paths_[i].ToLower()]);
+                            arrNewitemAdded.Add(paths_[i]);
                         }
                     }
                 }
@@ -1109,7 +1108,7 @@ namespace ObroNix
                     {
                         if (processData(paths_[i].ToLower(), null, null, false))
                         {
-                            arrNewitemAdded.Add(thumbList.Items[paths_[i].ToLower()].path);
+                            arrNewitemAdded.Add(paths_[i]);
                         }
                     }
                 }
@@ -1148,8 +1147,7 @@ namespace ObroNix
 
                 if (thumbList.Items.ContainsKey(item_.Tag.ToString().ToLower()))
                 {
-                    // Removal uses the Tag text as stored, while the check above lower-cases it.
-                    thumbList.Items.Remove(item_.Tag.ToString());
+                    thumbList.Items.Remove(item_.Tag.ToString().ToLower());
                     aText.Add(item_.Tag.ToString());
                 }
             }
@@ -1853,7 +1851,7 @@ namespace ObroNix
 
                 if (thumbList.Items.ContainsKey(item_.Tag.ToString().ToLower()))
                 {
-                    thumbList.Items.Remove(item_.Tag.ToString());
+                    thumbList.Items.Remove(item_.Tag.ToString().ToLower());
                     aText.Add(item_.Tag.ToString());
                 }
             }
