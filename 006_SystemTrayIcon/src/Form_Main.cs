@@ -317,6 +317,7 @@ namespace SystemTrayIcon
             this.activateLicenseToolStripMenuItem.Name = "activateLicenseToolStripMenuItem";
             this.activateLicenseToolStripMenuItem.Size = new System.Drawing.Size(196, 22);
             this.activateLicenseToolStripMenuItem.Text = "License to: [Evaluation]";
+            this.activateLicenseToolStripMenuItem.Click += new System.EventHandler(this.activateLicenseToolStripMenuItem_Click);
             // 
             // toolStripMenuItem1
             // 
@@ -1118,7 +1119,7 @@ namespace SystemTrayIcon
                 System.Windows.Forms.MessageBox.Show("Please enter server address (URL)");
                 return;
             }
-            if (textBox_serverURL.Text.StartsWith("http://") == false && textBox_serverURL.Text.Length < 10)
+            if (textBox_serverURL.Text.StartsWith("http://") == false || textBox_serverURL.Text.Length < 10)
             {
                 System.Windows.Forms.MessageBox.Show("The server address is not a valid URL.");
                 return;
