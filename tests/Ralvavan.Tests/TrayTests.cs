@@ -68,7 +68,7 @@ namespace Ralvavan.Tests
 
         static List<string> Answering(Action run, int expect = 0) { return Answering(t => "Ok", run, expect); }
 
-        // the server list file, with its current server and servers (url, nickname pairs); null: no file
+        // the server list file, with its current server and servers (url, nickname pairs); no servers: no file
         static void ServerList(string current, params string[] servers)
         {
             File.Delete(Form_Main.ServerListFileName);
