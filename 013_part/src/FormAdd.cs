@@ -537,7 +537,7 @@ public class FormAdd : System.Windows.Forms.Form
 		}
 		return sb.ToString();
 	}
-	public string MD5Hash2(string src)
+	public static string MD5Hash2(string src)
 	{
 		Encoder enc = System.Text.Encoding.ASCII.GetEncoder();
 		byte[] b = new byte[src.Length];
