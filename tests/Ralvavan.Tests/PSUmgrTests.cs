@@ -64,7 +64,7 @@ namespace Ralvavan.Tests
             {
                 foreach (Form f in Application.OpenForms.Cast<Form>().Reverse().ToList())
                 {
-                    if (!f.Visible) continue;
+                    if (f.InvokeRequired || !f.Visible) continue;   // only this test's own windows
                     if (clock.ElapsedMilliseconds > 60000)
                     {
                         // a step that never came: let the program end (the detection dialog must choose)
