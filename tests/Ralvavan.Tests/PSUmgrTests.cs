@@ -14,8 +14,14 @@ using Xunit;
 
 namespace Ralvavan.Tests
 {
+    // Run alone: the program's own connections are pooled and stay in the last database they used
+    // (its database scan visits every one), and Main runs Application.Run on the test's thread.
+    [CollectionDefinition("PSUmgr", DisableParallelization = true)]
+    public class PSUmgrCollection { }
+
     // PSUmgr.exe (013): the account management's six jobs against the SQL Server stand-in. Dialogs are
     // answered by a timer, as a user would answer them; message boxes are recorded and closed.
+    [Collection("PSUmgr")]
     public class PSUmgrTests
     {
         const string Cs = "Persist Security Info=False;Integrated Security=SSPI;database=PCSecretary;server=(local);Pooling=false";
