@@ -109,10 +109,12 @@ namespace Ralvavan.Tests
         }
 
         /// <summary>A new settings file as the program seeds it at its first start.</summary>
+        static readonly string SettingsFile = Path.Combine(Path.GetTempPath(), "psumgr-test-" + Process.GetCurrentProcess().Id + ".config");
+
         static void NewSettingsFile()
         {
-            FormMain.settings.sPath = Path.Combine(Path.GetTempPath(), "psumgr-" + Guid.NewGuid().ToString("N") + ".config");
-            File.WriteAllText(FormMain.settings.sPath, "<configuration><appSettings><add key=\"dummy\" value=\"\" /></appSettings></configuration>");
+            FormMain.settings.sPath = SettingsFile;
+            File.WriteAllText(SettingsFile, "<configuration><appSettings><add key=\"dummy\" value=\"\" /></appSettings></configuration>");
         }
 
         static FormMain ShowMain()
@@ -146,7 +148,8 @@ namespace Ralvavan.Tests
         public void FirstStartDetectsTheServerCreatesParametersAndStoresTheAdminPassword()
         {
             try { Sql("DROP TABLE Parameters"); } catch (SqlException) { }
-            FormMain.settings.sPath = Path.Combine(Path.GetTempPath(), "psumgr-" + Guid.NewGuid().ToString("N") + ".config");
+            FormMain.settings.sPath = SettingsFile;
+            File.Delete(SettingsFile);
             FormMain.settings.sSQLPath = "";
             FormMain.settings.sPwdHash = "";
 
@@ -169,7 +172,7 @@ namespace Ralvavan.Tests
             try { Sql("SELECT COUNT(*) FROM Parameters"); }
             catch (SqlException) { Sql("CREATE TABLE Parameters (idParam int IDENTITY(1,1) NOT NULL, [Name] varchar(50) NOT NULL, [Value] varchar(50))"); }
             Sql("DELETE FROM Parameters INSERT INTO Parameters ([Name], [Value]) VALUES ('Hash', @p0) INSERT INTO Parameters ([Name], [Value]) VALUES ('Hint', 'pet')", Md5("secret"));
-            FormMain.settings.sPath = Path.Combine(Path.GetTempPath(), "psumgr-" + Guid.NewGuid().ToString("N") + ".config");
+            NewSettingsFile();
             FormMain.settings.sPwdHash = "";
             string hint = null;
 
@@ -292,6 +295,7 @@ namespace Ralvavan.Tests
             {
                 m.Close();
                 Sql("DELETE FROM UserTable WHERE UserID = @p0", uid);
+                File.Delete(record);
             }
         }
     }
