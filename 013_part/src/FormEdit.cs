@@ -58,7 +58,7 @@ public class FormEdit : System.Windows.Forms.Form
 	private void InitializeComponent()
 	{
 		this.components = new System.ComponentModel.Container();
-				this.label1 = new System.Windows.Forms.Label();
+		this.label1 = new System.Windows.Forms.Label();
 		this.textBox1 = new System.Windows.Forms.TextBox();
 		this.label2 = new System.Windows.Forms.Label();
 		this.textBox2 = new System.Windows.Forms.TextBox();

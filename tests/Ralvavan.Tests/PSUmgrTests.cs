@@ -56,7 +56,7 @@ namespace Ralvavan.Tests
 
         /// <summary>
         /// Runs act while a timer takes the steps in turn, each on the first visible form of its type,
-        /// and answers every message box (OK, or Cancel when cancel says so); returns their texts.
+        /// and answers every message box with OK; returns the message boxes' texts.
         /// </summary>
         static List<string> Drive(Action act, params Tuple<System.Type, Action<Form>>[] steps)
         {
@@ -230,6 +230,7 @@ namespace Ralvavan.Tests
             {
                 m.Close();
                 Sql("DELETE FROM UserTable WHERE Email = @p0 OR Email = @p1", taken, email);
+                SqlConnection.ClearAllPools();
             }
         }
     
@@ -259,6 +260,7 @@ namespace Ralvavan.Tests
             {
                 m.Close();
                 Sql("DELETE FROM UserTable WHERE UserID = @p0", uid);
+                SqlConnection.ClearAllPools();
             }
         }
 
