@@ -113,12 +113,15 @@ Public Class PSBGuiTests
         f.Dispose()
     End Sub
 
-    ' Its own SQL Server stand-in (port 14330, own data folder) with one pcsec database.
+    ' Its own SQL Server stand-in (port 14332, own data folder), then one pcsec database in it.
     Private Shared Function StartServer(ByVal data As String) As Process
         Dim exe As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(FormMain).Assembly.CodeBase).LocalPath), "SqlServer.exe")
         Directory.CreateDirectory(data)
-        Dim p As Process = Process.Start(New ProcessStartInfo("mono", """" & exe & """ --port 14330 --data """ & data & """") With {.UseShellExecute = False})
-        Dim c As New SqlConnection("integrated security=SSPI;data source=127.0.0.1,14330;pooling=false;")
+        Return Process.Start(New ProcessStartInfo("mono", """" & exe & """ --port 14332 --data """ & data & """") With {.UseShellExecute = False})
+    End Function
+
+    Private Shared Sub MakeDatabase()
+        Dim c As New SqlConnection("integrated security=SSPI;data source=127.0.0.1,14332;pooling=false;")
         Assert.True(WaitFor(Function()
                                 Try
                                     If c.State = Global.System.Data.ConnectionState.Closed Then c.Open()
@@ -132,15 +135,15 @@ Public Class PSBGuiTests
             cmd.ExecuteNonQuery()
         Next
         c.Close()
-        Return p
-    End Function
+    End Sub
 
     <Fact>
     Public Sub BackupNowCopiesEveryPcsecDatabaseAndCancelIsNotASuccess()
-        Dim s As BackupSettings = Setup("127.0.0.1,14330", Nothing)
+        Dim s As BackupSettings = Setup("127.0.0.1,14332", Nothing)
         s.SaveSettings()
         Dim server As Process = StartServer(Path.Combine(Dir, "sql"))
         Try
+            MakeDatabase()
             Dim shown As Boolean = False
             WhenOpen(Of FormProgress)(Sub(d) shown = True)
             Dim f As New FormMain()
@@ -162,7 +165,7 @@ Public Class PSBGuiTests
             Assert.False(File.Exists(Path.Combine(copy, "pcsec41.mdf")))
             Assert.Contains("User cancel backup", File.ReadAllText(Main.sReportName))
             Assert.DoesNotContain("Backup succesfully completed", File.ReadAllText(Main.sReportName))
-            Dim c As New SqlConnection("integrated security=SSPI;data source=127.0.0.1,14330;")
+            Dim c As New SqlConnection("integrated security=SSPI;data source=127.0.0.1,14332;")
             c.Open()
             Call New SqlCommand("use pcsec41", c).ExecuteNonQuery()
             Assert.Equal(41, CInt(New SqlCommand("select a from T", c).ExecuteScalar()))
