@@ -237,14 +237,17 @@ namespace Ralvavan.Tests
         [Fact]
         public void EditChangesTheAccountAndDeleteDropsItsDatabase()
         {
-            string email = Unique(), changed = Unique();
-            long uid = NewUser(email);
+            string email = Unique(), changed = Unique(), taken = Unique();
+            long uid = NewUser(email), other = NewUser(taken);
             Sql("CREATE DATABASE pcsec" + uid);
             var m = ShowMain();
             try
             {
                 Select(m, uid);
-                Drive(m.browEditClick, On<FormEdit>(f => { Type(f, changed, "Eve"); Ok(f); }));
+                var refused = Drive(m.browEditClick,
+                    On<FormEdit>(f => { Type(f, taken, "Eve"); Ok(f); }),
+                    On<FormEdit>(f => { Type(f, changed, "Eve"); Ok(f); }));
+                Assert.Equal(new[] { "User with e-mail '" + taken + "' already exists!" }, refused);
                 Assert.Equal(new[] { uid.ToString(), changed, "Eve", "Lee" }, Row(Get<ListView>(m, "listView1"), uid));
                 Assert.Equal(Md5("pw"), Sql("SELECT Password FROM UserTable WHERE UserID = @p0", uid));
                 Drive(m.browEditClick, On<FormEdit>(f => { Type(f, changed, "Eve", "Lee", "new", "new"); Ok(f); }));
@@ -259,7 +262,7 @@ namespace Ralvavan.Tests
             finally
             {
                 m.Close();
-                Sql("DELETE FROM UserTable WHERE UserID = @p0", uid);
+                Sql("DELETE FROM UserTable WHERE UserID = @p0 OR UserID = @p1", uid, other);
                 SqlConnection.ClearAllPools();
             }
         }
