@@ -8,4 +8,4 @@ export NTLM_USER_FILE="$PWD/stubs/ntlm_user"
 dotnet build RALVAVAN.slnx
 # The SQL Server stand-in runs for the tests and is stopped after them when this script started it.
 if [ "$(stubs/SqlServer/start)" = started ]; then trap stubs/SqlServer/stop EXIT; fi
-xvfb-run -a dotnet test RALVAVAN.slnx --no-build
+xvfb-run -a dotnet test RALVAVAN.slnx --no-build -m:1

@@ -53,7 +53,8 @@ namespace SqlServerStandIn
                     }
                 }) { IsBackground = true }.Start();
             }
-            new Thread(() => Browser(port)) { IsBackground = true }.Start();
+            // Only the server on the standard port answers the SQL Browser; one on another port (tests) is reached by its port.
+            if (port == 1433) new Thread(() => Browser(port)) { IsBackground = true }.Start();
             Console.WriteLine("SQL Server stand-in listening on 127.0.0.1:" + port + ", data folder " + Catalog.DataDir);
             Thread.Sleep(Timeout.Infinite);
             return 0;
