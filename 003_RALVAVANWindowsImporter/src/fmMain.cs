@@ -141,6 +141,11 @@ namespace RALVAVAN.WindowsImporter
 
 		void UploadToRalvavan_magicFolderUploading_ErrorEvent(MagicFolderCreator.UploadToRalvavan.ERROR error)
 		{
+			if (this.InvokeRequired == true)
+			{
+				this.Invoke(new MagicFolderCreator.UploadToRalvavan.MagicFolderUploadingErrorEventDelegate(this.UploadToRalvavan_magicFolderUploading_ErrorEvent), new object[] { error });
+				return;
+			}
 			// No account was given. Clear it, ask the user, and restart the upload with the same
 			// report. If the dialog is cancelled, nothing is restarted and the account stays
 			// empty.
