@@ -15,7 +15,10 @@ namespace Ralvavan.Tests
 {
     // RALVAVANWindowsImporter (003): the folder scan report (FileExtractor), and fmMain's scan, account and
     // upload jobs against the SQL Server stand-in. Shares UploadToRalvavan's static events with
-    // MagicFolderCreatorTests, hence the common collection (run one after the other).
+    // MagicFolderCreatorTests, so it runs apart from the other tests.
+    [CollectionDefinition("UploadToRalvavan", DisableParallelization = true)]
+    public class UploadToRalvavanCollection { }
+
     [Collection("UploadToRalvavan")]
     public class WindowsImporterTests
     {
@@ -196,6 +199,7 @@ namespace Ralvavan.Tests
             finally
             {
                 Detach(f);
+                typeof(MagicFolderCreatorTests).GetMethod("DropAccount", Any).Invoke(null, new object[] { uid });
                 Directory.Delete(Path.GetDirectoryName(root), true);
             }
         }
