@@ -108,7 +108,8 @@ namespace Ralvavan.Tests
             return t != null && !t.IsAlive;
         }
 
-        // fmMain attaches itself to UploadToRalvavan's static events for the life of the process.
+        // fmMain attaches itself to UploadToRalvavan's static events for the life of the process and hands its
+        // stop events to the static uploader and scanner.
         static void Detach(fmMain f)
         {
             foreach (EventInfo ev in typeof(UploadToRalvavan).GetEvents())
@@ -121,6 +122,8 @@ namespace Ralvavan.Tests
             UploadToRalvavan.uploadFoldersOnly = true;
             UploadToRalvavan.StopUploading = null;
             UploadToRalvavan.UploadingHasStopped = null;
+            FileExtractor.FileExtractor.StopUploading = null;
+            FileExtractor.FileExtractor.UploadingHasStopped = null;
         }
 
         [Fact]
