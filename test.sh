@@ -5,7 +5,12 @@ cd "$(dirname "$0")"
 export MONO_IOMAP=all
 export PATH="$PWD/stubs/bin:$PATH"
 export NTLM_USER_FILE="$PWD/stubs/ntlm_user"
+export SystemRoot="$PWD/stubs"   # as on Windows: the code starts %SystemRoot%\system32\notepad.exe
 dotnet build RALVAVAN.slnx
 # The SQL Server stand-in runs for the tests and is stopped after them when this script started it.
 if [ "$(stubs/SqlServer/start)" = started ]; then trap stubs/SqlServer/stop EXIT; fi
-xvfb-run -a dotnet test RALVAVAN.slnx --no-build -m:1
+# Tests start programs in the background and end them by name; where this machine's init does not reap such
+# orphans, their zombies would still be found by name: as root, the tests run in their own PID namespace, whose
+# first process reaps them.
+reap=""; [ "$(id -u)" = 0 ] && reap="unshare -p -f --mount-proc"
+$reap xvfb-run -a dotnet test RALVAVAN.slnx --no-build -m:1

@@ -346,6 +346,11 @@ namespace SqlServerStandIn
             while (i + 2 < t.Count && t[i + 1].IsSym(".")) i += 2;
             i++;
             var conn = s.Conn();
+            // The identity is read and advanced inside one write transaction, so concurrent inserts get distinct values.
+            bool own = !s.InTran;
+            if (own) Raw("BEGIN IMMEDIATE", conn);
+            try
+            {
             object[] ident = null;
             using (var c = new SqliteCommand("SELECT col, seed, incr, cur FROM __identity WHERE tbl=" + Lit(table), conn))
             using (var r = c.ExecuteReader())
@@ -379,10 +384,6 @@ namespace SqlServerStandIn
                     sql = "INSERT INTO " + Q(table) + " (" + string.Join(", ", cols.Select(Q)) + ") " + Translate(body);
             }
             else { ident = null; sql = "INSERT INTO " + Q(table) + " (" + string.Join(", ", cols.Select(Q)) + ") " + Translate(body); }
-            bool own = !s.InTran;
-            if (own) Raw("BEGIN IMMEDIATE", conn);
-            try
-            {
                 long n = NonQuery(sql, t);
                 if (ident != null)
                 {
