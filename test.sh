@@ -11,6 +11,6 @@ dotnet build RALVAVAN.slnx
 if [ "$(stubs/SqlServer/start)" = started ]; then trap stubs/SqlServer/stop EXIT; fi
 # Tests start programs in the background and end them by name; where this machine's init does not reap such
 # orphans, their zombies would still be found by name: as root, the tests run in their own PID namespace, whose
-# first process reaps them.
+# first process (this bash, not xvfb-run, whose wait for Xvfb fails as a namespace's first process) reaps them.
 reap=""; [ "$(id -u)" = 0 ] && reap="unshare -p -f --mount-proc"
-$reap xvfb-run -a dotnet test RALVAVAN.slnx --no-build -m:1
+$reap bash -c 'xvfb-run -a dotnet test RALVAVAN.slnx --no-build -m:1; exit $?'
