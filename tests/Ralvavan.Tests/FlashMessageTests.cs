@@ -4,6 +4,9 @@ using System.Windows.Forms;
 using RALVAVAN.Message;
 using Xunit;
 
+// Mono's WinForms is not safe with several threads pumping messages at once: the GUI tests run one at a time.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace Ralvavan.Tests
 {
     // RALVAVAN.FlashMessage (005): the topmost notice hides itself after its time; a user close only hides it.
