@@ -113,23 +113,10 @@ Public Class PSBGuiTests
         f.Dispose()
     End Sub
 
-    ' Its own SQL Server stand-in (port 14332, own data folder), then one pcsec database in it.
-    Private Shared Function StartServer(ByVal data As String) As Process
-        Dim exe As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(FormMain).Assembly.CodeBase).LocalPath), "SqlServer.exe")
-        Directory.CreateDirectory(data)
-        Return Process.Start(New ProcessStartInfo("mono", """" & exe & """ --port 14332 --data """ & data & """") With {.UseShellExecute = False})
-    End Function
-
+    ' One pcsec database in the test's own SQL Server stand-in (port 14332, own data folder).
     Private Shared Sub MakeDatabase()
-        Dim c As New SqlConnection("integrated security=SSPI;data source=127.0.0.1,14332;pooling=false;")
-        Assert.True(WaitFor(Function()
-                                Try
-                                    If c.State = Global.System.Data.ConnectionState.Closed Then c.Open()
-                                    Return True
-                                Catch ex As SqlException
-                                    Return False
-                                End Try
-                            End Function))
+        Dim c As SqlConnection = SqlStandIn.Open(14332)
+        Assert.Equal(Global.System.Data.ConnectionState.Open, c.State)
         For Each q As String In New String() {"create database pcsec41", "use pcsec41", "create table T (a int)", "insert into T values (41)"}
             Dim cmd As New SqlCommand(q, c)
             cmd.ExecuteNonQuery()
@@ -141,7 +128,7 @@ Public Class PSBGuiTests
     Public Sub BackupNowCopiesEveryPcsecDatabaseAndCancelIsNotASuccess()
         Dim s As BackupSettings = Setup("127.0.0.1,14332", Nothing)
         s.SaveSettings()
-        Dim server As Process = StartServer(Path.Combine(Dir, "sql"))
+        Dim server As Process = SqlStandIn.Start(14332, Path.Combine(Dir, "sql"))
         Try
             MakeDatabase()
             Dim shown As Boolean = False

@@ -35,8 +35,7 @@ Public Class PSBSrvTests
     Public Sub RunsPSBackupOnceWhenDueAndNothingOtherwise()
         Dim today As String = Now.DayOfWeek.ToString()
         Dim otherDay As String = Now.AddDays(1).DayOfWeek.ToString()
-        Dim server As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(BinDir, "SqlServer.exe") & """ --port 14331 --data """ & _
-            Path.Combine(Path.GetTempPath(), "psbsrvdata" & Guid.NewGuid().ToString("N")) & """") With {.UseShellExecute = False})
+        Dim server As Process = SqlStandIn.Start(14331, Path.Combine(Path.GetTempPath(), "psbsrvdata" & Guid.NewGuid().ToString("N")))
         Dim notListed = StartService(otherDay, Now.AddDays(-7))
         Dim doneToday = StartService(today, Now.Date)
         Dim due = StartService("Monday;" & today, Now.AddDays(-7))

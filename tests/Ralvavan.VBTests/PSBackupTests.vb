@@ -55,18 +55,9 @@ Public Class PSBackupTests
     <Fact>
     Public Sub BackupCopiesEveryPcsecDatabaseAndKillsItsSessions()
         Dim data As String = NewDir("psbdata"), dir As String = NewDir("psbrun"), bk As String = NewDir("psbbk")
-        Dim server As Process = Mono("SqlServer.exe", "--data """ & data & """ --port 14330", dir, dir)
+        Dim server As Process = SqlStandIn.Start(14330, data)
         Try
-            Dim cs As String = "integrated security=SSPI;data source=127.0.0.1,14330;Pooling=false"
-            Dim c As New SqlConnection(cs)
-            For i As Integer = 1 To 50
-                Try
-                    c.Open()
-                    Exit For
-                Catch ex As SqlException
-                    Threading.Thread.Sleep(200)
-                End Try
-            Next
+            Dim c As SqlConnection = SqlStandIn.Open(14330)
             For Each db As String In New String() {"pcsec1", "pcsec2"}
                 Call New SqlCommand("CREATE DATABASE " & db, c).ExecuteNonQuery()
                 Call New SqlCommand("use " & db & "; CREATE TABLE Notes (ID int); INSERT INTO Notes VALUES (7)", c).ExecuteNonQuery()
@@ -85,7 +76,7 @@ Public Class PSBackupTests
                 Assert.Equal(File.ReadAllBytes(Path.Combine(data, f)), File.ReadAllBytes(copy))
             Next
             Assert.ThrowsAny(Of Exception)(Sub() Call New SqlCommand("select 1", c).ExecuteScalar())
-            Using c2 As New SqlConnection(cs)
+            Using c2 As New SqlConnection(c.ConnectionString)
                 c2.Open()
                 Assert.Equal(7, CInt(New SqlCommand("use pcsec2; select ID from Notes", c2).ExecuteScalar()))
             End Using

@@ -17,7 +17,6 @@ End Class
 Public Class PSImportTests
 
     Private Const Any As BindingFlags = BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic
-    Private Shared ReadOnly BinDir As String = AppDomain.CurrentDomain.BaseDirectory
 
     Private Shared Function NewDir(ByVal name As String) As String
         ' Lower case: the import lower-cases the whole target path of the copied files.
@@ -29,18 +28,8 @@ Public Class PSImportTests
     ' Starts a stand-in on the port with PCSecretary, users ann (1), bob (2), cy (3) and the databases
     ' pcsec1 and pcsec2 holding one note each; returns the open connection (the server's first session).
     Private Shared Function StartServer(ByVal port As Integer, ByVal data As String, ByRef server As Process, Optional ByVal fill As Boolean = True) As SqlConnection
-        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(BinDir, "SqlServer.exe") & """ --data """ & data & """ --port " & port)
-        psi.UseShellExecute = False
-        server = Process.Start(psi)
-        Dim c As New SqlConnection("integrated security=SSPI;Pooling=false;data source=127.0.0.1," & port)
-        For i As Integer = 1 To 50
-            Try
-                c.Open()
-                Exit For
-            Catch ex As SqlException
-                Threading.Thread.Sleep(200)
-            End Try
-        Next
+        server = SqlStandIn.Start(port, data)
+        Dim c As SqlConnection = SqlStandIn.Open(port)
         If fill Then
             AddUsers(c)
             For Each u As String In New String() {"1 ann", "2 bob"}
