@@ -170,7 +170,7 @@ namespace SystemTrayIcon
         private void form_browser_accountSelectClickEvent()
         {
                 
-                string w_appDir = Application.StartupPath + @"\";
+                string w_appDir = Application.StartupPath + Path.DirectorySeparatorChar;
                 string w_accountMgr = w_appDir + "LocalRalvavanAccounts.exe";
 
                 if (File.Exists(w_accountMgr))
@@ -1530,7 +1530,7 @@ namespace SystemTrayIcon
         /// </summary>
         private void toolStripMenuItem1_notebook_Click(object sender, EventArgs e)
         {
-            String strAppStartup = Application.StartupPath + @"\";
+            String strAppStartup = Application.StartupPath + Path.DirectorySeparatorChar;
             String fileSyncLocal = strAppStartup + "belretra.exe";
 
             if (File.Exists(fileSyncLocal) == true)
