@@ -14,11 +14,12 @@ namespace ScreenCap
         public Form AppForm;
         public Bitmap CapImage;
 
-        // draw the form as it is shown into CapImage
+        // copy what the screen shows of the form into CapImage
         public void DoCapture()
         {
             CapImage = new Bitmap(AppForm.Width, AppForm.Height);
-            AppForm.DrawToBitmap(CapImage, new Rectangle(0, 0, AppForm.Width, AppForm.Height));
+            using (Graphics g = Graphics.FromImage(CapImage))
+                g.CopyFromScreen(AppForm.Location, Point.Empty, AppForm.Size);
         }
 
         // save CapImage in the note location under a time-stamped name
