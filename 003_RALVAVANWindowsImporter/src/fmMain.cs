@@ -465,7 +465,7 @@ namespace RALVAVAN.WindowsImporter
 				userSelectedFolder = folderBrowserDlg.SelectedPath;
 
 				// Reports are written under LocalApplicationData\RALVAVAN.
-				pathToXML = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + @"\RALVAVAN";
+				pathToXML = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "RALVAVAN");
 
 				// TotalFolders is the denominator in the upload progress text. It is set again
 				// when the scan completes.
@@ -726,7 +726,7 @@ namespace RALVAVAN.WindowsImporter
 			txtXml.Clear();
 			userSelectedFolder = path;
 
-			pathToXML = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + @"\RALVAVAN";
+			pathToXML = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "RALVAVAN");
 
 			this.m_EventStopThread.Reset();
 			this.m_EventThreadStopped.Reset();

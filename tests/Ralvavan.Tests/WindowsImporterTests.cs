@@ -254,6 +254,40 @@ namespace Ralvavan.Tests
             }
         }
 
+        // Browse Folder writes the report; View XML Report hands its path to %SystemRoot%\system32\notepad.exe
+        [Fact]
+        public void ViewReportShowsTheScannedReportInNotepad()
+        {
+            string root = Tree("a.txt");
+            string record = Path.GetTempFileName();
+            Environment.SetEnvironmentVariable("NOTEPAD_RECORD", record);
+            fmMain.userSelectedFolder = root;
+            var f = new fmMain();
+            try
+            {
+                f.Show();
+                Drive(f, () => ((Button)Get(f, "btnChooseFolder")).PerformClick(), t => "No", () => Idle(f) && f.xmlFilename != "");
+                Call(f, "lblXmlFilename_Click", f, EventArgs.Empty);
+                var sw = Stopwatch.StartNew();
+                while (File.ReadAllText(record) == "" && sw.ElapsedMilliseconds < 10000) Thread.Sleep(50);
+                string given = File.ReadAllText(record).Trim();
+                Assert.Equal(f.xmlFilename, given);
+                Assert.Contains("<folder><path>" + root + "</path>", File.ReadAllText(given));
+                sw.Restart();
+                string notepad;
+                while ((notepad = TrayTests.Xdotool("search --onlyvisible --name \"^MagicFolders.xml - Notepad$\"")) == "" && sw.ElapsedMilliseconds < 10000) Thread.Sleep(50);
+                Assert.NotEqual("", notepad);
+                TrayTests.Xdotool("windowkill " + notepad.Split('\n')[0]);
+            }
+            finally
+            {
+                Environment.SetEnvironmentVariable("NOTEPAD_RECORD", null);
+                File.Delete(record);
+                Detach(f);
+                Directory.Delete(Path.GetDirectoryName(root), true);
+            }
+        }
+
         [Fact]
         public void FavoritesAndReportSayWhenUnavailableAndCloseStopsAScanAfterAsking()
         {
