@@ -319,7 +319,8 @@ Module ModuleMain
                         System.IO.Directory.CreateDirectory(sDBFolder)
                     Catch ex4 As Exception
                         LogWrite(LogEventType.SingleError, "Backup: DBFolder: " + ex4.Message)
-                        Return RetCode.RET_CANT_CREATE_DIR
+                        ' Like a copy failure: the database counts as failed and is reattached.
+                        GoTo lAttach
                     End Try
                 End If
 
@@ -549,6 +550,8 @@ lFinalize:
                 ' bBackupSuccess False and the stored backup date unchanged.
                 bSettings.bBackupSuccess = CType(IIf(nBackedDB = ralvavandb.Count, True, False), Boolean)
             End If
+        Else
+            bSettings.bBackupSuccess = False
         End If
 
         If bSettings.bBackupSuccess Then

@@ -53,7 +53,7 @@ Public Class PSBackupTests
     End Sub
 
     <Fact>
-    Public Sub BackupCopiesEveryPcsecDatabaseAndKillsItsSessions()
+    Public Sub BackupCopiesEveryPcsecDatabaseAndKillsItsSessionsAndAFailedRunIsNoSuccess()
         Dim data As String = NewDir("psbdata"), dir As String = NewDir("psbrun"), bk As String = NewDir("psbbk")
         Dim server As Process = SqlStandIn.Start(14330, data)
         Try
@@ -79,6 +79,19 @@ Public Class PSBackupTests
             Using c2 As New SqlConnection(c.ConnectionString)
                 c2.Open()
                 Assert.Equal(7, CInt(New SqlCommand("use pcsec2; select ID from Notes", c2).ExecuteScalar()))
+            End Using
+
+            ' a file where pcsec2's backup folder goes: that database fails, is attached again, and the run is no success
+            Dim folder As String = Path.Combine(bk, "pcsec2" & Now.ToString("_yyyy_MM_dd", Globalization.CultureInfo.InvariantCulture))
+            Directory.Delete(folder, True)
+            File.WriteAllText(folder, "")
+            log = RunPSBackup("", dir, dir)
+            Assert.Contains("Backup: DBFolder: ", log.Substring(log.LastIndexOf("Ralvavan backup 1.0 started")))
+            Assert.False(ReadConfig(dir).bBackupSuccess)
+            Assert.Equal(s.dBackupDate, ReadConfig(dir).dBackupDate)
+            Using c3 As New SqlConnection(c.ConnectionString)
+                c3.Open()
+                Assert.Equal(7, CInt(New SqlCommand("use pcsec2; select ID from Notes", c3).ExecuteScalar()))
             End Using
         Finally
             server.Kill()
