@@ -13,11 +13,13 @@ if [ "$(stubs/SqlServer/start)" = started ]; then trap stubs/SqlServer/stop EXIT
 # orphans, their zombies would still be found by name: as root, the tests run in their own PID namespace, whose
 # first process (this bash, not xvfb-run, whose wait for Xvfb fails as a namespace's first process) reaps them.
 reap=""; [ "$(id -u)" = 0 ] && reap="unshare -p -f --mount-proc"
+# Xvfb runs with -noreset: by default it resets whenever its last client leaves, and a program that connects at that
+# moment dies with "Could not open display".
 # Mono's test host now and then dies of a native crash, or hangs, not because of a test: then the tests run once more.
 out=$(mktemp)
 for try in 1 2; do
   set +e
-  $reap bash -c 'timeout 900 xvfb-run -a dotnet test RALVAVAN.slnx --no-build -m:1; exit $?' 2>&1 | tee "$out"
+  $reap bash -c 'timeout 900 xvfb-run -a -s "-noreset -screen 0 1280x1024x24" dotnet test RALVAVAN.slnx --no-build -m:1; exit $?' 2>&1 | tee "$out"
   status=${PIPESTATUS[0]}
   set -e
   { grep -q "Test host process crashed" "$out" || [ $status = 124 ]; } && [ $try = 1 ] || break

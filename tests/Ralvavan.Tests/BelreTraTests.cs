@@ -19,7 +19,8 @@ using Xunit;
 
 namespace Ralvavan.Tests
 {
-    // BelreTra.exe (007), the Ralvavan Notebook, with RalvavanRemoteInterface.dll.
+    // BelreTra.exe (007), the Ralvavan Notebook, with RalvavanRemoteInterface.dll. A Form1 registers the notebook's
+    // Remoting services, once in a process: each test's notebook is a test process of its own.
     [Collection("PCSecretary registry")]
     public class BelreTraTests
     {
@@ -67,23 +68,10 @@ namespace Ralvavan.Tests
             return t;
         }
 
-        // Each BelreTra process registers its two single-call services once, and Mono refuses a
-        // second registration of a URI in one process: before a Form1 that stands for another process,
-        // drop the earlier registrations (and, for a whole new process, the note event handlers).
-        static void NewProcess(bool events)
+        // the notebook's window on a note of the server (the ServerLocation it reads at its load)
+        static Form1 OpenNote(string noteId, string server = "http://localhost/ralvavan/")
         {
-            var uris = (Hashtable)typeof(RemotingServices).GetField("uri_hash", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
-            lock (uris)
-                foreach (object uri in uris.Keys.Cast<object>().Where(k => uris[k].GetType().Name == "SingleCallIdentity").ToList())
-                    uris.Remove(uri);
-            if (events)
-                foreach (string e in new[] { "loadNote", "killNote" })
-                    typeof(NoteRemotable).GetField(e, BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, null);
-        }
-
-        static Form1 OpenNote(string noteId)
-        {
-            NewProcess(true);
+            Registry2.SetValue(Key, "ServerLocation", server);
             var f = new Form1();
             f.setNoteID(noteId);
             f.Show();
@@ -94,8 +82,8 @@ namespace Ralvavan.Tests
         [Fact]
         public void StartNavigatesToTheNotePageAndClosingEndsTheProgram()
         {
+            if (NewProcess.Run(this)) return;
             Registry2.SetValue(Key, "ServerLocation", "http://localhost/ralvavan/");
-            NewProcess(true);
             Thread t = StartMain("noteid=5");
             Form1 f = null;
             Assert.True(Pump(() => (f = Application.OpenForms.OfType<Form1>().FirstOrDefault(x => x.Visible)) != null, 10000));
@@ -105,26 +93,38 @@ namespace Ralvavan.Tests
             Assert.True(Pump(() => t.Join(0), 10000));
         }
 
+        // Named mutexes are process-local under Mono: the second start is Program.Main in a process that holds
+        // the mutex; the first window is another process's.
         [Fact]
         public void ASecondStartHandsItsNoteToTheFirstWindow()
+        {
+            var first = NewProcess.Start(this, nameof(FirstWindowGetsTheNote));
+            try
+            {
+                Assert.True(Pump(() => TrayTests.Xdotool("search --onlyvisible --name \"^Ralvavan Notebook$\"") != "", 20000));
+                NewProcess.Run(this, nameof(SecondStart));
+            }
+            finally { NewProcess.End(first); }
+        }
+
+        void FirstWindowGetsTheNote()
+        {
+            Form1 first = OpenNote("noteid=1");
+            Assert.True(Pump(() => (string)Field(first, "myUrl_") == "http://localhost/ralvavan/notes.aspx?noteid=7", 30000));
+        }
+
+        void SecondStart()
         {
             Registry2.SetValue(Key, "ServerLocation", "http://localhost/ralvavan/");
             bool created;
             using (var mutex = new Mutex(true, "935C7FF0-AD21-4D90-919D-C873C69BB606", out created))
-            {
-                Form1 first = OpenNote("noteid=1");
-                NewProcess(false);
-                Thread second = StartMain("noteid=7");
-                Assert.True(Pump(() => second.Join(0), 15000));
-                Assert.Equal("http://localhost/ralvavan/notes.aspx?noteid=7", Field(first, "myUrl_"));
-                first.Close();
-                mutex.ReleaseMutex();
-            }
+                Assert.True(StartMain("noteid=7").Join(15000));
         }
 
         [Fact]
         public void SaveNoteStaysInTheNoteLocationAndReadNoteGivesItBack()
         {
+            if (NewProcess.Run(this)) return;
             Form1 f = OpenNote("");
             string notes = f.readNoteLocation();
             Assert.EndsWith(@"\Ralvavan Saved Files\Notes\", notes);
@@ -142,6 +142,7 @@ namespace Ralvavan.Tests
         [Fact]
         public void OpenObjectStartsTheDecryptedCommandOnlyForItsId()
         {
+            if (NewProcess.Run(this)) return;
             string mark = Path.Combine(Path.GetTempPath(), "ralvavan-openobject");
             File.Delete(mark);
             byte[] message;
@@ -163,6 +164,7 @@ namespace Ralvavan.Tests
         [Fact]
         public void ScreenCaptureSavesAnImageInTheNoteLocation()
         {
+            if (NewProcess.Run(this)) return;
             Form1 f = OpenNote("");
             string notes = Path.GetFullPath(f.readNoteLocation());
             Directory.CreateDirectory(notes);
@@ -170,9 +172,18 @@ namespace Ralvavan.Tests
             f.ScreenCapture();
             string[] after = Directory.GetFiles(notes, "*.png");
             Assert.Equal(before + 1, after.Length);
-            using (var img = System.Drawing.Image.FromFile(after.OrderBy(File.GetLastWriteTime).Last()))
+            using (var img = new System.Drawing.Bitmap(after.OrderBy(File.GetLastWriteTime).Last()))
+            {
                 Assert.Equal(f.Width, img.Width);
-            f.Close();
+                // the Refresh button as the screen shows it: its face and its text, not the form's plain background
+                var button = (Button)Field(f, "button1");
+                var r = button.RectangleToScreen(button.ClientRectangle);
+                r.Offset(-f.Left, -f.Top);
+                var colours = new HashSet<System.Drawing.Color>();
+                for (int x = r.Left; x < r.Right; x++)
+                    for (int y = r.Top; y < r.Bottom; y++) colours.Add(img.GetPixel(x, y));
+                Assert.True(colours.Count > 1 && colours.Any(c => c.ToArgb() != f.BackColor.ToArgb()), string.Join(" ", colours));
+            }
         }
 
         class Browser : MarshalByRefObject, ObroNixInterface
@@ -185,39 +196,40 @@ namespace Ralvavan.Tests
         [Fact]
         public void NoteCallsReachTheBrowser()
         {
+            if (NewProcess.Run(this)) return;
             var chan = new TcpChannel(new Hashtable { { "name", "browser" }, { "port", RemotingClass.BrowserRemotingPort } }, null, null);
             ChannelServices.RegisterChannel(chan, false);
             RemotingConfiguration.RegisterWellKnownServiceType(typeof(Browser), "inquiry", WellKnownObjectMode.Singleton);
             RemotingConfiguration.RegisterWellKnownServiceType(typeof(Browser), "popUp", WellKnownObjectMode.Singleton);
-            try
-            {
-                Form1 f = OpenNote("noteid=3");
-                f.BelreTra("3", "99");
-                f.popupObroNix();
-                Assert.Equal(new[] { "type=254,localid=3,globalid=99", "popUp False" }, Browser.Calls);
-                Assert.Contains("This note has not yet been saved in any Magic Folders.", Assert.Single(Answering(() => f.BelreTra("", "99"))));
-                Assert.Equal(2, Browser.Calls.Count);
-                f.Close();
-            }
-            finally { ChannelServices.UnregisterChannel(chan); }
+            Form1 f = OpenNote("noteid=3");
+            f.BelreTra("3", "99");
+            f.popupObroNix();
+            Assert.Equal(new[] { "type=254,localid=3,globalid=99", "popUp False" }, Browser.Calls);
+            Assert.Contains("This note has not yet been saved in any Magic Folders.", Assert.Single(Answering(() => f.BelreTra("", "99"))));
+            Assert.Equal(2, Browser.Calls.Count);
         }
 
         [Fact]
         public void ACassiniServerLocationGoesThroughTheCassiniChecks()
         {
-            Registry2.SetValue(Key, "ServerLocation", "http://localhost:7756/admin/");
+            NewProcess.Run(this, nameof(ARegistrationIsMadeWhenMissing));
+            NewProcess.Run(this, nameof(AnotherFrameworkVersionIsNamed));
+        }
+
+        void ARegistrationIsMadeWhenMissing()
+        {
             CassiniRegister.unregister();
-            Form1 f = OpenNote("noteid=5");
+            Form1 f = OpenNote("noteid=5", "http://localhost:7756/admin/");
             Assert.True(CassiniRegister.isRalvavanRegistered());
             Assert.Equal("http://localhost:7756/admin/notes.aspx?noteid=5", Field(f, "myUrl_"));
-            f.Close();
+        }
 
+        void AnotherFrameworkVersionIsNamed()
+        {
+            CassiniRegister.register();
             CassiniRegister.DotNet_Framework_version = "1.1";
-            List<string> shown = null;
-            try { shown = Answering(() => f = OpenNote("noteid=5")); }
+            try { Assert.Contains("currently running on .NET 2.0", Assert.Single(Answering(() => OpenNote("noteid=5", "http://localhost:7756/admin/")))); }
             finally { CassiniRegister.DotNet_Framework_version = "2.0"; }
-            Assert.Contains("currently running on .NET 2.0", Assert.Single(shown));
-            f.Close();
         }
     }
 }

@@ -42,7 +42,11 @@ namespace Ralvavan.Tests
         public void StartingTheProgramShowsTheNotice()
         {
             var p = Process.Start(new ProcessStartInfo("mono", "\"" + typeof(FlashMessage).Assembly.Location + "\"") { UseShellExecute = false });
-            try { Assert.False(p.WaitForExit(1500)); }
+            try
+            {
+                Assert.True(PumpUntil(() => TrayTests.Xdotool("search --onlyvisible --name \"^RALVAVAN  Message$\"") != "", 10000));
+                Assert.False(p.HasExited);
+            }
             finally { if (!p.HasExited) p.Kill(); }
         }
     }

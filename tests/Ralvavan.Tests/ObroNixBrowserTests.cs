@@ -1,11 +1,8 @@
 using System;
-using System.Collections;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Reflection;
-using System.Runtime.Remoting;
-using System.Runtime.Remoting.Channels;
 using System.Text;
 using System.Threading.Tasks;
 using System.Windows.Forms;
@@ -51,6 +48,7 @@ namespace Ralvavan.Tests
         [Fact]
         public void BrowserFollowsTheTrayCommands()
         {
+            if (NewProcess.Run(this)) return;
             var b = new Form_browser();
             int accounts = 0, servers = 0;
             b.accountSelectClickEvent += () => accounts++;
@@ -81,30 +79,17 @@ namespace Ralvavan.Tests
             Assert.False(b.IsDisposed);
 
             // BelreTra's remote calls (from another thread, as from another process) bring it forward
-            try
-            {
-                string at = "tcp://localhost:" + RemotingClass.BrowserRemotingPort + "/";
-                var call = Task.Run(() => ((ObroNixInterface)Activator.GetObject(typeof(ObroNixInterface), at + "inquiry")).inquiry("type=254,localid=5,globalid=9"));
-                Assert.True(PumpUntil(() => call.IsCompleted, 10000));
-                call.Wait();
-                Assert.True(b.Visible);
-                Assert.Equal("http://albums.example/admin/default.aspx?type=254,localid=5,globalid=9", Field(b, "currentURL"));
-                b.Hide();
-                call = Task.Run(() => ((ObroNixInterface)Activator.GetObject(typeof(ObroNixInterface), at + "popUp")).popUp(false));
-                Assert.True(PumpUntil(() => call.IsCompleted, 10000));
-                call.Wait();
-                Assert.True(b.Visible);
-            }
-            finally
-            {
-                // one browser per process: free its port and service names (Mono refuses a second registration)
-                ChannelServices.UnregisterChannel(b.chan);
-                var uris = (Hashtable)typeof(RemotingServices).GetField("uri_hash", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
-                lock (uris)
-                    foreach (object uri in uris.Keys.Cast<object>().Where(k => uris[k].GetType().Name == "SingleCallIdentity").ToList())
-                        uris.Remove(uri);
-                b.Dispose();
-            }
+            string at = "tcp://localhost:" + RemotingClass.BrowserRemotingPort + "/";
+            var call = Task.Run(() => ((ObroNixInterface)Activator.GetObject(typeof(ObroNixInterface), at + "inquiry")).inquiry("type=254,localid=5,globalid=9"));
+            Assert.True(PumpUntil(() => call.IsCompleted, 10000));
+            call.Wait();
+            Assert.True(b.Visible);
+            Assert.Equal("http://albums.example/admin/default.aspx?type=254,localid=5,globalid=9", Field(b, "currentURL"));
+            b.Hide();
+            call = Task.Run(() => ((ObroNixInterface)Activator.GetObject(typeof(ObroNixInterface), at + "popUp")).popUp(false));
+            Assert.True(PumpUntil(() => call.IsCompleted, 10000));
+            call.Wait();
+            Assert.True(b.Visible);
         }
 
         [Fact]

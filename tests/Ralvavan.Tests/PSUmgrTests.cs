@@ -270,6 +270,7 @@ namespace Ralvavan.Tests
         [Fact]
         public void LoginAsOpensTheServersLoginPageAndHelpOpensTheHelpPage()
         {
+            if (NewProcess.Run(this)) return;   // its browser window: a process's first
             string email = Unique();
             long uid = NewUser(email);
             using (var k = Registry.CurrentUser.CreateSubKey(@"Software\Ralvavan\PCSecretary")) k.SetValue("ServerLocation", "http://localhost:7756/admin/");

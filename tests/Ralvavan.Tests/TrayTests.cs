@@ -1,11 +1,9 @@
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Reflection;
-using System.Runtime.Remoting;
 using System.Runtime.Remoting.Channels;
 using System.Threading;
 using System.Windows.Forms;
@@ -19,6 +17,8 @@ namespace Ralvavan.Tests
 {
     // ObroNix.exe (006), the tray program "RALVAVAN Control Center", with its browser (ObroNixBrowser.dll) and
     // the licence-server stand-in. It kills the suite's processes by name: run alone, with the registry tests.
+    // Each start of the tray program is a test process of its own (its first load, its one browser and its
+    // Remoting services), in bin/ beside the programs it starts.
     [Collection("PCSecretary registry")]
     public class TrayTests
     {
@@ -81,43 +81,12 @@ namespace Ralvavan.Tests
 
         static string Saved() { return File.ReadAllText(Form_Main.ServerListFileName); }
 
-        // One browser per process: its port and service names are freed before another start.
-        static void FreeBrowserServices(Form_browser b)
-        {
-            if (b != null && ChannelServices.RegisteredChannels.Contains(b.chan)) ChannelServices.UnregisterChannel(b.chan);
-            var uris = (Hashtable)typeof(RemotingServices).GetField("uri_hash", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
-            lock (uris)
-                foreach (object uri in uris.Keys.Cast<object>().Where(k => uris[k].GetType().Name == "SingleCallIdentity").ToList())
-                    uris.Remove(uri);
-        }
-
         // a start of the tray program on this thread (Main's new Form_Main, shown as Application.Run shows it)
         static Form_Main Start(List<string> shown)
         {
-            NewProcess();
-            var f = last = new Form_Main();
+            var f = new Form_Main();
             shown.AddRange(Answering(() => { f.Show(); Application.DoEvents(); }));
             return f;
-        }
-
-        static Form_Main last;
-
-        // as a new process: no tray window left by an earlier test, a first load, no browser services
-        static void NewProcess()
-        {
-            if (last != null && !last.IsDisposed) End(last);
-            typeof(Form_Main).GetField("isFirstLoad", Any).SetValue(null, true);
-            FreeBrowserServices(null);
-        }
-
-        static void End(Form_Main f)
-        {
-            var b = Browser(f);
-            FreeBrowserServices(b);
-            ((Form)Field(f, "licenseform")).Dispose();
-            b.toolboxPanel.Dispose();
-            b.Dispose();
-            f.Dispose();
         }
 
         static Form_browser Browser(Form_Main f) { return (Form_browser)Field(f, "form_browser"); }
@@ -163,15 +132,15 @@ namespace Ralvavan.Tests
         [Fact]
         public void StartShowsTheRefusedLicenceAndAsksForAServerAndQuitEndsTheSuite()
         {
+            if (NewProcess.Run(this)) return;
             ServerList(null);
-            NewProcess();
             int notebook = RunProgram("BelreTra");
             var main = new Thread(() => typeof(Form_Main).GetMethod("Main", Any).Invoke(null, new object[] { new string[0] }));
             main.SetApartmentState(ApartmentState.STA);
             main.IsBackground = true;
             main.Start();
             Form_Main f = null;
-            var shown = Answering(() => Assert.True(Pump(() => (f = last = Application.OpenForms.OfType<Form_Main>().LastOrDefault()) != null && f.Visible, 20000)), 1);
+            var shown = Answering(() => Assert.True(Pump(() => (f = Application.OpenForms.OfType<Form_Main>().LastOrDefault()) != null && f.Visible, 20000)), 1);
             Assert.Contains("You have not select an RALVAVAN server", Assert.Single(shown));
             Assert.True(((Form)Field(f, "licenseform")).Visible);
             Assert.True(((NotifyIcon)Field(f, "notifyIcon1")).Visible);
@@ -182,7 +151,6 @@ namespace Ralvavan.Tests
             // Quit asks first; Yes ends the suite's processes and the program
             Assert.Contains("Do you still want to exit RALVAVAN?", Assert.Single(Answering(t => "No", () => f.Invoke(new MethodInvoker(menu.PerformClick)))));
             Assert.True(Alive(notebook) && main.IsAlive);
-            FreeBrowserServices(Browser(f));
             Answering(t => "Yes", () => { f.BeginInvoke(new MethodInvoker(menu.PerformClick)); Assert.True(main.Join(20000)); });
             Assert.True(Pump(() => !Alive(notebook), 10000));
         }
@@ -191,6 +159,12 @@ namespace Ralvavan.Tests
         public void ServerListAddsConnectsRenamesAndRemovesAndTheNextStartReconnects()
         {
             ServerList(null);
+            NewProcess.Run(this, nameof(AddConnectAndRename));
+            NewProcess.Run(this, nameof(NextStartReconnectsAndRemoves));
+        }
+
+        void AddConnectAndRename()
+        {
             var shown = new List<string>();
             Form_Main f = Start(shown);
             var name = (TextBox)Field(f, "textBox_serverName");
@@ -221,10 +195,13 @@ namespace Ralvavan.Tests
 
             Call(f, "button_done_Click", f, EventArgs.Empty);
             Assert.False(f.Visible);
-            End(f);
+        }
 
+        void NextStartReconnectsAndRemoves()
+        {
             Registry2.SetValue(Key, "ServerLocation", "");
-            f = Start(shown = new List<string>());
+            var shown = new List<string>();
+            Form_Main f = Start(shown);
             Assert.Empty(shown);
             Assert.Equal("http://office.example:8080/admin/", Registry2.GetValue(Key, "ServerLocation"));
             Assert.Equal("http://office.example:8080/admin/", Page(f));
@@ -233,12 +210,12 @@ namespace Ralvavan.Tests
             Call(f, "button_RemoveServer_Click", f, EventArgs.Empty);
             Assert.DoesNotContain("<Server Name=\"Work\"", Saved());
             Assert.Single(((ListView)Field(f, "listView1")).Items);
-            End(f);
         }
 
         [Fact]
         public void AddingAServerRefusesAnAddressWithoutHttpOrClosingSlashAndAOneLetterNickname()
         {
+            if (NewProcess.Run(this)) return;
             ServerList(null);
             Form_Main f = Start(new List<string>());
             foreach (var c in new[] { new[] { "Office", "office.example:8080/", "The server address is not a valid URL." },
@@ -250,12 +227,12 @@ namespace Ralvavan.Tests
                 Assert.Equal(c[2], Assert.Single(Answering(() => Call(f, "button2_Click", f, EventArgs.Empty), 1)));
                 Assert.False(File.Exists(Form_Main.ServerListFileName));
             }
-            End(f);
         }
 
         [Fact]
         public void LocalCassiniEntryConnectsToTheRegisteredApplicationElseLooksForRegisterCasini()
         {
+            if (NewProcess.Run(this)) return;
             ServerList("", "http://localhost:7756/", "Local");
             CassiniRegister.register();
             var shown = new List<string>();
@@ -269,24 +246,21 @@ namespace Ralvavan.Tests
             Assert.Equal(new[] { "Try to register RALVAVAN Server Application in Cassini server the 1st time.",
                 "RegisterCasini.exe is missing. Failed to register RALVAVAN application in Cassini server." }, shown);
             Assert.Equal("http://localhost:7756/", Registry2.GetValue(Key, "ServerLocation"));
-            End(f);
         }
 
         [Fact]
         public void TrayMenuStartsTheNotebookAndMenuAndBrowserShowEachWindow()
         {
+            if (NewProcess.Run(this)) return;
             ServerList("http://office.example/", "http://office.example/", "Office");
             Form_Main f = Start(new List<string>());
             var b = Browser(f);
             Func<string, ToolStripItem> item = n => ((ToolStripMenuItem)Field(f, "quitToolStripMenuItem")).Owner.Items[n];
 
+            // the notebook beside the program, in bin/, is the one started
             Registry2.SetValue(Key, "ClientLocation", Root + "/none/");
-            Assert.Contains("Cannot find RALVAVAN Notes", Assert.Single(Answering(item("toolStripMenuItem1_notebook").PerformClick, 1)));
-            Registry2.SetValue(Key, "ClientLocation", Root + "/bin/");
             item("toolStripMenuItem1_notebook").PerformClick();
-            int[] notebook = null;
-            Assert.True(Pump(() => (notebook = Started(Root + "/bin/belretra.exe")).Length == 1, 10000));
-            Process.GetProcessById(notebook[0]).Kill();
+            Process.GetProcessById(StaysWithItsWindow("/bin/belretra.exe", "Ralvavan Notebook")).Kill();
 
             b.Hide();
             item("toolStripMenuItem1_browser").PerformClick();
@@ -311,10 +285,20 @@ namespace Ralvavan.Tests
             b.Hide();
             Call(f, "notifyIcon1_MouseDoubleClick", f, new MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0));
             Assert.True(b.Visible);
-            End(f);
         }
 
-        static string Xdotool(string args)
+        // the program started from <Root><program> (its command line) runs on a few seconds later, its window shown
+        static int StaysWithItsWindow(string program, string window)
+        {
+            int[] started = null;
+            Assert.True(Pump(() => (started = Started(Root + program)).Length == 1, 10000), program + " was not started");
+            Assert.True(Pump(() => Xdotool("search --onlyvisible --name \"^" + window + "$\"") != "", 20000), window + " was not shown");
+            Thread.Sleep(3000);
+            Assert.True(Alive(started[0]), program + " ended");
+            return started[0];
+        }
+
+        internal static string Xdotool(string args)
         {
             var p = Process.Start(new ProcessStartInfo("xdotool", args) { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true });
             string o = p.StandardOutput.ReadToEnd().Trim() + p.StandardError.ReadToEnd().Trim();
@@ -327,18 +311,7 @@ namespace Ralvavan.Tests
         public void BrowserSelectAccountStartsLocalAccountsAndQuitArgumentEndsTheProgram()
         {
             ServerList("http://office.example/", "http://office.example/", "Office");
-            FreeBrowserServices(null);
-            // where the browser's buttons are: the same window in this process
-            var probe = new Form_browser();
-            probe.Show();
-            Func<string, string> at = n =>
-            {
-                var r = ((ToolStripItem)Field(probe, n)).Bounds;
-                return (r.X + r.Width / 2) + " " + (r.Y + r.Height / 2);
-            };
-            string account = at("toolStripButton_account");
-            FreeBrowserServices(probe);
-            probe.Dispose();
+            string account = NewProcess.End(NewProcess.Start(this, nameof(AccountButtonCenter))).Trim().Split('\n').Last();
 
             int tray = RunProgram("ObroNix"), accounts = 0;
             var client = new System.Runtime.Remoting.Channels.Tcp.TcpClientChannel("tray-test", null);
@@ -356,9 +329,7 @@ namespace Ralvavan.Tests
                 // the licence form and the server list are moved out of the way first
                 Xdotool("search --name \"^RALVAVAN (License|Server List)$\" windowmove %@ 3000 3000");
                 Xdotool("mousemove --window " + browser + " " + account + " sleep 0.5 click 1");
-                int[] started = null;
-                Assert.True(Pump(() => (started = Started(Root + "/bin\\LocalRalvavanAccounts.exe")).Length == 1, 10000), "accounts");
-                accounts = started[0];
+                accounts = StaysWithItsWindow("/bin/LocalRalvavanAccounts.exe", "RALVAVAN Local Accounts");
 
                 Sh(Root + "/run ObroNix quit >/dev/null 2>&1");
                 Assert.True(Pump(() => !Alive(tray), 10000));
@@ -368,6 +339,15 @@ namespace Ralvavan.Tests
                 ChannelServices.UnregisterChannel(client);
                 foreach (int pid in new[] { tray, accounts }.Where(Alive)) Process.GetProcessById(pid).Kill();
             }
+        }
+
+        // where the browser's Select account button is: the same window, in a process of its own
+        void AccountButtonCenter()
+        {
+            var probe = new Form_browser();
+            probe.Show();
+            var r = ((ToolStripItem)Field(probe, "toolStripButton_account")).Bounds;
+            Console.WriteLine((r.X + r.Width / 2) + " " + (r.Y + r.Height / 2));
         }
     }
 }
