@@ -222,6 +222,8 @@ namespace Ralvavan.Tests
             Assert.False(t.Contains(Path.Combine(d, "open.txt")));
             Assert.Equal(2, t.listView1.Items.Count);
             t.Dispose();
+            Environment.SetEnvironmentVariable("EXPLORER_LOG", null);     // later tests and the programs they start: the usual places
+            Environment.SetEnvironmentVariable("XDG_DATA_HOME", null);
         }
 
         [Fact]
