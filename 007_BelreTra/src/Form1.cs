@@ -58,14 +58,14 @@ namespace BelreTra
 
 
         /// <summary>
-        /// constructor of the form. Sets the note location, the browser events and the remoting services.
+        /// constructor of the form. Sets the default note location when none is saved, the browser events and the remoting services.
         /// </summary> 
         [PermissionSetAttribute(SecurityAction.Demand, Name = "FullTrust")]
         public Form1()
         {
             // Don't forget this!
             InitializeComponent();
-            setNoteLocation();
+            if (string.IsNullOrEmpty(readNoteLocation())) setNoteLocation();
             webBrowser1.ObjectForScripting = this;
             webBrowser1.DocumentCompleted += new WebBrowserDocumentCompletedEventHandler(webBrowser1_DocumentCompleted);
             textBox1.TextChanged += new EventHandler(textBox1_TextChanged);
@@ -308,7 +308,7 @@ namespace BelreTra
                                 + "tempIFrame.setAttribute('src','" + serverLocation_ + "logout.aspx');" +
                                 "tempIFrame.style.display='none';IFrameObj = document.body.appendChild(tempIFrame);";
 
-            if (webBrowser1.Document != null) webBrowser1.Document.InvokeScript("myScript");
+            if (webBrowser1.Document != null) webBrowser1.Document.InvokeScript("eval", new object[] { jsCmds });
         }
         /// <summary>
         /// Invoke Javascript code to promt the user to save note
@@ -346,11 +346,20 @@ namespace BelreTra
         /// </remarks>
         private void webBrowser1_DocumentCompleted(object sender, WebBrowserDocumentCompletedEventArgs e)
         {
-            HtmlWindowCollection frames = webBrowser1.Document.Window.Frames;
-            HtmlWindow NoteListFrame = frames["NoteListFrame"];
-            HtmlElement head = NoteListFrame.Document.GetElementsByTagName("head")[0];
-            HtmlElement title = head.GetElementsByTagName("title")[0];
-            string titleStr = title.InnerText;
+            string titleStr;
+            try
+            {
+                HtmlWindowCollection frames = webBrowser1.Document.Window.Frames;
+                HtmlWindow NoteListFrame = frames["NoteListFrame"];
+                HtmlElement head = NoteListFrame.Document.GetElementsByTagName("head")[0];
+                HtmlElement title = head.GetElementsByTagName("title")[0];
+                titleStr = title.InnerText;
+            }
+            catch
+            {
+                // a page or frame without the note list (e.g. a network error page)
+                return;
+            }
             // in case of an error page, refresh it and count how many times we have refreshed the page
             if (titleStr.ToLower().IndexOf("error") > -1 && pageLoadTries < 3)
             {
@@ -756,10 +765,9 @@ namespace BelreTra
         /// <returns>the full path, or null if the file name leads outside the note location</returns>
         private static string resolveNotePath(string folder, string fileName)
         {
-            string basePath = string.IsNullOrEmpty(folder)
-                ? Directory.GetCurrentDirectory().TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar
-                : Path.GetFullPath(folder);
-            string fullPath = Path.GetFullPath(string.IsNullOrEmpty(folder) ? Path.Combine(basePath, fileName ?? "") : folder + fileName);
+            string basePath = (string.IsNullOrEmpty(folder) ? Directory.GetCurrentDirectory() : Path.GetFullPath(folder))
+                .TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;
+            string fullPath = Path.GetFullPath(Path.Combine(basePath, fileName ?? ""));
             if (!fullPath.StartsWith(basePath, StringComparison.OrdinalIgnoreCase) || fullPath.Length <= basePath.Length)
             {
                 return null;

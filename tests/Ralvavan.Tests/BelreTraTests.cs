@@ -124,17 +124,30 @@ namespace Ralvavan.Tests
         [Fact]
         public void SaveNoteStaysInTheNoteLocationAndReadNoteGivesItBack()
         {
-            if (NewProcess.Run(this)) return;
+            NewProcess.Run(this, nameof(ADefaultLocationIsSetWhenNoneIsSaved));
+            NewProcess.Run(this, nameof(ASavedLocationIsKeptAndNotesStayInIt));
+        }
+
+        void ADefaultLocationIsSetWhenNoneIsSaved()
+        {
+            using (var k = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(Key)) k.DeleteValue("NoteLocation", false);
+            Assert.EndsWith(@"\Ralvavan Saved Files\Notes\", OpenNote("").readNoteLocation());
+        }
+
+        // a location saved without a closing separator
+        void ASavedLocationIsKeptAndNotesStayInIt()
+        {
+            string notes = Path.Combine(Path.GetTempPath(), "ralvavan-notes" + Guid.NewGuid().ToString("N"));
+            Registry2.SetValue(Key, "NoteLocation", notes);
             Form1 f = OpenNote("");
-            string notes = f.readNoteLocation();
-            Assert.EndsWith(@"\Ralvavan Saved Files\Notes\", notes);
+            Assert.Equal(notes, f.readNoteLocation());
             f.SaveNote("n1.htm", "<p>note</p>");
+            Assert.Equal("<p>note</p>", File.ReadAllText(Path.Combine(notes, "n1.htm")));
             Assert.Equal("<p>note</p>", f.ReadNote("n1.htm"));
-            Assert.True(File.Exists(Path.GetFullPath(notes + "n1.htm")));
 
             var shown = Answering(() => f.SaveNote(@"..\n2.htm", "x"));
             Assert.Contains("is not inside the note location", Assert.Single(shown));
-            Assert.False(File.Exists(Path.GetFullPath(notes + @"..\n2.htm")));
+            Assert.False(File.Exists(Path.Combine(Path.GetTempPath(), "n2.htm")));
             Assert.Equal("", f.ReadNote(@"..\n1.htm"));
             f.Close();
         }
