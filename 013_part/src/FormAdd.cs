@@ -647,7 +647,7 @@ public class FormAdd : System.Windows.Forms.Form
 				sqlc.ExecuteNonQuery();
 			}
 			// Get UID and dabatase name
-			using (SqlCommand sqlc = new SqlCommand("SELECT IDENT_CURRENT('UserTable')", ns))
+			using (SqlCommand sqlc = new SqlCommand("SELECT @@IDENTITY", ns))
 			{
 				string sid = sqlc.ExecuteScalar().ToString();
 				uid = Convert.ToInt64(sid);

@@ -426,7 +426,7 @@ using SQL_Detection;
         if ((process.Id != current.Id) &&
             (System.Reflection.Assembly.GetExecutingAssembly().
             Location.Replace("/", "\\") ==
-            current.MainModule.FileName))
+            process.MainModule.FileName))
           {
             return process;
           }
@@ -1088,6 +1088,7 @@ using SQL_Detection;
 				{
 					ErrorMessage("browDeleteClick", ex.Message);
 				}
+				mdbConnection.Close();
 			}
 			finally
 			{
@@ -1154,7 +1155,7 @@ using SQL_Detection;
 			System.Windows.Forms.Cursor.Current = Cursors.WaitCursor;
 
 			// show the login form in web browser frame
-			string uriRun = httpCmd + "?EMail=" + sEmail;
+			string uriRun = httpCmd + "?EMail=" + Uri.EscapeDataString(sEmail);
 
 			FormWebBrowser form = new FormWebBrowser(uriRun);
 			form.EMail = sEmail;

@@ -21,19 +21,19 @@ public enum LogEventType
 public class Logger
 {
     /// <summary>
-    /// Timeout in milliseconds passed to AcquireWriterLock in Write.
+    /// Timeout passed to AcquireWriterLock in Write: a second writer waits until the first one is
+    /// done, also while the first one's error box is open.
     /// </summary>
-    public const int iLockTime = 20;
+    public const int iLockTime = Timeout.Infinite;
     
     /// <summary>
-    /// Created on first access to Instance. The constructor also creates the shared writer lock, so
-    /// Write must be reached through Instance.
+    /// Created on first access to Instance. All instances share the one writer lock below.
     /// </summary>
     private static Logger instance = null;
 
 	
     private static String lpath = "";
-    private static ReaderWriterLock rwl = null;
+    private static ReaderWriterLock rwl = new ReaderWriterLock();
 
     public static Logger Instance
     {
@@ -79,7 +79,6 @@ public class Logger
     }
 
     private Logger() {
-        rwl = new ReaderWriterLock();
     }
 
     /// <summary>
@@ -378,7 +377,7 @@ public struct OLECMDTEXT
     public uint cwActual;
     public uint cwBuf;
     [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 100)]
-    public char rgwz;
+    public string rgwz;
 }
 
 [StructLayout(LayoutKind.Sequential)]

@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using System.Xml;
 
 
@@ -16,12 +17,13 @@ public class SetReader
         try
         {
             xmlDoc.Load(sFile);
-            // Assigned only after a successful load. After a failed load the document is empty,
-            // and saves fail and are logged unless an earlier load succeeded.
+            // Assigned only after a successful load. After a failed load the document is empty
+            // and the name is cleared, so saves fail and are logged.
             sFileName = sFile;
         }
         catch (Exception ex)
         {
+            sFileName = null;
             Logger.Instance.Write(LogEventType.SingleError, "SetReader.loadFromConfig: " + ex.Message);
         }
     }
@@ -33,8 +35,8 @@ public class SetReader
             return false;
         foreach (XmlNode elem in nodeCfgSetting)
         {
-            // Comment and text nodes have null Attributes and are skipped.
-            if (elem.Attributes != null && elem.Attributes["key"].Value == strKey)
+            // Comment and text nodes, and entries without a key such as <clear/>, are skipped.
+            if (elem.Attributes?["key"]?.Value == strKey)
                 return true;
         }
         return false;
@@ -50,12 +52,11 @@ public class SetReader
             return;
         }
 
-        // The first entry is cloned as a template so the new element keeps its name and
-        // attributes. appSettings must already hold at least one entry with key and value
-        // attributes.
-        XmlNode elemInner = nodeCfgSetting.FirstChild.Clone();
-        elemInner.Attributes["key"].Value = strKey;
-        elemInner.Attributes["value"].Value = strValue;
+        // The first entry with a key is cloned as a template so the new element keeps its name and
+        // attributes; with no such entry a new add element is made.
+        XmlElement elemInner = (XmlElement)(nodeCfgSetting.SelectSingleNode("*[@key]") ?? xmlDoc.CreateElement("add")).Clone();
+        elemInner.SetAttribute("key", strKey);
+        elemInner.SetAttribute("value", strValue);
 
         // Unlike UpdateKey, adding writes the file immediately.
         nodeCfgSetting.AppendChild(elemInner);
@@ -73,9 +74,10 @@ public class SetReader
     {
         if (!KeyExists(strKey)) return;
         XmlNode nodeCfgSetting = xmlDoc.SelectSingleNode("configuration/appSettings");
-        foreach (XmlNode elem in nodeCfgSetting)
+        // A copy of the list: removing a node ends the enumeration of the live list.
+        foreach (XmlNode elem in nodeCfgSetting.ChildNodes.Cast<XmlNode>().ToList())
         {
-            if (elem.Attributes != null && elem.Attributes["key"].Value == strKey)
+            if (elem.Attributes?["key"]?.Value == strKey)
                 nodeCfgSetting.RemoveChild(elem);
         }
     }
@@ -95,7 +97,7 @@ public class SetReader
         XmlNode nodeCfgSetting = xmlDoc.SelectSingleNode("configuration/appSettings");
         foreach (XmlNode elem in nodeCfgSetting)
         {
-            if (elem.Attributes != null && elem.Attributes["key"].Value == strKey)
+            if (elem.Attributes?["key"]?.Value == strKey)
             {
                 elem.Attributes["value"].Value = newValue;
             }
@@ -122,7 +124,7 @@ public class SetReader
         // back to defaults.
         foreach (XmlNode elem in nodeCfgSetting)
         {
-            if (elem.Attributes != null && elem.Attributes["key"].Value == strKey)
+            if (elem.Attributes?["key"]?.Value == strKey)
             {
                 return elem.Attributes["value"].Value;
             }

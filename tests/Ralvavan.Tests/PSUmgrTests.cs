@@ -166,6 +166,32 @@ namespace Ralvavan.Tests
             Assert.Contains("key=\"SQL.Server\" value=\"(local)\"", File.ReadAllText(FormMain.settings.sPath));
         }
 
+        // a file edited by hand: a comment first and a <clear/> entry, which has no key
+        [Fact]
+        public void SettingsAreSavedIntoAFileWithACommentAndAClearEntry()
+        {
+            FormMain.settings.sPath = SettingsFile;
+            File.WriteAllText(SettingsFile, "<configuration><appSettings><!-- by hand --><clear /></appSettings></configuration>");
+            FormMain.settings.sSQLPath = "(local)";
+            FormMain.settings.SaveSettings();
+            Assert.Contains("<add key=\"SQL.Server\" value=\"(local)\"", File.ReadAllText(SettingsFile));
+        }
+
+        // a log line waits while another thread writes (here: holds the log's lock for a moment)
+        [Fact]
+        public void ALogLineWaitsForAnotherWriter()
+        {
+            string saved = Logger.LogPath, log = Path.GetTempFileName();
+            Logger.LogPath = log;
+            var rwl = (System.Threading.ReaderWriterLock)typeof(Logger).GetField("rwl", BindingFlags.NonPublic | BindingFlags.Static).GetValue(Logger.Instance);
+            var writer = new System.Threading.Thread(() => { rwl.AcquireWriterLock(-1); System.Threading.Thread.Sleep(500); rwl.ReleaseWriterLock(); });
+            writer.Start();
+            System.Threading.Thread.Sleep(100);
+            try { Logger.Instance.Write(LogEventType.Information, "after the other writer"); }
+            finally { writer.Join(); if (saved != "") Logger.LogPath = saved; }
+            Assert.Contains("after the other writer", File.ReadAllText(log));
+        }
+
         [Fact]
         public void LaterStartChecksThePasswordShowsTheHintAndChangesIt()
         {
@@ -289,7 +315,7 @@ namespace Ralvavan.Tests
                         .Invoke(f, new object[] { null, new WebBrowserNavigatedEventArgs(new Uri("http://localhost:7756/default.aspx")) });
                     f.Close();
                 }));
-                Assert.Equal("http://localhost:7756/login.aspx?EMail=" + email, shown);
+                Assert.Equal("http://localhost:7756/login.aspx?EMail=" + Uri.EscapeDataString(email), shown);
                 Assert.Contains("'Ann Lee'", Assert.Single(texts));
 
                 m.browHelpClick();
