@@ -129,7 +129,7 @@ Public Module Utilities
                 If Not msg.Length = 0 Then Print(iFNumMain, szMsg + vbCrLf)
                 FileClose(iFNumMain)
             Catch ex As Exception
-
+                FileClose(iFNumMain)
             End Try
         Finally
             rwl.ReleaseWriterLock()
@@ -186,7 +186,7 @@ Public Module Utilities
                 If Not msg.Length = 0 Then Print(iFNumMain, szMsg + vbCrLf)
                 FileClose(iFNumMain)
             Catch ex As Exception
-
+                FileClose(iFNumMain)
             End Try
         Finally
             rwl2.ReleaseWriterLock()
@@ -233,10 +233,10 @@ Public Module Utilities
     Public Function SizeString(ByVal lBytesSize As Long) As String
         Dim dTemp As Double
         If (lBytesSize > 1073741824) Then
-            dTemp = (lBytesSize / 1073741824.0F + 5 / 1000.0F)
+            dTemp = lBytesSize / 1073741824.0F
             SizeString = dTemp.ToString("0.00") + " Gbytes"
         Else
-            SizeString = (CDbl(lBytesSize / 1048576.0F + 5 / 1000.0F).ToString("0.00")) + " Mbytes"
+            SizeString = (CDbl(lBytesSize / 1048576.0F).ToString("0.00")) + " Mbytes"
         End If
     End Function
 
@@ -341,7 +341,7 @@ Public Module Utilities
     Public Function MD5Hash(ByVal src As String) As String
         Dim encoder As System.Text.Encoder = System.Text.Encoding.Unicode.GetEncoder()
         ' Unicode strings are 2 bytes per character
-        Dim unicodeText(src.Length * 2) As Byte
+        Dim unicodeText(src.Length * 2 - 1) As Byte
         encoder.GetBytes(src.ToCharArray(), 0, src.Length, _
                          unicodeText, 0, True)
 
@@ -424,8 +424,8 @@ Public Module Utilities
 
     ''' <summary>
     ''' Always returns 16 bytes: the first 16 characters as character codes, with missing positions
-    ''' filled with spaces (32). Longer passwords are cut to 16 characters. An empty password leaves
-    ''' a one-byte buffer, so the 16-byte copy throws.
+    ''' filled with spaces (32). Longer passwords are cut to 16 characters. An empty password gives
+    ''' 16 spaces.
     ''' </summary>
     Public Function GetKeyByteArray(ByVal sPassword As String) As Byte()
         Dim lNumKeys As Integer
@@ -437,7 +437,7 @@ Public Module Utilities
         lLen2Pad = lLen Mod 16
 
         Dim KeyByteArray(15) As Byte 'maximum and default is 128 bit keys (AES)
-        If Not lLen2Pad = 0 Then
+        If Not lLen2Pad = 0 OrElse lLen = 0 Then
             lNumKeys += 1
             sPassword = sPassword.PadRight(16 * lNumKeys)
         End If

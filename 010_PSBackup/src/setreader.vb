@@ -14,10 +14,11 @@ Public Class SetReader
         xmlDoc.XmlResolver = Nothing
         Try
             ' sFileName is set only after a successful load, so later saves write to the file that
-            ' was read.
+            ' was read; a failed load clears it.
             xmlDoc.Load(sFile)
             sFileName = sFile
         Catch ex As Exception
+            sFileName = Nothing
             LogWrite(LogEventType.SingleError, ex.Message)
         End Try
 
@@ -27,12 +28,12 @@ Public Class SetReader
         ' Verify key
         Dim settingsNode As XmlNode
         ' Every lookup in this class requires a configuration/appSettings node; children without
-        ' attributes, such as comments, are skipped.
+        ' attributes, such as comments, and entries without a key, such as <clear/>, are skipped.
         settingsNode = xmlDoc.SelectSingleNode("configuration/appSettings")
 
         For Each childNode As XmlNode In settingsNode
             If Not childNode.Attributes Is Nothing Then
-                If childNode.Attributes("key").Value = strKey Then
+                If childNode.Attributes("key")?.Value = strKey Then
                     Return True
                 End If
             End If
@@ -44,7 +45,7 @@ Public Class SetReader
 
     Public Sub AddKey(ByVal strKey As String, ByVal strValue As String)
         Dim settingsNode As XmlNode
-        Dim xmlElem As XmlNode
+        Dim xmlElem As XmlElement
         settingsNode = xmlDoc.SelectSingleNode("configuration/appSettings")
 
         If KeyExists(strKey) Then ' my key exist so what about updating it
@@ -52,16 +53,16 @@ Public Class SetReader
             Exit Sub
         End If
 
-        If settingsNode.HasChildNodes Then
+        If Not settingsNode.SelectSingleNode("*[@key]") Is Nothing Then
             ' The first entry is cloned as a template so the new entry keeps the same element name
             ' and key and value attributes.
-            xmlElem = settingsNode.FirstChild.Clone
+            xmlElem = settingsNode.SelectSingleNode("*[@key]").Clone
         Else
-            xmlElem = settingsNode.FirstChild
+            xmlElem = xmlDoc.CreateElement("add")
         End If
 
-        xmlElem.Attributes("key").Value = strKey
-        xmlElem.Attributes("value").Value = strValue
+        xmlElem.SetAttribute("key", strKey)
+        xmlElem.SetAttribute("value", strValue)
         ' Only AddKey saves immediately; UpdateKey and DeleteKey change the document in memory
         ' until saveToConfig is called.
         settingsNode.AppendChild(xmlElem)
@@ -80,9 +81,11 @@ Public Class SetReader
         settingsNode = xmlDoc.SelectSingleNode("configuration/appSettings")
         Dim n As XmlNode
 
-        For Each childNode As XmlNode In settingsNode
+        ' Backwards by index: removing a node ends a For Each over the live list.
+        For i As Integer = settingsNode.ChildNodes.Count - 1 To 0 Step -1
+            Dim childNode As XmlNode = settingsNode.ChildNodes(i)
             If Not childNode.Attributes Is Nothing Then
-                If childNode.Attributes("key").Value = strKey Then
+                If childNode.Attributes("key")?.Value = strKey Then
                     n = settingsNode.RemoveChild(childNode)
                 End If
             End If
@@ -105,7 +108,7 @@ Public Class SetReader
         ' Every entry with a matching key is updated, not only the first.
         For Each childNode As XmlNode In settingsNode
             If Not childNode.Attributes Is Nothing Then
-                If childNode.Attributes("key").Value = strKey Then
+                If childNode.Attributes("key")?.Value = strKey Then
                     childNode.Attributes("value").Value = newValue
                 End If
             End If
@@ -129,7 +132,7 @@ Public Class SetReader
 
         For Each childNode As XmlNode In settingsNode
             If Not childNode.Attributes Is Nothing Then
-                If childNode.Attributes("key").Value = strKey Then
+                If childNode.Attributes("key")?.Value = strKey Then
                     ' The first matching entry wins, and keys are compared case-sensitively.
                     Return childNode.Attributes("value").Value
                 End If

@@ -19,10 +19,11 @@ Public Class SetReader
         xmlDoc.XmlResolver = Nothing
         Try
             xmlDoc.Load(sFile)
-            ' The path is stored only after a successful load, so after a failed load the next
-            ' save still targets the last file that loaded.
+            ' The path is stored only after a successful load; a failed load clears it, so a later
+            ' save fails instead of writing the empty document over the last file that loaded.
             sFileName = sFile
         Catch e As Exception
+            sFileName = Nothing
             RaiseEvent ErrorEvent("SetReader.loadFromConfig", e.Message)
         End Try
     End Sub
@@ -31,10 +32,11 @@ Public Class SetReader
         Dim root As XmlNode = xmlDoc.SelectSingleNode("configuration/appSettings")
         Dim xmlNode1 As XmlNode
         For Each xmlNode1 In root
-            ' Nodes without attributes, such as comments, are skipped; the first entry whose key
+            ' Nodes without attributes, such as comments, and entries without a key, such as
+            ' <clear/>, are skipped; the first entry whose key
             ' matches decides the result.
             If Not xmlNode1.Attributes Is Nothing Then
-                If xmlNode1.Attributes("key").Value = strKey Then
+                If xmlNode1.Attributes("key")?.Value = strKey Then
                     Return True
                 End If
             End If
@@ -50,16 +52,16 @@ Public Class SetReader
             UpdateKey(strKey, strValue)
             Return
         End If
-        Dim xmlNode1 As XmlNode
-        If root.HasChildNodes Then
+        Dim xmlNode1 As XmlElement
+        If Not root.SelectSingleNode("*[@key]") Is Nothing Then
             ' A copy of the first entry serves as the template, so the new entry has the same
             ' element name and attribute set.
-            xmlNode1 = root.FirstChild.Clone()
+            xmlNode1 = root.SelectSingleNode("*[@key]").Clone()
         Else
-            xmlNode1 = root.FirstChild
+            xmlNode1 = xmlDoc.CreateElement("add")
         End If
-        xmlNode1.Attributes("key").Value = strKey
-        xmlNode1.Attributes("value").Value = strValue
+        xmlNode1.SetAttribute("key", strKey)
+        xmlNode1.SetAttribute("value", strValue)
         root.AppendChild(xmlNode1)
         Try
             ' Only this method writes to disk at once; UpdateKey and DeleteKey change the document
@@ -74,9 +76,11 @@ Public Class SetReader
         If KeyExists(strKey) Then
             Dim root As XmlNode = xmlDoc.SelectSingleNode("configuration/appSettings")
             Dim xmlNode1 As XmlNode
-            For Each xmlNode1 In root
+            ' Backwards by index: removing a node ends a For Each over the live list.
+            For i As Integer = root.ChildNodes.Count - 1 To 0 Step -1
+                xmlNode1 = root.ChildNodes(i)
                 If Not xmlNode1.Attributes Is Nothing Then
-                    If xmlNode1.Attributes("key").Value = strKey Then
+                    If xmlNode1.Attributes("key")?.Value = strKey Then
                         root.RemoveChild(xmlNode1)
                     End If
                 End If
@@ -93,7 +97,7 @@ Public Class SetReader
             For Each xmlNode1 In root
                 If Not xmlNode1.Attributes Is Nothing Then
                     ' Every entry with this key gets the new value, not only the first.
-                    If xmlNode1.Attributes("key").Value = strKey Then
+                    If xmlNode1.Attributes("key")?.Value = strKey Then
                         xmlNode1.Attributes("value").Value = newValue
                     End If
                 End If
@@ -114,7 +118,7 @@ Public Class SetReader
         Dim xmlNode1 As XmlNode
         For Each xmlNode1 In root
             If Not xmlNode1.Attributes Is Nothing Then
-                If xmlNode1.Attributes("key").Value = strKey Then
+                If xmlNode1.Attributes("key")?.Value = strKey Then
                     Return xmlNode1.Attributes("value").Value
                 End If
             End If

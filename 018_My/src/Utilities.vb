@@ -167,6 +167,7 @@ Public Module Utilities
 
             FileClose(fileLog)
         Catch e As Exception
+            FileClose(fileLog)
         Finally
             rwl.ReleaseWriterLock()
         End Try
@@ -221,10 +222,10 @@ Public Module Utilities
 
         If (lBytesSize > 1073741824) Then
 
-            GB = lBytesSize / 1073741824.0F + 0.005F
+            GB = lBytesSize / 1073741824.0F
             Return GB.ToString("0.00") + " Gbytes"
         Else
-            MB = lBytesSize / 1048576.0F + 0.005F
+            MB = lBytesSize / 1048576.0F
             Return MB.ToString("0.00") + " Mbytes"
         End If
 
@@ -326,7 +327,7 @@ Public Module Utilities
         Dim encoder As Encoder = Encoding.Unicode.GetEncoder()
 
         ' Create a buffer large enough to hold the string 
-        Dim unicodeText As Byte() = New Byte(src.Length * 2) {}
+        Dim unicodeText As Byte() = New Byte(src.Length * 2 - 1) {}
         encoder.GetBytes(src.ToCharArray(), 0, src.Length, unicodeText, 0, True)
 
         ' Now that we have a byte array we can ask the CSP to hash it 
@@ -420,8 +421,7 @@ Public Module Utilities
     Function GetKeyByteArray(ByVal sPassword As String) As Byte()
 
         ' The result is always 16 bytes: the ANSI codes of the first 16 characters, padded with
-        ' spaces when the password is shorter. An empty password leaves a one-element buffer, so
-        ' the final copy loop throws.
+        ' spaces when the password is shorter. An empty password gives 16 spaces.
         Dim iLenPassword As Integer
         'Length of the password
         Dim iLenByteArrayKeys As Integer
@@ -438,7 +438,7 @@ Public Module Utilities
         iLenByteArrayKeys = iLenPassword / 16
 
         ' Determine if a fractional block of size 16
-        If (iLenPassword Mod 16) Then
+        If (iLenPassword Mod 16) OrElse iLenPassword = 0 Then
             ' Block is partial, so add one to the length.
             ' Pad out the final array.
             iLenByteArrayKeys = iLenByteArrayKeys + 1
@@ -475,7 +475,7 @@ Public Module Utilities
     ''' <summary>
     ''' Hashes ASCII bytes and returns uppercase hex. The ASCII encoder turns characters outside
     ''' ASCII into "?", so such texts can share a hash. The result never matches MD5Hash for the
-    ''' same input.
+    ''' same non-empty input.
     ''' </summary>
     Function MD5Hash2(ByVal src As String) _
     As String
@@ -567,6 +567,7 @@ Public Module Utilities
 
             FileClose(fileRpt)
         Catch e As Exception
+            FileClose(fileRpt)
         Finally
             rwl2.ReleaseWriterLock()
         End Try
@@ -723,8 +724,8 @@ Public Module Utilities
 
 
     ''' <summary>
-    ''' Matches other processes by name and returns the first one other than this process, or
-    ''' Nothing.
+    ''' Matches other processes by name and returns the first one other than this process that runs
+    ''' from this program's file, or Nothing.
     ''' </summary>
     Function RunningInstance() As Process
         Dim current As Process = Process.GetCurrentProcess()
@@ -736,7 +737,7 @@ Public Module Utilities
             If proc.Id <> current.Id Then
                 ' Forward slashes are turned into backslashes to match the module path form; the
                 ' comparison is case-sensitive.
-                If Reflection.Assembly.GetExecutingAssembly().Location.Replace("/", "\") = current.MainModule.FileName Then
+                If Reflection.Assembly.GetExecutingAssembly().Location.Replace("/", "\") = proc.MainModule.FileName Then
 
 
                     Return proc

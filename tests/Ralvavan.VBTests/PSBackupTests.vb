@@ -50,6 +50,12 @@ Public Class PSBackupTests
         Assert.Equal("(local)", s.sSQLServer)
         Assert.Equal(Now.AddDays(-7).Date, s.dBackupDate.Date)
         Assert.False(s.bBackupSuccess)
+
+        ' a settings file whose appSettings has no entry yet takes the settings too
+        dir = NewDir("psbinst")
+        File.WriteAllText(Path.Combine(dir, "PSBSrv.exe.config"), "<configuration><appSettings /></configuration>")
+        Assert.Contains("Initial settings succesfully filled", RunPSBackup("-install", dir, home))
+        Assert.Equal("(local)", ReadConfig(dir).sSQLServer)
     End Sub
 
     <Fact>
