@@ -224,8 +224,8 @@ Public Class BackupSettings
             sBackupTime = IIf(sBackupTime Is Nothing, "", sBackupTime)
             sBackupTime = sBackupTime.Trim
             Dim rePattern As Regex
-            ' Expects the HH:MM:SS shape, for example 02:30:00.
-            rePattern = New Regex("[0-2][0-9]\:[0-6][0-9]\:[0-5][0-9]")
+            ' Expects the whole value as HH:MM:SS, for example 02:30:00 (hours 00-23).
+            rePattern = New Regex("^([01][0-9]|2[0-3]):[0-5][0-9]:[0-5][0-9]$")
             bResult = rePattern.IsMatch(sBackupTime)
             If bResult = False Then
                 Utilities.LogWrite(Utilities.LogEventType.SingleError, "  *** Wrong time string: " & sBackupTime)

@@ -31,14 +31,14 @@ Module ModuleMain
         ' Returns Nothing if no other instance is running
 
         Dim Current As Process = Diagnostics.Process.GetCurrentProcess
-        ' Matching is by process name, so any running executable with the same name is found here.
+        ' Processes are found by name, then only one running from this program's file counts.
         Dim Processes() As Process = Diagnostics.Process.GetProcessesByName(Current.ProcessName) ' Get all instances of this app
         Dim Process As Process
         For Each Process In Processes
             ' Compare full file name
             If Process.Id <> Current.Id Then
                 If System.Reflection.Assembly.GetExecutingAssembly.Location.Replace("/", "\") = _
-                   Current.MainModule.FileName Then
+                   Process.MainModule.FileName Then
                     '' Return other existing instance
                     Return Process
                 End If
@@ -260,13 +260,13 @@ Module ModuleMain
                             Dim Wait As Integer
                             KillSp.ExecuteNonQuery()
                             Wait = 0
-                            ' KILL is repeated every 500 ms for at most 100 rounds, about 50
-                            ' seconds per session, and an exception from a repeat is taken to mean
-                            ' the session is gone.
+                            ' The status check runs every 500 ms for at most 100 rounds, about 50
+                            ' seconds per session, and an exception from it is taken to mean the
+                            ' session is gone.
                             While True
-                                Dim CheckKill As New SqlCommand(sKill, sql2)
+                                Dim CheckKill As New SqlCommand(sStatus, sql2)
                                 Try
-                                    KillSp.ExecuteNonQuery()
+                                    CheckKill.ExecuteNonQuery()
                                     System.Threading.Thread.Sleep(500)
                                     Wait += 1
                                     If Wait = 100 Then
@@ -281,7 +281,7 @@ Module ModuleMain
                             LogWrite(LogEventType.SingleError, "Backup: KILL: " + ex9.Message)
                             Return RetCode.RET_WRONG_SP_WHO
                         End Try
-                        ' Err is True only when a repeated KILL failed, which is the case logged
+                        ' Err is True only when a status check failed, which is the case logged
                         ' as killed.
                         If Not Err Then
                             LogWrite(LogEventType.SingleError, "Backup: KILL: Can't kill session " + ses.spid.ToString() + " for database " + db0.Database)

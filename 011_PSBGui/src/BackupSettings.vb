@@ -272,9 +272,8 @@ Public Class BackupSettings
             sBackupTime = ReadString(cfgAppSettings, "Backup.BackupTime", sBackupTime__, bLogValues, bReportValues).Trim
             sBackupTime = CType(IIf(sBackupTime Is Nothing, "", sBackupTime), String)
             sBackupTime = sBackupTime.Trim
-            ' The pattern checks each digit position only: hours 00-29, minutes 00-69, seconds
-            ' 00-59. It is not anchored, so text around a matching part still passes.
-            Dim expr As New System.Text.RegularExpressions.Regex("[0-2][0-9]\:[0-6][0-9]\:[0-5][0-9]")
+            ' The whole value must be hh:mm:ss: hours 00-23, minutes and seconds 00-59.
+            Dim expr As New System.Text.RegularExpressions.Regex("^([01][0-9]|2[0-3]):[0-5][0-9]:[0-5][0-9]$")
             Dim match As Boolean = expr.IsMatch(sBackupTime)
             If Not match Then
                 LogWrite(LogEventType.SingleError, "  *** Wrong time string: " & sBackupTime)

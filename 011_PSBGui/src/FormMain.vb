@@ -55,7 +55,7 @@ Public Class FormMain
             If p.Id <> current.Id Then
                 If System.Reflection.Assembly.GetExecutingAssembly. _
                   Location.Replace("/", "\") = _
-                  current.MainModule.FileName Then
+                  p.MainModule.FileName Then
                     Return p
                 End If
             End If
@@ -207,8 +207,8 @@ Public Class FormMain
                     '17-Jul-2006
                     Dim rCode As FormMain.RetCode = browBackupClick()
                     ' The result counts as success when no database was found or when every found
-                    ' database was fully copied. bBackupSuccess is saved with the date only when
-                    ' it is True.
+                    ' database was fully copied; any other result is no success. bBackupSuccess is
+                    ' saved with the date only when it is True.
                     If (rCode = FormMain.RetCode.RET_SUCCESS) Or (rCode = FormMain.RetCode.RET_NO_DB_FOUND) Then
                         Dim iSucc As Integer
                         If ralvavandb.Count = 0 Then
@@ -223,6 +223,8 @@ Public Class FormMain
                             Next
                             Main.m_Settings.bBackupSuccess = IIf(iSucc = ralvavandb.Count, True, False)
                         End If
+                    Else
+                        Main.m_Settings.bBackupSuccess = False
                     End If
 
                     If Main.m_Settings.bBackupSuccess Then
@@ -380,6 +382,8 @@ Public Class FormMain
                             Next
                             Main.m_Settings.bBackupSuccess = IIf(iSucc = ralvavandb.Count, True, False)
                         End If
+                    Else
+                        Main.m_Settings.bBackupSuccess = False
                     End If
 
                     If Main.m_Settings.bBackupSuccess Then
@@ -527,14 +531,14 @@ Public Class FormMain
                             dbKill.ExecuteNonQuery()
 
                             Dim k As Integer = 0
-                            ' A failing repeat of KILL is taken to mean the session is gone, and
-                            ' bError then means the kill succeeded. After 100 repeats at 500 ms,
+                            ' A failing status check is taken to mean the session is gone, and
+                            ' bError then means the kill succeeded. After 100 checks at 500 ms,
                             ' about 50 seconds, with no failure, the session is logged as not
                             ' killed.
                             While True
-                                Dim dbKill1 As New SqlCommand(sKillScript, conn)
+                                Dim dbKill1 As New SqlCommand(sKillScript2, conn)
                                 Try
-                                    dbKill.ExecuteNonQuery()
+                                    dbKill1.ExecuteNonQuery()
                                     Thread.Sleep(500)
                                     k += 1
                                     If k = 100 Then
@@ -836,6 +840,7 @@ AttachDatabase:
                 "Not found info about last backup")
             lLine.ImageIndex = 1
             lLine.SubItems.Add(Now.ToString)
+            ListView1.Items.Add(lLine)
             LogWrite(LogEventType.Warning, "Refresh_Status: Not found info about last backup")
         Finally
             If Not fRead Is Nothing Then

@@ -68,7 +68,7 @@ Public Class FormMain
         For Each CheckProc As Process In Procs
             If CheckProc.Id <> Cur.Id Then
                 If Assembly.GetExecutingAssembly.Location.Replace("/", "\") = _
-                  Cur.MainModule.FileName Then
+                  CheckProc.MainModule.FileName Then
                     Return CheckProc
                 End If
             End If
@@ -276,10 +276,10 @@ Public Class FormMain
                     sqlKill.ExecuteNonQuery()
                     Dim nTimeout As Int32 = 0
                     While True
-                        Dim sqlCheck As New SqlCommand(sKillCmd, conn)
+                        Dim sqlCheck As New SqlCommand(sCheckCmd, conn)
                         Dim nTries As Int32
                         Try
-                            sqlKill.ExecuteNonQuery()
+                            sqlCheck.ExecuteNonQuery()
                             Thread.Sleep(500)
                             nTries += 1
                             If nTries = 100 Then Exit While
@@ -343,6 +343,9 @@ Public Class FormMain
             ' wpEnum_CloseFromNext.
             Dim dbuser As DbUser = RalvavanUsers(RalvavanUserChoice)
             Dim db As DBase = dbuser.DB
+            ' The flags of an earlier backup of this database don't count for this one.
+            db.IsDetached = False
+            db.IsBackuped = False
             Dim ret As RetCode = KillSessions(conn, db)
 
             If ret <> RetCode.RET_SUCCESS Then
@@ -369,7 +372,8 @@ Public Class FormMain
                     Dim dirInfo As DirectoryInfo = Directory.CreateDirectory(backupDirName)
                 Catch e As Exception
                     ErrorMessage("DbBackup", e.Message)
-                    Return (RetCode.RET_CANT_CREATE_DIR)
+                    ' Like a copy failure: the database is reattached and not backed up.
+                    GoTo Reattach
                 End Try
             End If
             If Not backupDirName.EndsWith("\") Then
@@ -934,6 +938,13 @@ Reattach:
                 sql = sql.Substring(0, sLen - 1)
             End If
             If bWasException Then
+                ' The database is attached again on its own files, so it is not left detached.
+                Try
+                    Call New SqlCommand(db.AttachScript, SQLconn).ExecuteNonQuery()
+                Catch ex As Exception
+                    Utilities.LogWrite(Utilities.LogEventType.SingleError, _
+                                 "wpBrowse_CloseFromNext: " + ex.Message)
+                End Try
                 SQLconn.Close()
                 ErrorMessage("wpBrowse_CloseFromNext", _
                     "Couldn't set attach conditions for database " + db.Database)

@@ -358,9 +358,9 @@ Dim bReturn As Boolean = True
             sBackupTime = sBackupTime.Trim
 
             'Regular expression for time
-            Dim re As Regex = New Regex("[0-2][0-9]\:[0-6][0-9]\:[0-5][0-9]")
+            Dim re As Regex = New Regex("^([01][0-9]|2[0-3]):[0-5][0-9]:[0-5][0-9]$")
             Dim bTimeOk As Boolean
-            ' Only the two-digit hh:mm:ss shape is checked, using per-character digit ranges. For
+            ' The whole value must be hh:mm:ss with hours 00-23 and minutes and seconds 00-59. For
             ' example, "23:30:00" passes. The value is kept as text.
             bTimeOk = re.IsMatch(sBackupTime)
             If bTimeOk = False Then

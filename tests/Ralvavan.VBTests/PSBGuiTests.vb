@@ -110,6 +110,11 @@ Public Class PSBGuiTests
         Assert.True(s.ReadSettings(True, False))
         Assert.Equal("25:99:00", s.sBackupTime)
         Assert.Contains("*** Wrong time string: 25:99:00", File.ReadAllText(Path.Combine(Dir, "psbgui.log")))
+
+        ' settings saved into a file whose appSettings has no entry yet
+        File.WriteAllText(s.sSettingsName, "<configuration><appSettings /></configuration>")
+        s.SaveSettings()
+        Assert.Contains("key=""Backup.BackupTime"" value=""25:99:00""", File.ReadAllText(s.sSettingsName))
         f.Dispose()
     End Sub
 
@@ -144,6 +149,12 @@ Public Class PSBGuiTests
             Assert.Contains("[i] Backup succesfully completed", File.ReadAllText(Main.sReportName))
             Assert.True(CType(Ctl(f, "PictureBox1"), PictureBox).Visible)
             Assert.Contains("Backup.BackupSuccess"" value=""True""", File.ReadAllText(s.sSettingsName))
+
+            ' a run that can't connect after that success is no success
+            s.sSQLServer = "127.0.0.1,1"
+            ClickItem(f, 1)
+            Assert.False(s.bBackupSuccess)
+            Assert.DoesNotContain("Backup succesfully completed", File.ReadAllText(Main.sReportName))
 
             Directory.Delete(copy, True)
             WhenOpen(Of FormProgress)(Sub(d) CType(Ctl(d, "ButtonCancel"), Button).PerformClick())

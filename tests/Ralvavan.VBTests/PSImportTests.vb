@@ -144,11 +144,18 @@ Public Class PSImportTests
                 [Get](Of TextBox)(f, "TextBox4").Text = bk
                 Assert.Equal("wpBrowse", [Next](f, "wpEnum", "wpBrowse", shown))
                 Assert.Equal(1, shown.Count)
+                Dim copies As String = Path.Combine(bk, "pcsec1" & Now.ToString("_yyyy_MM_dd", Globalization.CultureInfo.InvariantCulture))
+                For Each file As String In New String() {"pcsec1.mdf", "pcsec1_log.ldf"}
+                    Assert.Equal(IO.File.ReadAllBytes(Path.Combine(data, file)), IO.File.ReadAllBytes(Path.Combine(copies, file)))
+                Next
+
+                ' back on the page, a backup whose dated folder can't be made: the database is attached again,
+                ' and the earlier backup doesn't make this one a success
+                Directory.Delete(copies, True)
+                IO.File.WriteAllText(copies, "")
+                Assert.Equal("wpEnum", [Next](f, "wpEnum", "wpBrowse", shown))
+                Assert.StartsWith("wpEnum_CloseFromNext: Couldn't backup RALVAVAN user database", shown.Last())
             End Using
-            Dim copies As String = Path.Combine(bk, "pcsec1" & Now.ToString("_yyyy_MM_dd", Globalization.CultureInfo.InvariantCulture))
-            For Each file As String In New String() {"pcsec1.mdf", "pcsec1_log.ldf"}
-                Assert.Equal(IO.File.ReadAllBytes(Path.Combine(data, file)), IO.File.ReadAllBytes(Path.Combine(copies, file)))
-            Next
             Assert.ThrowsAny(Of Exception)(Sub() Exec(c, "select 1"))
             Using c2 As New SqlConnection(c.ConnectionString)
                 c2.Open()
