@@ -588,7 +588,7 @@ namespace RALVAVAN.WindowsImporter
 			else
 			{
 				// For example, "12 files and 3 folders are found".
-				this.lblProcessedInformation.Text = String.Format("{0} files and {1} folders are found in the \"folder:\n\n  \"" + userSelectedFolder + "\".", args.FilesProcessed, args.FoldersProcessed);
+				this.lblProcessedInformation.Text = String.Format("{0} files and {1} folders are found in the \"folder:\n\n  \"{2}\".", args.FilesProcessed, args.FoldersProcessed, userSelectedFolder);
 				this.Refresh();
 			}
 		}
@@ -611,7 +611,7 @@ namespace RALVAVAN.WindowsImporter
 					account = RALVAVAN_Account;
 				}
 
-				string message = "the folders scan inside \"" + folderBrowserDlg.SelectedPath + "\". Continue to upload to RALVAVAN database" + (account != "" ? ", account: " + account : "") + "?";
+				string message = "the folders scan inside \"" + userSelectedFolder + "\". Continue to upload to RALVAVAN database" + (account != "" ? ", account: " + account : "") + "?";
 				// A stopped scan still raises completion, so partial scan data can be uploaded
 				// after a warning.
 				if (isInterrupted == true)

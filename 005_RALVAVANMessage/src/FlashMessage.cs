@@ -28,13 +28,22 @@ namespace RALVAVAN.Message
             bool createNew;
             System.Threading.Mutex mutex = new System.Threading.Mutex(true, MutexName, out createNew);
 
+            // The notice only hides itself (after its time, or when the user closes it): then the
+            // message loop and the program end.
+            m.VisibleChanged += delegate { if (!m.Visible) Application.ExitThread(); };
             try {
                 // If another process holds the mutex, this waits up to one second, then returns
                 // false and Main ends without a message loop.
                 if (mutex.WaitOne(1000, false))
                 {
                     Application.Run(m);
+                    GC.KeepAlive(mutex);
                 }
+            }
+            catch (System.Threading.AbandonedMutexException)
+            {
+                // The instance that held the mutex ended without releasing it; this one owns it now.
+                Application.Run(m);
             }
             catch { }
         }

@@ -626,11 +626,10 @@ namespace SystemTrayIcon
             {
                 if (args[0].ToLower() == "quit")
                 {
-                    for (int i = 0; i < Process.GetProcessesByName("ObroNix").Length - 1; i++)
+                    // every other ObroNix process: the running instance and its browsers
+                    foreach (Process p in Process.GetProcessesByName("ObroNix"))
                     {
-
-                        Process p = Process.GetProcessesByName("ObroNix")[i];
-                        p.Kill();
+                        if (p.Id != Process.GetCurrentProcess().Id) p.Kill();
                     }
                     return;
                 }
@@ -638,12 +637,6 @@ namespace SystemTrayIcon
 
             #region make sure this instance is only instance running
 
-            // The form is constructed before the mutex check. Its constructor therefore runs,
-            // killing old File Sync and checking the licence, even in an instance that then exits.
-            Form_Main Form_Main_ = new Form_Main();
-
-
-            
             string RalvavanSwitchMutexName = "64884AA1-99E3-44b8-8F04-2B0C58E88D80";
 
             bool createdNew;
@@ -661,6 +654,9 @@ namespace SystemTrayIcon
                     return;
                 }
 
+                // The form is constructed after the mutex check: its constructor kills old File
+                // Sync and checks the licence, which a second instance must not do.
+                Form_Main Form_Main_ = new Form_Main();
                 Application.EnableVisualStyles();
                 Application.Run(Form_Main_);
 
@@ -1409,8 +1405,8 @@ namespace SystemTrayIcon
             if (isUltiCassiniPresent() && localUltiCassiniFlag == false && servers.ContainsKey("http://localhost:7756/") == false)
             { servers.Add("http://localhost:7756/", "Local: On this computer (port 7756)"); }
 
-            if (isIISPresent() && localIISFlag == false)
-            { servers.ContainsKey("http://localhost/"); }
+            if (isIISPresent() && localIISFlag == false && servers.ContainsKey("http://localhost/") == false)
+            { servers.Add("http://localhost/", "Local: On this computer (IIS)"); }
 
             // The online entry is always present after loading: it is added whenever the file does
             // not supply it.

@@ -113,8 +113,8 @@ namespace Ralvavan.Tests
             Environment.SetEnvironmentVariable("EXPLORER_LOG", explorerLog);
             string kept = AddAccount(), missing = AddAccount(), data = null;
             // Started the way a user starts it, and not as a child of this process (Mono names its own children by their start command).
-            Sh(Path.GetDirectoryName(Path.GetDirectoryName(new Uri(typeof(Form2).Assembly.CodeBase).LocalPath)) + "/run RALVAVAN.FlashMessage >/dev/null 2>&1 &");
-            Func<Process[]> flash = () => Process.GetProcessesByName("RALVAVAN.FlashMessage");
+            Sh(Path.GetDirectoryName(Path.GetDirectoryName(new Uri(typeof(Form2).Assembly.CodeBase).LocalPath)) + "/run LocalRalvavanAccounts >/dev/null 2>&1 &");
+            Func<Process[]> running = () => Process.GetProcessesByName("LocalRalvavanAccounts");
             try
             {
                 Directory.CreateDirectory(OldFolder + @"\Album Client");
@@ -130,14 +130,14 @@ namespace Ralvavan.Tests
                 Directory.CreateDirectory(SqlFolder + @"\MSSQL.1\MSSQL");
                 Sh("ln -s \"" + data + "\" \"/Microsoft SQL Server/MSSQL.1/MSSQL/Data\"");
                 File.WriteAllText(data + "/pcsec0.mdf", "");           // no account 0: an abandoned file
-                for (int i = 0; i < 100 && flash().Length == 0; i++) System.Threading.Thread.Sleep(100);
-                Assert.NotEmpty(flash());
+                for (int i = 0; i < 100 && running().Length == 0; i++) System.Threading.Thread.Sleep(100);
+                Assert.NotEmpty(running());
 
                 var texts = Answering(t => t.Contains("pcsec0.mdf") || t.Contains(OldFolder) ? "Yes" : t.StartsWith("Warning") ? "Ok" : "No",
                     () => TerminateProcesses.GetMethod("Main", BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, null));
 
-                for (int i = 0; i < 50 && flash().Length > 0; i++) System.Threading.Thread.Sleep(100);
-                Assert.Empty(flash());
+                for (int i = 0; i < 50 && running().Length > 0; i++) System.Threading.Thread.Sleep(100);
+                Assert.Empty(running());
                 Assert.False(Directory.Exists(OldFolder));
                 Assert.Contains(texts, t => t.Contains("pcsec0.mdf") && t.Contains("rename it as \"pcsec0_old.mdf\""));
                 Assert.False(File.Exists(data + "/pcsec0.mdf"));
@@ -152,7 +152,7 @@ namespace Ralvavan.Tests
             }
             finally
             {
-                foreach (Process p in flash()) p.Kill();
+                foreach (Process p in running()) p.Kill();
                 Environment.SetEnvironmentVariable("EXPLORER_LOG", null);
                 RemoveAccount(kept); RemoveAccount(missing);
                 if (data != null) using (var c = Open("master")) new SqlCommand("DROP DATABASE pcsec" + kept, c).ExecuteNonQuery();

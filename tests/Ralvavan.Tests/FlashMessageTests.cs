@@ -46,6 +46,8 @@ namespace Ralvavan.Tests
             {
                 Assert.True(PumpUntil(() => TrayTests.Xdotool("search --onlyvisible --name \"^RALVAVAN  Message$\"") != "", 10000));
                 Assert.False(p.HasExited);
+                // the notice hides itself after three seconds, and the program ends
+                Assert.True(p.WaitForExit(10000));
             }
             finally { if (!p.HasExited) p.Kill(); }
         }

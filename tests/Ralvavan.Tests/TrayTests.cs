@@ -39,7 +39,7 @@ namespace Ralvavan.Tests
 
         // Answers each message box shown (on any thread) while run runs and until expect of them were shown:
         // answer(text) gives "Yes", "No" or "Ok".
-        static List<string> Answering(Func<string, string> answer, Action run, int expect = 0)
+        internal static List<string> Answering(Func<string, string> answer, Action run, int expect = 0)
         {
             var texts = new List<string>();
             var seen = new HashSet<Form>();
@@ -66,7 +66,7 @@ namespace Ralvavan.Tests
             return texts;
         }
 
-        static List<string> Answering(Action run, int expect = 0) { return Answering(t => "Ok", run, expect); }
+        internal static List<string> Answering(Action run, int expect = 0) { return Answering(t => "Ok", run, expect); }
 
         // the server list file, with its current server and servers (url, nickname pairs); no servers: no file
         static void ServerList(string current, params string[] servers)
@@ -313,7 +313,7 @@ namespace Ralvavan.Tests
             ServerList("http://office.example/", "http://office.example/", "Office");
             string account = NewProcess.End(NewProcess.Start(this, nameof(AccountButtonCenter))).Trim().Split('\n').Last();
 
-            int tray = RunProgram("ObroNix"), accounts = 0;
+            int tray = RunProgram("ObroNix"), accounts = 0, otherBrowser = 0;
             var client = new System.Runtime.Remoting.Channels.Tcp.TcpClientChannel("tray-test", null);
             ChannelServices.RegisterChannel(client, false);
             try
@@ -331,13 +331,32 @@ namespace Ralvavan.Tests
                 Xdotool("mousemove --window " + browser + " " + account + " sleep 0.5 click 1");
                 accounts = StaysWithItsWindow("/bin/LocalRalvavanAccounts.exe", "RALVAVAN Local Accounts");
 
+                // quit ends every other ObroNix process: the tray and another browser process
+                otherBrowser = Sh("d=$(mktemp -d); cp /bin/sleep $d/ObroNix; $d/ObroNix 60 >/dev/null 2>&1 & echo $!");
                 Sh(Root + "/run ObroNix quit >/dev/null 2>&1");
-                Assert.True(Pump(() => !Alive(tray), 10000));
+                Assert.True(Pump(() => !Alive(tray) && !Alive(otherBrowser), 10000));
             }
             finally
             {
                 ChannelServices.UnregisterChannel(client);
-                foreach (int pid in new[] { tray, accounts }.Where(Alive)) Process.GetProcessById(pid).Kill();
+                foreach (int pid in new[] { tray, accounts, otherBrowser }.Where(p => p != 0 && Alive(p))) Process.GetProcessById(pid).Kill();
+            }
+        }
+
+        // Named mutexes are process-local under Mono: the second start is Main in a process that holds the mutex.
+        // It only points to the tray icon: no form, so no licence check.
+        [Fact]
+        public void ASecondStartOnlyPointsToTheRunningOne()
+        {
+            if (NewProcess.Run(this)) return;
+            bool created;
+            using (new Mutex(true, "64884AA1-99E3-44b8-8F04-2B0C58E88D80", out created))
+            {
+                var main = new Thread(() => typeof(Form_Main).GetMethod("Main", Any).Invoke(null, new object[] { new string[0] }));
+                main.SetApartmentState(ApartmentState.STA);
+                var shown = Answering(() => { main.Start(); Assert.True(main.Join(20000)); }, 1);
+                Assert.Contains("has been launched in the System Tray", Assert.Single(shown));
+                Assert.DoesNotContain(Application.OpenForms.Cast<Form>(), f => f.GetType().FullName == "CherryTomato_Server.MainForm");
             }
         }
 

@@ -254,11 +254,12 @@ namespace Ralvavan.Tests
             }
         }
 
-        // Browse Folder writes the report; View XML Report hands its path to %SystemRoot%\system32\notepad.exe
+        // Browse Folder writes the report (of a folder with braces in its name); View XML Report hands its path to
+        // %SystemRoot%\system32\notepad.exe
         [Fact]
         public void ViewReportShowsTheScannedReportInNotepad()
         {
-            string root = Tree("a.txt");
+            string root = Path.Combine(Tree("{2009}/a.txt"), "{2009}");
             string record = Path.GetTempFileName();
             Environment.SetEnvironmentVariable("NOTEPAD_RECORD", record);
             fmMain.userSelectedFolder = root;
@@ -284,7 +285,7 @@ namespace Ralvavan.Tests
                 Environment.SetEnvironmentVariable("NOTEPAD_RECORD", null);
                 File.Delete(record);
                 Detach(f);
-                Directory.Delete(Path.GetDirectoryName(root), true);
+                Directory.Delete(Path.GetDirectoryName(Path.GetDirectoryName(root)), true);
             }
         }
 
