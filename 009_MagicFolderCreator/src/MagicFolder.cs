@@ -1298,7 +1298,7 @@ namespace MagicFolderCreator
 								default:
 									break;
 							}
-							if (command.CommandText != null)
+							if (!string.IsNullOrEmpty(command.CommandText))
 							{
 								command.Parameters["@pLocalID"].Value = iUriLocalID;
 								command.Parameters["@pOldPath"].Value = uri.OldPath;
@@ -1310,15 +1310,15 @@ namespace MagicFolderCreator
 								command.ExecuteNonQuery();
 							}
 
-							// After a folder rename, each file whose stored path starts with the
-							// old folder path gets a new path: the new folder path plus the file's
-							// own name. With OldPath "C:\a" and Path "C:\b", "C:\a\x.txt" becomes
-							// "C:\b\x.txt".
+							// After a folder rename, each file stored under the old folder gets a
+							// new path: the new folder path plus the rest of its old path. With
+							// OldPath "C:\a" and Path "C:\b", "C:\a\s\x.txt" becomes "C:\b\s\x.txt";
+							// "C:\ab\x.txt" is not under "C:\a".
 							if (uri.Type == FolderType)
 							{
 								ArrayList fileLocalIDArray = new ArrayList();
-								string fileLocalIDQuery = "IF EXISTS(SELECT TOP 1 LocalID FROM FileTable WHERE Path LIKE @pOldPath + '%')";
-								fileLocalIDQuery += " SELECT ALL LocalID From FileTable WHERE Path LIKE @pOldPath + '%'";
+								string fileLocalIDQuery = "IF EXISTS(SELECT TOP 1 LocalID FROM FileTable WHERE SUBSTRING(Path, 1, LEN(@pOldPath) + 1) = @pOldPath + '\\')";
+								fileLocalIDQuery += " SELECT ALL LocalID From FileTable WHERE SUBSTRING(Path, 1, LEN(@pOldPath) + 1) = @pOldPath + '\\'";
 								fileLocalIDQuery += " ELSE SELECT 0 LocalID";
 								command.CommandText = fileLocalIDQuery;
 								// The reader must be closed before the command runs again on the
@@ -1351,7 +1351,7 @@ namespace MagicFolderCreator
 									fileLocalIDQuery = fileLocalIDQuery + "SET Path=@pNewPath";
 									fileLocalIDQuery = fileLocalIDQuery+" WHERE LocalID=" + localID;
 
-									command.Parameters["@pNewPath"].Value = uri.Path+"\\"+Path.GetFileName(oldFilePath);
+									command.Parameters["@pNewPath"].Value = uri.Path + oldFilePath.Substring(uri.OldPath.Length);
 									command.CommandText = fileLocalIDQuery;
 									command.ExecuteNonQuery();
 								}

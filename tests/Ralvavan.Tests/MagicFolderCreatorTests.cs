@@ -136,6 +136,22 @@ namespace Ralvavan.Tests
             rename.AddUri(@"C:\Docs\Taxes\return.pdf", "", @"C:\Docs\Taxes\return 2009.pdf");
             Assert.True(rename.RenameUriToDatabase());
             Assert.Equal(new[] { @"C:\Docs\Taxes\return.pdf" }, Paths(folder.SearchFilesInDatabase("return")));
+            // a renamed folder's files keep their subfolders; a sibling folder whose name starts alike keeps its files
+            var more = new MagicFolder();
+            more.addTopic("Docs");
+            more.Save();
+            more.AddUri(@"C:\Docs\Taxes\2009\receipt.pdf");
+            more.AddUri(@"C:\Docs\Taxes_old\receipt.pdf");
+            Assert.True(more.SaveUriToDatabase());
+            rename = new MagicFolder();
+            rename.AddUri(@"C:\Docs\Tax", "", @"C:\Docs\Taxes");
+            Assert.True(rename.RenameUriToDatabase());
+            foreach (string path in new[] { @"C:\Docs\Tax\return.pdf", @"C:\Docs\Tax\2009\receipt.pdf", @"C:\Docs\Taxes_old\receipt.pdf" })
+                Assert.Equal(1, Convert.ToInt32(Scalar(db, "SELECT COUNT(*) FROM FileTable WHERE Path=@p0", path)));
+            // a web page's rename has no statement of its own, and goes through
+            rename = new MagicFolder();
+            rename.AddUri("http://example.org/tax2", "", "http://example.org/tax");
+            Assert.True(rename.RenameUriToDatabase());
 
             var wipe = new MagicFolder();
             wipe.AddUri("http://example.org/tax");
