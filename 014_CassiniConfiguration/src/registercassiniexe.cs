@@ -17,8 +17,8 @@ namespace CassiniConfiguration {
             cassiniExist = CassiniRegister.Cassini_exist();
             string ralvavanRootLocation = "";
 
-            // Any exception, including a missing registry key returning null from OpenSubKey, is
-            // swallowed, so the process exits without reporting failure.
+            // Any exception, including a missing registry key returning null from OpenSubKey, ends
+            // the process with exit code 1.
             try {
 
                 if (cassiniExist == true) {
@@ -30,11 +30,11 @@ namespace CassiniConfiguration {
                                 ralvavanRootLocation = args[0];
                             }
                         } else if (args[0].ToLower() == "unregister") {
-                            // After unregistering, execution continues, so the hosted address
-                            // written here is overwritten below.
+                            // After unregistering, the hosted address stays the server location.
                             CassiniRegister.unregister();
                             RegistryKey key1 = Registry.CurrentUser.OpenSubKey("Software\\Ralvavan\\PCSecretary", true);
                             key1.SetValue("ServerLocation", "http://photos.example/admin/");
+                            return;
                         }
                     }
                     if (ralvavanRootLocation != "") {
@@ -46,12 +46,15 @@ namespace CassiniConfiguration {
                     }
 
                     RegistryKey key2 = Registry.CurrentUser.OpenSubKey("Software\\Ralvavan\\PCSecretary", true);
-                    key2.SetValue("ServerLocation", CassiniRegister.ralvavanServerPath());
+                    // not after a registration that failed on both tries
+                    if (CassiniRegister.isRalvavanRegistered())
+                        key2.SetValue("ServerLocation", CassiniRegister.ralvavanServerPath());
                 } else {
                     RegistryKey key3 = Registry.CurrentUser.OpenSubKey("Software\\Ralvavan\\PCSecretary", true);
                     key3.SetValue("ServerLocation", "http://localhost/admin/");
                 }
             } catch {
+                Environment.ExitCode = 1;
             }
         }
     }

@@ -72,11 +72,18 @@ public class CassiniRegister : Metabase
 
 	static public bool Cassini_exist()
 		{
-		// Checks only that the proxy field is set; no call reaches the server.
+		// The configuration service answers only where the Cassini server is installed.
 		if (ultiDevCassini_WebServices == null)
 			return false;
-		else
-			return true;
+		try
+			{
+			ultiDevCassini_WebServices.GetApplicationUrl(_guid);
+			}
+		catch
+			{
+			return false;
+			}
+		return true;
 		}
 
 	public static Guid _guid = new Guid("{b70f2b74-a32f-42d5-92d6-cccfb684467f}");

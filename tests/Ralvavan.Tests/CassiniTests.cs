@@ -67,11 +67,11 @@ namespace Ralvavan.Tests
         }
 
         [Fact]
-        public void UnregisterRemovesTheApplicationThenTheProgramRegistersTheDefaultAgain()
+        public void UnregisterRemovesTheApplicationAndPointsAtTheHostedServer()
         {
             RunRegisterCasini(Folder("ralvavan-wwwroot3"));
-            Assert.Equal("http://localhost:7756/admin/", RunRegisterCasini("unregister"));
-            Assert.Equal(DefaultRoot, RegisteredPath());
+            Assert.Equal("http://photos.example/admin/", RunRegisterCasini("unregister"));
+            Assert.False(CassiniRegister.isRalvavanRegistered());
         }
 
         [Fact]

@@ -22,7 +22,7 @@ namespace Ralvavan.Tests
         }
 
         [Fact]
-        public void ServerTypeChoosesTheSubkeyAndSql2005IsNotMirrored()
+        public void ServerTypeChoosesTheSubkeyAndMirrorsTheLocation()
         {
             var r = new Registry2();
             Registry2.SetValue(Key, "CurrentServerType", "vistaDB");
@@ -40,7 +40,7 @@ namespace Ralvavan.Tests
             Registry2.serverLocation = "http://b/";
             Registry2.ConnectionString = "cs2005";
             Assert.Equal("http://b/", Registry2.serverLocation);
-            Assert.Equal("http://a/", Registry.serverLocation);
+            Assert.Equal("http://b/", Registry.serverLocation);
             Assert.Equal("cs2005", Registry2.GetValue(Key + @"\sql2005", "ConnectionString"));
             r.currentServerType = Registry2.serverType.sql2000;
         }

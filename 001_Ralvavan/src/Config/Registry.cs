@@ -41,8 +41,7 @@ namespace Ralvavan.Config
         // write any setting from current user part of the Registry
         public static void SetValue(string sKeyName, string sName, string sValue)
         {
-            // If both the open and the create fail, the finally block throws a
-            // NullReferenceException on RK.
+            // If both the open and the create fail, RK stays null and nothing is closed.
             RegistryKey RK = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(sKeyName, true);
             try
             {
@@ -59,7 +58,7 @@ namespace Ralvavan.Config
             }
             finally
             {
-                RK.Close();
+                if (RK != null) RK.Close();
             }
         }
         // functions to actually access any value.

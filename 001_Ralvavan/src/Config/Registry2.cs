@@ -68,7 +68,7 @@ namespace Ralvavan.Config
             {
                 // Also runs when the open and the create both failed, in which case RK is null.
                 // The key is closed a second time after the Close in the try block.
-                RK.Close();
+                if (RK != null) RK.Close();
             }
         }
         /// <summary>
@@ -180,9 +180,7 @@ namespace Ralvavan.Config
                     case serverType.sql2005:
                         Registry2.SetValue(@"Software\Ralvavan\PCSecretary\sql2005",
                             "ServerLocation", value);
-                        // For sql2005 this returns early, so only the sql2005 subkey is written.
-                        // The other types also copy the value to the shared PCSecretary key below.
-                        return;
+                        break;
                     case serverType.vistDB:
                         Registry2.SetValue(@"Software\Ralvavan\PCSecretary\vistadb",
                             "ServerLocation", value);
