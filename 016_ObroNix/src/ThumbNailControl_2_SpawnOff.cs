@@ -263,7 +263,7 @@ namespace ObroNix
                        tempfile +=   "<a href=\"" + item + "\">" + item + "</a> </br>";
                     }
                     tempfile += "</body></html>";
-                    d.SetData(DataFormats.Html, tempfile);
+                    d.SetData(DataFormats.Html, clipboardHtml(tempfile));
 
 
                     Clipboard.SetDataObject(d);
@@ -342,12 +342,6 @@ namespace ObroNix
                             e.CancelEdit = true;
                             return;
                         }
-                        // The entry and row are pointed at the new path before the disk move. If
-                        // the move throws, CancelEdit restores only the label text.
-                        thumbnail.path = new_fileName;
-                        listView1.Items[e.Item].SubItems[2].Text = new_fileName;
-
-                        listView1.Items[e.Item].Tag = new_fileName;
                         try
                         {
                             if (System.IO.File.Exists(ori_filenam))
@@ -365,6 +359,11 @@ namespace ObroNix
                             MessageBox.Show("Unable to rename file " + oldName + " to " + filenam);
                             return;
                         }
+                        // The entry and row are pointed at the new path once the disk move is done.
+                        thumbnail.path = new_fileName;
+                        listView1.Items[e.Item].SubItems[2].Text = new_fileName;
+
+                        listView1.Items[e.Item].Tag = new_fileName;
                         // The entry is re-keyed under the new path because thumbList is keyed by
                         // lower-case path.
                         thumbList.Items.Remove(ori_filenam);
@@ -1679,7 +1678,7 @@ namespace ObroNix
                         tempfile += "<a href=\"" + item + "\">" + item + "</a> <br/>";
                     }
                     tempfile += "</body></html>";
-                    d.SetData(DataFormats.Html, tempfile);
+                    d.SetData(DataFormats.Html, clipboardHtml(tempfile));
 
 
                     Clipboard.SetDataObject(d);
@@ -1694,6 +1693,16 @@ namespace ObroNix
         }
 
 
+
+        /// <summary>
+        /// Clipboard HTML: a header with the byte offsets of the markup, then the markup.
+        /// </summary>
+        private static string clipboardHtml(string html)
+        {
+            string header = "Version:0.9\r\nStartHTML:{0:D10}\r\nEndHTML:{1:D10}\r\nStartFragment:{0:D10}\r\nEndFragment:{1:D10}\r\n";
+            int start = string.Format(header, 0, 0).Length;
+            return string.Format(header, start, start + Encoding.UTF8.GetByteCount(html)) + html;
+        }
 
         /*
          *  Paste from clipboard
@@ -1718,9 +1727,9 @@ namespace ObroNix
                 {
 
 
-                    // The clipboard HTML must be well-formed XML with an <html> root. Otherwise
-                    // the paste is dropped silently in the catch.
-                    xm.LoadXml(tempstore);
+                    // The markup after the clipboard header must be well-formed XML with an <html>
+                    // root. Otherwise the paste is dropped silently in the catch.
+                    xm.LoadXml(tempstore.Substring(Math.Max(0, tempstore.IndexOf("<html", StringComparison.OrdinalIgnoreCase))));
                     XmlNodeList xnList = xm.GetElementsByTagName("html");
 
                     XmlNodeList xnLbody = xnList[0].ChildNodes;

@@ -202,6 +202,11 @@ namespace Ralvavan.Tests
             Assert.False(t.Contains(d + @"\New.txt"));
             t.Add(d + @"\New.txt");
             Assert.Equal(3, t.listView1.Items.Count);
+            // a rename that the disk refuses (a folder has that name) leaves the row on its file
+            Directory.CreateDirectory(Path.Combine(d, "taken.txt"));
+            var refused = TrayTests.Answering(() => Call(t, "listView1_AfterLabelEdit", t, new LabelEditEventArgs(Select(t, "open.txt").Index, "taken.txt")), 1);
+            Assert.Equal("Unable to rename file open.txt to taken.txt", Assert.Single(refused));
+            Assert.Equal(Path.Combine(d, "open.txt"), Select(t, "open.txt").Tag);
 
             // Open and "open the containing folder" go through explorer.exe
             Select(t, "open.txt");
@@ -261,6 +266,13 @@ namespace Ralvavan.Tests
             Call(other, "pasteToolStripMenuItem_Click_1", other, EventArgs.Empty);
             Assert.True(other.Contains("http://albums.example/"));
             Assert.Equal(2, t.listView1.Items.Count);
+            // clipboard HTML: a header with the markup's byte offsets, then the markup, as other programs give it too
+            string html = (string)Clipboard.GetData(DataFormats.Html);
+            int start = int.Parse(html.Split(new[] { "StartHTML:" }, StringSplitOptions.None)[1].Substring(0, 10));
+            Assert.StartsWith("<html>", html.Substring(start));
+            Clipboard.SetData(DataFormats.Html, html.Replace("http://albums.example/", "http://photos.example/"));
+            Call(other, "pasteToolStripMenuItem_Click_1", other, EventArgs.Empty);
+            Assert.True(other.Contains("http://photos.example/"));
             t.Dispose();
             other.Dispose();
         }
