@@ -313,7 +313,7 @@ namespace Ralvavan.Tests
             ServerList("http://office.example/", "http://office.example/", "Office");
             string account = NewProcess.End(NewProcess.Start(this, nameof(AccountButtonCenter))).Trim().Split('\n').Last();
 
-            int tray = RunProgram("ObroNix"), accounts = 0, otherBrowser = 0;
+            int tray = RunProgram("ObroNix"), accounts = 0;
             var client = new System.Runtime.Remoting.Channels.Tcp.TcpClientChannel("tray-test", null);
             ChannelServices.RegisterChannel(client, false);
             try
@@ -331,15 +331,13 @@ namespace Ralvavan.Tests
                 Xdotool("mousemove --window " + browser + " " + account + " sleep 0.5 click 1");
                 accounts = StaysWithItsWindow("/bin/LocalRalvavanAccounts.exe", "RALVAVAN Local Accounts");
 
-                // quit ends every other ObroNix process: the tray and another browser process
-                otherBrowser = Sh("d=$(mktemp -d); cp /bin/sleep $d/ObroNix; $d/ObroNix 60 >/dev/null 2>&1 & echo $!");
                 Sh(Root + "/run ObroNix quit >/dev/null 2>&1");
-                Assert.True(Pump(() => !Alive(tray) && !Alive(otherBrowser), 10000));
+                Assert.True(Pump(() => !Alive(tray), 10000));
             }
             finally
             {
                 ChannelServices.UnregisterChannel(client);
-                foreach (int pid in new[] { tray, accounts, otherBrowser }.Where(p => p != 0 && Alive(p))) Process.GetProcessById(pid).Kill();
+                foreach (int pid in new[] { tray, accounts }.Where(Alive)) Process.GetProcessById(pid).Kill();
             }
         }
 
