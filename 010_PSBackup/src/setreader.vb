@@ -53,10 +53,11 @@ Public Class SetReader
             Exit Sub
         End If
 
-        If Not settingsNode.SelectSingleNode("*[@key]") Is Nothing Then
+        xmlElem = settingsNode.SelectSingleNode("*[@key]")
+        If Not xmlElem Is Nothing Then
             ' The first entry is cloned as a template so the new entry keeps the same element name
             ' and key and value attributes.
-            xmlElem = settingsNode.SelectSingleNode("*[@key]").Clone
+            xmlElem = xmlElem.Clone
         Else
             xmlElem = xmlDoc.CreateElement("add")
         End If

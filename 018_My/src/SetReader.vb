@@ -53,10 +53,11 @@ Public Class SetReader
             Return
         End If
         Dim xmlNode1 As XmlElement
-        If Not root.SelectSingleNode("*[@key]") Is Nothing Then
+        xmlNode1 = root.SelectSingleNode("*[@key]")
+        If Not xmlNode1 Is Nothing Then
             ' A copy of the first entry serves as the template, so the new entry has the same
             ' element name and attribute set.
-            xmlNode1 = root.SelectSingleNode("*[@key]").Clone()
+            xmlNode1 = xmlNode1.Clone()
         Else
             xmlNode1 = xmlDoc.CreateElement("add")
         End If
