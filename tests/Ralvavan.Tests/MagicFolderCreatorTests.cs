@@ -31,13 +31,13 @@ namespace Ralvavan.Tests
         }
 
         // An account in PCSecretary.UserTable and its database pcsec<UserID>, made by PSUmgr's own
-        // FormAdd script (013_part/src/FormAdd.cs, run batch by batch on GO as FormAdd does).
+        // FormAdd script (PSUmgr/src/FormAdd.cs, run batch by batch on GO as FormAdd does).
         static long CreateAccount(string email)
         {
             Scalar("PCSecretary", "INSERT INTO UserTable(FirstName, LastName, Email, Password, Status, TOKEN, SecretToken) VALUES('T', 'U', @p0, 'X', 2147483647, 'T', 'S')", email);
             long uid = Convert.ToInt64(Scalar("PCSecretary", "SELECT UserID FROM UserTable WHERE Email=@p0", email));
             string root = Path.GetDirectoryName(Path.GetDirectoryName(new Uri(typeof(MagicFolder).Assembly.CodeBase).LocalPath));
-            string src = File.ReadAllText(Path.Combine(root, "013_part/src/FormAdd.cs"));
+            string src = File.ReadAllText(Path.Combine(root, "PSUmgr/src/FormAdd.cs"));
             int start = src.IndexOf("sCreateDatabase = new String[]");
             string block = src.Substring(start, src.IndexOf("};", start) - start);
             using (var c = new SqlConnection(Server))
