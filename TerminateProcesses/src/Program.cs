@@ -19,7 +19,7 @@ namespace TerminateProcesses
         /// Shared scratch list filled by getFolders. Each user clears it first, because both
         /// cleanup passes reuse it.
         /// </summary>
-        public static ArrayList ARRAY = new ArrayList();
+        public static ArrayList folderList = new ArrayList();
       
         [STAThread]
         static void Main()
@@ -30,7 +30,7 @@ namespace TerminateProcesses
             pro.kill_RalvavanProcesses();
 
             pro.delete_OldRALVAVANFiles();
-            pro.rename_AbandonP_csecDatabaseFiles();
+            pro.rename_AbandonPcsecDatabaseFiles();
             System.Diagnostics.Process.Start("Explorer.exe", "http://www.ralvavan.example/site/follow me.shtml"); 
             // CreateDirectory also creates this parent folder when a subfolder is created under
             // it.
@@ -100,16 +100,16 @@ namespace TerminateProcesses
 
         void delete_OldRALVAVANFiles()
         {
-            string debugstr = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + "\\RALVAVAN";
-            if (!Directory.Exists(debugstr))
+            string oldAppFolder = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + "\\RALVAVAN";
+            if (!Directory.Exists(oldAppFolder))
                 return;
 
             // Cleared so that getFolders lists only this tree.
-            ARRAY.RemoveRange(0, ARRAY.Count);
-            ARRAY.Add(debugstr);
-            getFolders(debugstr);
+            folderList.RemoveRange(0, folderList.Count);
+            folderList.Add(oldAppFolder);
+            getFolders(oldAppFolder);
 
-            DialogResult d = MessageBox.Show("Found an old RALVAVAN application folder \n(" + debugstr + ")\n that was not cleanup by Windows Installer. Do you want to remove it?",
+            DialogResult d = MessageBox.Show("Found an old RALVAVAN application folder \n(" + oldAppFolder + ")\n that was not cleanup by Windows Installer. Do you want to remove it?",
                 "RALVAVAN Installer Preparation", MessageBoxButtons.YesNo);
             if (d == DialogResult.No)
             {
@@ -119,8 +119,8 @@ namespace TerminateProcesses
 
             // getFolders adds each parent before its children; reversed, each folder is emptied
             // and deleted after its subfolders.
-            ARRAY.Reverse();
-            foreach (string s in ARRAY)
+            folderList.Reverse();
+            foreach (string s in folderList)
             {
                 if (Directory.Exists(s))
                 {
@@ -192,12 +192,12 @@ namespace TerminateProcesses
 
         }
 
-        void rename_AbandonP_csecDatabaseFiles()
+        void rename_AbandonPcsecDatabaseFiles()
         {
             string sqlPath = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + @"\Microsoft SQL Server";
             // Cleared so that the SQL Server folder list does not carry entries from the earlier
             // scan.
-            ARRAY.RemoveRange(0, ARRAY.Count);
+            folderList.RemoveRange(0, folderList.Count);
 
 
             ArrayList dataFolders = new ArrayList();
@@ -206,7 +206,7 @@ namespace TerminateProcesses
             {
                 getFolders(sqlPath);
                 // Picks up every folder named "data" at any depth, ignoring case.
-                foreach (string s in ARRAY)
+                foreach (string s in folderList)
                     if(Path.GetFileName(s).ToLower()=="data")
                         dataFolders.Add(s);
             }
@@ -224,19 +224,19 @@ namespace TerminateProcesses
                 // searched.
                 if (fileArray != null)
                 {
-                    bool b = false;
+                    bool foundPcsec = false;
                     foreach (string f in fileArray)
                     {
                         // Only files whose names begin with "pcsec" (ignoring case) are candidates
                         // for moving.
                         if (Path.GetFileName(f).ToLower().StartsWith("pcsec") )
                         {
-                            b = true;
+                            foundPcsec = true;
                             pcsecFiles.Add(f);
                         }
                     }
 
-                    if (b)
+                    if (foundPcsec)
                     {
                         ArrayList userIDs = new ArrayList();
                         // A data folder whose path contains "mssql.1" takes its accounts from
@@ -289,18 +289,18 @@ namespace TerminateProcesses
 
                         foreach (string f in pcsecFiles)
                         {
-                            bool b1 = false;
+                            bool registered = false;
                             // Case-insensitive path match against the registered list.
                             foreach (string v in validpcsec)
                             {
                                 if (f.ToLower() == v.ToLower())
                                 {
-                                    b1 = true;
+                                    registered = true;
                                     break;
                                 }
                             }
 
-                            if (!b1)
+                            if (!registered)
                             {
                                 DialogResult d = MessageBox.Show("An old RALVAVAN database \"" + f + "\" is found but it is not registered in the database.\nIt will cause a problem in the future.\nOk to rename it as \"" + Path.GetFileNameWithoutExtension(f) + "_old" + Path.GetExtension(f) + "\"?",
                                     "Unregistered RALVAVAN database file found", MessageBoxButtons.YesNo);
@@ -343,8 +343,8 @@ namespace TerminateProcesses
                         // check if all userIDs has corresponding pcse
                         foreach (string id in userIDs)
                         {
-                            bool b1 = false;
-                            bool b2 = false;
+                            bool hasMdf = false;
+                            bool hasLdf = false;
 
                             foreach (string v in validpcsec)
                             {
@@ -353,12 +353,12 @@ namespace TerminateProcesses
                                 // among the registered files. If either one is missing, a warning
                                 // is shown.
                                 if (("pcsec" + id + ".mdf").ToLower() == vb)
-                                    b1 = true;
+                                    hasMdf = true;
                                 else if (("pcsec" + id + "_log.ldf").ToLower() == vb)
-                                    b2 = true;
+                                    hasLdf = true;
                             }
 
-                            if ( !b1 || !b2)
+                            if ( !hasMdf || !hasLdf)
                             {
                                 MessageBox.Show("Warning:\nAn old RALVAVAN account ID=" + id + 
                                     " does not have an RALVAVAN database file. This could be an issue for this installation.\n" +
@@ -388,7 +388,7 @@ namespace TerminateProcesses
             string[] folderArray = Directory.GetDirectories(parentFolder);
             foreach (string s in folderArray)
             {
-                ARRAY.Add(s);
+                folderList.Add(s);
                 getFolders(s);
             }
         }

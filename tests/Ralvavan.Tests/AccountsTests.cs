@@ -174,7 +174,7 @@ namespace Ralvavan.Tests
                 var texts = Answering(t => t.StartsWith("Warning") ? "Ok" : "No", () =>
                 {
                     TerminateProcesses.GetMethod("delete_OldRALVAVANFiles", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(program, null);
-                    TerminateProcesses.GetMethod("rename_AbandonP_csecDatabaseFiles", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(program, null);
+                    TerminateProcesses.GetMethod("rename_AbandonPcsecDatabaseFiles", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(program, null);
                 });
                 Assert.True(Directory.Exists(OldFolder));
                 Assert.Contains(texts, t => t.StartsWith("Warning****\nThe presense of old RALVAVAN application files"));
