@@ -24,7 +24,7 @@ namespace SystemTrayIcon
 
         private ObroNix.Form_browser form_browser;
 
-        public string crruentServerName;
+        public string currentServerName;
         public string currentServerURL;
 
         private System.Windows.Forms.NotifyIcon notifyIcon1;
@@ -909,14 +909,14 @@ namespace SystemTrayIcon
             else
             {
 
-                 string reMoreURL = url + "admin/";
-                 currentServerURL = reMoreURL;
+                 string remoteURL = url + "admin/";
+                 currentServerURL = remoteURL;
                 
-                Ralvavan.Config.Registry2.serverLocation = reMoreURL;
+                Ralvavan.Config.Registry2.serverLocation = remoteURL;
 
                 form_browser.HideThumbnails();
 
-                form_browser.ConnectToServer(reMoreURL);
+                form_browser.ConnectToServer(remoteURL);
 
                 form_browser.Show();
                 form_browser.Activate();
@@ -1344,7 +1344,7 @@ namespace SystemTrayIcon
                 {
                     label_currentServer.Text = nodeRoot.Attributes["CurrentServerName"].Value.ToString();
                     label_currentServer.Tag = nodeRoot.Attributes["CurrentServerURL"].Value.ToString();
-                    crruentServerName =  nodeRoot.Attributes["CurrentServerName"].Value.ToString();
+                    currentServerName =  nodeRoot.Attributes["CurrentServerName"].Value.ToString();
                     currentServerURL = nodeRoot.Attributes["CurrentServerURL"].Value.ToString();
                 }
                 catch(Exception e)
@@ -1421,7 +1421,7 @@ namespace SystemTrayIcon
         /// </summary>
         public bool isUltiCassiniPresent()
         {
-            bool w_temp = false;
+            bool w_present = false;
             //check if ultiCassini exists
             // C:\Program Files\Ralvavan\one album server\WWWROOT\Admin\adminframe.aspx
             // C:\Program Files\UltiDev\Cassini Web Server for ASP.NET 2.0\UltiDevCassinWebServer2.exe
@@ -1433,9 +1433,9 @@ namespace SystemTrayIcon
            
     
             if (File.Exists(w_path) && File.Exists(w_path2)){
-                    w_temp = true; // OAS WEBsite Registered.
+                    w_present = true; // OAS WEBsite Registered.
                 }
-            return w_temp;
+            return w_present;
         }
 
         /// <summary>
@@ -1527,14 +1527,14 @@ namespace SystemTrayIcon
         private void toolStripMenuItem1_notebook_Click(object sender, EventArgs e)
         {
             String strAppStartup = Application.StartupPath + Path.DirectorySeparatorChar;
-            String fileSyncLocal = strAppStartup + "belretra.exe";
+            String notebookFile = strAppStartup + "belretra.exe";
 
-            if (File.Exists(fileSyncLocal) == true)
+            if (File.Exists(notebookFile) == true)
             {
 
                 Process p = new Process();
 
-                p.StartInfo.FileName = fileSyncLocal;
+                p.StartInfo.FileName = notebookFile;
 
                 p.Start();
 
@@ -1545,14 +1545,14 @@ namespace SystemTrayIcon
 
             strAppStartup = Ralvavan.Config.Registry2.clientLocation;
 
-            fileSyncLocal = strAppStartup + "belretra.exe";
+            notebookFile = strAppStartup + "belretra.exe";
 
-            if (File.Exists(fileSyncLocal) == true)
+            if (File.Exists(notebookFile) == true)
             {
 
                 Process p = new Process();
 
-                p.StartInfo.FileName = fileSyncLocal;
+                p.StartInfo.FileName = notebookFile;
 
                 p.Start();
 
