@@ -1240,7 +1240,7 @@ namespace SystemTrayIcon
             {
                 if (servers.ContainsKey(listView1.SelectedItems[0].Tag.ToString().ToLower()) == true)
                 {
-                    string server_name = e.Label.ToString();
+                    string server_name = e.Label;
 
                     // An empty nickname is refused and the row keeps its old text.
                     if (server_name == "")
@@ -1342,10 +1342,10 @@ namespace SystemTrayIcon
                 // The message is shown and the server entries below are still read.
                 try
                 {
-                    label_currentServer.Text = nodeRoot.Attributes["CurrentServerName"].Value.ToString();
-                    label_currentServer.Tag = nodeRoot.Attributes["CurrentServerURL"].Value.ToString();
-                    currentServerName =  nodeRoot.Attributes["CurrentServerName"].Value.ToString();
-                    currentServerURL = nodeRoot.Attributes["CurrentServerURL"].Value.ToString();
+                    label_currentServer.Text = nodeRoot.Attributes["CurrentServerName"].Value;
+                    label_currentServer.Tag = nodeRoot.Attributes["CurrentServerURL"].Value;
+                    currentServerName =  nodeRoot.Attributes["CurrentServerName"].Value;
+                    currentServerURL = nodeRoot.Attributes["CurrentServerURL"].Value;
                 }
                 catch(Exception e)
                 {
@@ -1366,13 +1366,13 @@ namespace SystemTrayIcon
                         // That one node is skipped and the rest are still loaded.
                         try
                         {
-                            if (node.Attributes["Name"].Value.ToString() != ""
-                                && node.Attributes["URL"].Value.ToString() != ""
-                                && node.Attributes["URL"].Value.ToString().ToLower().StartsWith("http://") == true)
+                            if (node.Attributes["Name"].Value != ""
+                                && node.Attributes["URL"].Value != ""
+                                && node.Attributes["URL"].Value.ToLower().StartsWith("http://") == true)
                             {
                             //flag up vital server nodes to see if they must be added back to list
                             
-                                if (node.Attributes["URL"].Value.ToString().ToLower().IndexOf("http://localhost/7756/") > 0)
+                                if (node.Attributes["URL"].Value.ToLower().IndexOf("http://localhost/7756/") > 0)
                                     { localUltiCassiniFlag = true;   }
 
                                 else if (node.Attributes["URL"].ToString().ToLower().IndexOf("http://albums.example/") > 0)
@@ -1386,7 +1386,7 @@ namespace SystemTrayIcon
                                     // Keys are stored lower-cased. The remove, connect and rename
                                     // handlers lower-case the selected tag before looking it up,
                                     // so they match this form.
-                                    servers.Add(node.Attributes["URL"].Value.ToString().ToLower(), node.Attributes["Name"].Value.ToString());
+                                    servers.Add(node.Attributes["URL"].Value.ToLower(), node.Attributes["Name"].Value);
                                 }
                             }
                     }
