@@ -369,8 +369,8 @@ namespace MagicFolderCreator
 			queryAssociation.Append("	END");
 
 
+			int iUriLocalID=0;
 			int iGlobalID=0;
-			int iNetworkID=0;
 			
 
 			using (SqlConnection connection = new SqlConnection(DBConnection.GetConnectionString()))
@@ -446,10 +446,10 @@ namespace MagicFolderCreator
 
 							// The scalar here is the entry's LocalID from its type table. It is
 							// passed on as @pLocalID below.
-							iGlobalID = Convert.ToInt32(command.ExecuteScalar().ToString());
+							iUriLocalID = Convert.ToInt32(command.ExecuteScalar().ToString());
 
 							command.CommandText = queryGlobal.ToString();
-							command.Parameters["@pLocalID"].Value = iGlobalID;
+							command.Parameters["@pLocalID"].Value = iUriLocalID;
 							command.Parameters["@pType"].Value = Convert.ToInt32(uri.Type);
 							command.Parameters["@pPath"].Value = uri.Path;
 							command.Parameters["@pDescription"].Value = uri.Title;
@@ -457,12 +457,12 @@ namespace MagicFolderCreator
 							command.Parameters["@pToGlobalID"].Value = 0;
 							// The scalar here is the entry's GlobalID. It becomes the target of
 							// the link from this collection.
-							iNetworkID = Convert.ToInt32(command.ExecuteScalar().ToString());
+							iGlobalID = Convert.ToInt32(command.ExecuteScalar().ToString());
 							
 							command.CommandText = queryAssociation.ToString();
 							// id_ must already hold a numeric collection ID, normally set by Save.
 							command.Parameters["@pFromGlobalID"].Value = Convert.ToInt32(id_);
-							command.Parameters["@pToGlobalID"].Value = iNetworkID;
+							command.Parameters["@pToGlobalID"].Value = iGlobalID;
 							command.Parameters["@pPath"].Value = "";
 							command.Parameters["@pDescription"].Value = "";
 							command.Parameters["@pType"].Value = 0;
