@@ -90,7 +90,7 @@ namespace MagicFolderCreator
 					// that loop builds parameters from those IDs.
 					foreach (string key in topics_.Keys)
 					{
-						Topic currentTopic = (Topic)(topics_[key]);
+						Topic currentTopic = topics_[key];
 						currentTopic.Save(command);
 					}
 
@@ -107,7 +107,7 @@ namespace MagicFolderCreator
 							topicIDList.Append(", ");
 						}
 						topicIDList.Append(topicParamName);
-						command.Parameters.Add(topicParamName, System.Data.SqlDbType.BigInt).Value = Convert.ToInt32(((Topic)topics_[key]).ID);
+						command.Parameters.Add(topicParamName, System.Data.SqlDbType.BigInt).Value = Convert.ToInt32(topics_[key].ID);
 						topicParamNames.Add(topicParamName);
 					}
 					topicIDList.Append(")");
@@ -171,7 +171,7 @@ namespace MagicFolderCreator
 						foreach (string key in topics_.Keys)
 						{
 							command.Parameters["@pFromGlobalID"].Value = Convert.ToInt32(id_);
-							command.Parameters["@pToGlobalID"].Value = Convert.ToInt32(((Topic)topics_[key]).ID);
+							command.Parameters["@pToGlobalID"].Value = Convert.ToInt32(topics_[key].ID);
 
 							command.ExecuteNonQuery();
 						}
