@@ -1085,15 +1085,15 @@ namespace MagicFolderCreator
 			queryLocalIDWeb.Append("		Select 0");
 			queryLocalIDWeb.Append("	END");
 
-			StringBuilder queryGlobalIDOld = new StringBuilder();
-			queryGlobalIDOld.Append("	IF EXISTS(Select 1 FROM GlobalID WHERE LocalID=@pLocalID AND Type=@pType)");
-			queryGlobalIDOld.Append(" BEGIN");
-			queryGlobalIDOld.Append("		Select Top 1 GlobalID FROM GlobalID WHERE LocalID=@pLocalID AND Type=@pType");
-			queryGlobalIDOld.Append(" END");
-			queryGlobalIDOld.Append(" ELSE");
-			queryGlobalIDOld.Append(" BEGIN");
-			queryGlobalIDOld.Append("		Select 0");
-			queryGlobalIDOld.Append(" END");
+			StringBuilder queryGlobalID = new StringBuilder();
+			queryGlobalID.Append("	IF EXISTS(Select 1 FROM GlobalID WHERE LocalID=@pLocalID AND Type=@pType)");
+			queryGlobalID.Append(" BEGIN");
+			queryGlobalID.Append("		Select Top 1 GlobalID FROM GlobalID WHERE LocalID=@pLocalID AND Type=@pType");
+			queryGlobalID.Append(" END");
+			queryGlobalID.Append(" ELSE");
+			queryGlobalID.Append(" BEGIN");
+			queryGlobalID.Append("		Select 0");
+			queryGlobalID.Append(" END");
 
 			// Merge branch: links to the old entry are repointed to @pToGlobalID, except from
 			// collections that already link there. Any leftover links, the old GlobalID row and
@@ -1261,7 +1261,7 @@ namespace MagicFolderCreator
 							iUriLocalID = Convert.ToInt32(command.ExecuteScalar().ToString());
 
 							//Find the global ID associated to the uri
-							command.CommandText = queryGlobalIDOld.ToString();
+							command.CommandText = queryGlobalID.ToString();
 							if (iUriLocalID > 0)
 							{
 								command.Parameters["@pLocalID"].Value = iUriLocalID;
