@@ -32,8 +32,8 @@ namespace MagicFolderCreator
         public delegate void MagicFolderUploadingErrorEventDelegate(ERROR error);
 
         /// <summary>
-        /// Event occurred when uploading is in progress. Total_count contains the folders count to be uploaded, 
-        /// Current_count has uploaded folders.
+        /// Event occurred when uploading is in progress. folderCounts_ is the number of the folder being uploaded,
+        /// fileCounts_ the files counted in it so far.
         /// Get called before a folder begin to upload, or after file uploaded.
         /// </summary>
         /// <param name="folderCounts_">folder counts that has being uploaded</param>
@@ -102,7 +102,7 @@ namespace MagicFolderCreator
         {
         }
 
-        void UploadToRalvavan_magicFolderUploadingEvent(int Total_count, int Current_count, string folder_)
+        void UploadToRalvavan_magicFolderUploadingEvent(int folderCounts_, int fileCounts_, string folderPath)
         {
         }
 
