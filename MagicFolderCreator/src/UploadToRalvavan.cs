@@ -166,7 +166,7 @@ namespace MagicFolderCreator
 
             XPathExpression expr = xpathNavigator.Compile("/magicfolders/folder");
             XPathNodeIterator iter = xpathNavigator.Select(expr);
-            XmlDocument doc1 = new XmlDocument();
+            XmlDocument doc = new XmlDocument();
             int folderCounts = 0;
             while (iter.MoveNext())
             {
@@ -175,7 +175,7 @@ namespace MagicFolderCreator
                 folderCounts++;
                 if (iter.Current.NodeType == XPathNodeType.Element)
                 {
-                    XmlNode node = doc1.CreateElement("folder");
+                    XmlNode node = doc.CreateElement("folder");
                     // Copying the inner XML into a fresh element lets GetElementsByTagName search
                     // only this folder's children.
                     node.InnerXml = iter.Current.InnerXml;
