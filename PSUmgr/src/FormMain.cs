@@ -612,8 +612,8 @@ using SQL_Detection;
 
 			if (FormMain.settings.sPwdHash.TrimEnd() == String.Empty)
 			{
-				FormSetPassword sPassword = new FormSetPassword();
-				if (sPassword.ShowDialog() != DialogResult.OK)
+				FormSetPassword fPassword = new FormSetPassword();
+				if (fPassword.ShowDialog() != DialogResult.OK)
 				return;
 
 				using (SqlConnection mdbConnection1 = new SqlConnection())
@@ -655,8 +655,8 @@ using SQL_Detection;
 		
 				if (fLogin.bChangePwd)
 				{
-					FormSetPassword sPassword = new FormSetPassword();
-					if (sPassword.ShowDialog() == DialogResult.OK)
+					FormSetPassword fPassword = new FormSetPassword();
+					if (fPassword.ShowDialog() == DialogResult.OK)
 					{
 						using (SqlConnection mdbConnection1 = new SqlConnection())
 						{
@@ -783,7 +783,7 @@ using SQL_Detection;
 						nUsersCount = 0;
 						foreach (DBUser user in Users)
 						{
-							if (user.UserId == Convert.ToInt64(iSelect))
+							if (user.UserId == iSelect)
 							{
 								iUserIndex = nUsersCount;
 
@@ -956,9 +956,9 @@ using SQL_Detection;
 			// positive id.
 			if (form.iUID > 0)
 			{
-				long iDiUID	= form.iUID;
-				FillUsersList(iDiUID);
-				Logger.Instance.Write(LogEventType.Information, "User with UID = " + iDiUID + " was created");
+				long iUID	= form.iUID;
+				FillUsersList(iUID);
+				Logger.Instance.Write(LogEventType.Information, "User with UID = " + iUID + " was created");
 			}
 		}
 
@@ -989,9 +989,9 @@ using SQL_Detection;
 			// A reload happens only when the edit form reports a change.
 			if (form.iUID > 0 && form.bNeedUpdate)
 			{
-				long iDiUID	= form.iUID;
-				FillUsersList(iDiUID);
-				Logger.Instance.Write(LogEventType.Information, "User with UID = " + iDiUID + " was updated");
+				long iUID	= form.iUID;
+				FillUsersList(iUID);
+				Logger.Instance.Write(LogEventType.Information, "User with UID = " + iUID + " was updated");
 			}
 		}
 
@@ -999,13 +999,13 @@ using SQL_Detection;
 		{
 			// delete existing user
 			int		nSelectedIndex	= 0;
-			long	iDiUID			= -1;
+			long	iUID			= -1;
 			string	sEmail			= "";
 			string	sFirstName		= "";
 			string	sLastName		= "";
 			foreach (ListViewItem item in listView1.SelectedItems)
 			{
-			      iDiUID		= Convert.ToInt64(item.Text);
+			      iUID		= Convert.ToInt64(item.Text);
 				sEmail		= item.SubItems[1].Text;
 				sFirstName	= item.SubItems[2].Text;
 				sLastName	= item.SubItems[3].Text;
@@ -1027,7 +1027,7 @@ using SQL_Detection;
 				ArrayList arrDatabases	= new ArrayList();
 				// The per-user database name is the prefix plus the id, for example id 42 gives
 				// "pcsec42". The name is compared against lowercased server database names.
-				string	sDatabase		= sPicture + "" + iDiUID;
+				string	sDatabase		= sPicture + iUID;
 				string sDelete			= "";
 				if (FormAdd.EnumDatabases(ref arrDatabases) > 0)
 				{
@@ -1051,7 +1051,7 @@ using SQL_Detection;
 				}
 
 				string sUseDb  = "	USE PCSECRETARY	";
-				string sQuery  = "	DELETE FROM UserTable WHERE UserID = " + iDiUID.ToString();
+				string sQuery  = "	DELETE FROM UserTable WHERE UserID = " + iUID.ToString();
 
 				SqlConnection mdbConnection = new SqlConnection();
 
@@ -1082,7 +1082,7 @@ using SQL_Detection;
 
 					// Reload with -1, so the first remaining user is selected.
 					FillUsersList(-1);
-					Logger.Instance.Write(LogEventType.Information, "User with UID = " + iDiUID + " was deleted");
+					Logger.Instance.Write(LogEventType.Information, "User with UID = " + iUID + " was deleted");
 				}
 				catch (System.Exception ex)
 				{
@@ -1098,8 +1098,7 @@ using SQL_Detection;
 
 		public void browHelpClick()
 		{
-			string webAddress = sHelpURL;
-			Process.Start(new System.Diagnostics.ProcessStartInfo(webAddress)); 
+			Process.Start(new System.Diagnostics.ProcessStartInfo(sHelpURL)); 
 			this.Select();
 		}
 
@@ -1127,7 +1126,7 @@ using SQL_Detection;
 				return;
 
 			object resultRegs = null;
-			string sServerXML = "";
+			string sServerURL = "";
 
 			string uri        = "";
 			try
@@ -1135,21 +1134,21 @@ using SQL_Detection;
 				Win32Registry.ReadRegistry(Registry.CurrentUser, @"Software\Ralvavan\PCSecretary", "ServerLocation",
 					ref resultRegs);
 				if (resultRegs != null)
-					sServerXML = resultRegs.ToString();
+					sServerURL = resultRegs.ToString();
 			}
 			catch(System.Exception ex)
 			{
 				ErrorMessage("ReadRegistry", ex.Message);
 			}
-			sServerXML	  = sServerXML.Replace("/admin/", "/");
-			if (sServerXML == "")
-				sServerXML = "http://localhost/";
+			sServerURL	  = sServerURL.Replace("/admin/", "/");
+			if (sServerURL == "")
+				sServerURL = "http://localhost/";
 
-			uri  = sServerXML;
+			uri  = sServerURL;
 			uri += "default.aspx";
-			Logger.Instance.Write(LogEventType.Information, "  Web server login page:  " + sServerXML);
+			Logger.Instance.Write(LogEventType.Information, "  Web server login page:  " + sServerURL);
 
-			string httpCmd = sServerXML + "login.aspx";
+			string httpCmd = sServerURL + "login.aspx";
 
 			// switch to wait cursor
 			System.Windows.Forms.Cursor.Current = Cursors.WaitCursor;
