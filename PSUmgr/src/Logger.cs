@@ -55,7 +55,7 @@ public class Logger
     {
         set
         {
-            lpath = value.ToString();
+            lpath = value;
             try
             {
                 String line = "";
@@ -70,8 +70,7 @@ public class Logger
                 // Clearing the path on failure turns every later Write into a no-op instead of
                 // showing the error box again.
                 lpath = "";
-                String m = ex.Message; 
-                MessageBox.Show("Logger.Log: " + m, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
+                MessageBox.Show("Logger.Log: " + ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
             }
 
         }
@@ -119,8 +118,7 @@ public class Logger
         }
         catch (Exception ex)
         {
-            String m = ex.Message;
-            MessageBox.Show("Logger.Log: " + m, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
+            MessageBox.Show("Logger.Log: " + ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
         }
         finally
         {
@@ -209,7 +207,7 @@ public class SettingsProgram
         String log, val;
         try
         {
-            val = cfgAppSettings.GetValue(Name).ToString();
+            val = cfgAppSettings.GetValue(Name);
             
             iFinded = -1;
             for (i = 0; i < Tokens.Length; i++)
@@ -308,7 +306,7 @@ public class SettingsProgram
                 if (bLogValues)
                 {
                     Logger.Instance.Write(LogEventType.Information, "  Mode.Debug = " + this.bDebugLog.ToString());
-                    Logger.Instance.Write(LogEventType.Information, "  SQL.Server = " + this.sSQLPath.ToString());
+                    Logger.Instance.Write(LogEventType.Information, "  SQL.Server = " + this.sSQLPath);
                 }
             }
         }
@@ -353,7 +351,7 @@ public class SettingsProgram
         // UpdateKey adds a missing key, and an added key is saved at once. Other changes are
         // written only by saveToConfig below.
         cfgAppSettings.UpdateKey("Mode.Debug", bDebugLog.ToString());
-        cfgAppSettings.UpdateKey("SQL.Server", sSQLPath.ToString());
+        cfgAppSettings.UpdateKey("SQL.Server", sSQLPath);
 
         cfgAppSettings.saveToConfig();
 
