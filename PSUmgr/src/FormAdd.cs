@@ -787,7 +787,7 @@ public class FormAdd : System.Windows.Forms.Form
 								xFile.FileSize	= 0;
 								string ptrn = " ,.:";
 								char[] splitter = ptrn.ToCharArray();
-								string[] achInfo = size.ToString().Split(splitter);
+								string[] achInfo = size.Split(splitter);
 								if (achInfo.Length > 0) 
 								{
 									try 
