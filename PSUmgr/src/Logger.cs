@@ -326,14 +326,14 @@ public class SettingsProgram
         this.sPwdHash = "";
         this.sPwdHint = "";
         // Example: C:\Tools\PSU.exe gives <CommonApplicationData>\RALVAVAN\psu.config.
-        String batPath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\\RALVAVAN\\"; 
-        String batName = Path.GetFileNameWithoutExtension(Application.ExecutablePath.ToLower());
+        String cfgFolder = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\\RALVAVAN\\"; 
+        String cfgName = Path.GetFileNameWithoutExtension(Application.ExecutablePath.ToLower());
         try
         {
-            if (!Directory.Exists(batPath))
-                Directory.CreateDirectory(batPath);
+            if (!Directory.Exists(cfgFolder))
+                Directory.CreateDirectory(cfgFolder);
 
-            sPath = batPath + batName + ".config";
+            sPath = cfgFolder + cfgName + ".config";
         }
         catch
         {
