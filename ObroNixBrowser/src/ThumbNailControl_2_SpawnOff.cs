@@ -312,8 +312,7 @@ namespace ObroNix
                 if (thumbList.Items.ContainsKey(ori_filenam))
                 {
                     oldName = thumbList.Items[ori_filenam.ToLower()].name;
-                    ThumbNail_2 thumbnail = new ThumbNail_2();
-                    thumbnail = thumbList.Items[ori_filenam.ToLower()];
+                    ThumbNail_2 thumbnail = thumbList.Items[ori_filenam.ToLower()];
 
                     thumbnail.name = filenam;
                     thumbnail.ModifiedTime = DateTime.Now.ToShortDateString() + " " + DateTime.Now.ToShortTimeString();
@@ -387,7 +386,6 @@ namespace ObroNix
 
         private void listView1_ItemMouseHover(object sender, ListViewItemMouseHoverEventArgs e)
         {
-            e.Item.Tag.ToString();
             string filename = e.Item.Tag.ToString(); 
             string bodytext,headertext, emailbodypath,emailheaderpath  ;
             Point p = Control.MousePosition;
@@ -807,7 +805,7 @@ namespace ObroNix
             title = title.Replace('|', '-');
             title = title.Replace('<', '-');
             title = title.Replace('>', '-');
-            String savedinnotespath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal).ToString() + @"\Ralvavan Saved Files\Notes\";
+            String savedinnotespath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal) + @"\Ralvavan Saved Files\Notes\";
 
             linkpath = savedinnotespath + title + @".Lnk";
             // An existing shortcut with the same title is reused, not overwritten. The note is
@@ -820,7 +818,7 @@ namespace ObroNix
                 // existence check below decides whether saving worked, and only then is the file
                 // moved to the title-based name.
                 IWshRuntimeLibrary.IWshShortcut Shortcut = (IWshRuntimeLibrary.IWshShortcut)shell.CreateShortcut(savedinnotespath + title.GetHashCode() + (".Lnk"));
-                Shortcut.TargetPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ProgramFiles).ToString() + @"\ralvavan\Album Client\BelreTra.exe";
+                Shortcut.TargetPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ProgramFiles) + @"\ralvavan\Album Client\BelreTra.exe";
                 Shortcut.Arguments = uri;
                 Shortcut.Description = icon_uri + "; " + uri.Replace("\"", "") + "; ";
                 Shortcut.Save();
@@ -976,7 +974,7 @@ namespace ObroNix
                         {
                             thumbList.Items[path.ToLower()].RecentTime = recentTime_;
                         }
-                        current = (ThumbNail_2)thumbList.Items[path.ToLower()];
+                        current = thumbList.Items[path.ToLower()];
                     }
                     else
                     {
