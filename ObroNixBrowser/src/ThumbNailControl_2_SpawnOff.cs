@@ -228,20 +228,20 @@ namespace ObroNix
 
             DataObject d = new DataObject();
            String filenam = null;
-           String tempfile = null;
+           String html = null;
             #region places files into a file drop list
             // Files take precedence. When the selection mixes files and links, only the files go
             // into the data object.
             if (localfiletoCopy.Count > 0)
             {
-                String[] fA = new String[localfiletoCopy.Count];
+                String[] files = new String[localfiletoCopy.Count];
                 for (int x = 0; x < localfiletoCopy.Count; x++)
                 {
-                    fA[x] = (String)localfiletoCopy[x];
+                    files[x] = (String)localfiletoCopy[x];
                 }
                 try
                 {
-                    d.SetData(DataFormats.FileDrop, fA);
+                    d.SetData(DataFormats.FileDrop, files);
 
                     // The dragged data is also left on the clipboard after the drag.
                     Clipboard.SetDataObject(d);
@@ -253,24 +253,24 @@ namespace ObroNix
             }
             else if (websitetoCopy.Count > 0)
             {
-                tempfile = "<html><meta http-equiv=\"Content-Type\" content=\"text/html; charset=UTF-8\" /> <body>";
+                html = "<html><meta http-equiv=\"Content-Type\" content=\"text/html; charset=UTF-8\" /> <body>";
                 try
                 {
                     foreach (String item in websitetoCopy)
                     {
                        // Links are wrapped as an HTML list so targets that accept HTML get
                        // clickable anchors. The URL goes in unescaped as both href and text.
-                       tempfile +=   "<a href=\"" + item + "\">" + item + "</a> </br>";
+                       html +=   "<a href=\"" + item + "\">" + item + "</a> </br>";
                     }
-                    tempfile += "</body></html>";
-                    d.SetData(DataFormats.Html, clipboardHtml(tempfile));
+                    html += "</body></html>";
+                    d.SetData(DataFormats.Html, clipboardHtml(html));
 
 
                     Clipboard.SetDataObject(d);
                 }
                 catch 
                 {
-                    MessageBox.Show("Encountered an issue when trying to copy " + tempfile + " to the Clipboard");
+                    MessageBox.Show("Encountered an issue when trying to copy " + html + " to the Clipboard");
                 }
 
             }
@@ -682,9 +682,9 @@ namespace ObroNix
                 String tempstore = data.GetData(DataFormats.Text).ToString();
                 // Text drops are split on the whole "[_|_]" sequence. Each non-empty piece is tried
                 // as a path and empty pieces are rejected by processData.
-                String[] tempP = split(tempstore, UrlInfoSeparator);
+                String[] paths = split(tempstore, UrlInfoSeparator);
 
-                return processData(tempP, true);
+                return processData(paths, true);
 
             }
 
@@ -778,21 +778,21 @@ namespace ObroNix
         }
 
 
-        public bool processBelreTras(string path)
+        public bool processBelreTras(string text)
         {
             String linkpath;
 
-            String[] separatorstring;
+            String[] parts;
             // The dropped note text must split into at least four parts: index 1 is the shortcut
             // argument, 2 the title and 3 the icon reference. Fewer parts throw
             // IndexOutOfRangeException to the caller.
-            separatorstring = split(path, UrlInfoSeparator);
+            parts = split(text, UrlInfoSeparator);
 
-            separatorstring[0].Substring(separatorstring[0].Replace("\\", "\\\\").IndexOf("\\", 0));
-            String uri = separatorstring[1];
+            parts[0].Substring(parts[0].Replace("\\", "\\\\").IndexOf("\\", 0));
+            String uri = parts[1];
 
-            String title = separatorstring[2];//For creating .lnk 
-            String icon_uri = separatorstring[3]; 
+            String title = parts[2];//For creating .lnk 
+            String icon_uri = parts[3]; 
             
             // These replacements cover the characters Windows does not allow in file names,
             // because the title becomes the .Lnk file name.
@@ -852,8 +852,8 @@ namespace ObroNix
 
                 String tempstore = data.GetData(DataFormats.UnicodeText).ToString();
                 // Same splitting as processTextDrop, for the Unicode text format.
-                String[] tempP = split(tempstore, UrlInfoSeparator);
-                return processData(tempP, true);
+                String[] paths = split(tempstore, UrlInfoSeparator);
+                return processData(paths, true);
 
             }
 
@@ -870,8 +870,8 @@ namespace ObroNix
             {
                 // A FileDrop payload is a string array of full paths, so it goes straight to the
                 // batch overload.
-                String[] tempP = (String[])data.GetData(DataFormats.FileDrop);
-                return processData(tempP, true);
+                String[] paths = (String[])data.GetData(DataFormats.FileDrop);
+                return processData(paths, true);
             }
             catch 
             {
@@ -1220,10 +1220,10 @@ namespace ObroNix
             // Asks for confirmation only above 11 selected items, although the message says 10.
             if (listView1.SelectedItems.Count > 11)
             {
-                DialogResult diaG_ = MessageBox.Show("You try to open more than 10 items. Are you sure?", "Open Confirmation", MessageBoxButtons.YesNo);
+                DialogResult answer = MessageBox.Show("You try to open more than 10 items. Are you sure?", "Open Confirmation", MessageBoxButtons.YesNo);
 
 
-                if (diaG_ == DialogResult.No)
+                if (answer == DialogResult.No)
                     return;
 
             }
@@ -1320,10 +1320,10 @@ namespace ObroNix
             }
             if (listView1.SelectedItems.Count > 11)
             {
-                DialogResult diaG_ = MessageBox.Show("You try to open more than 10 items. Are you sure?", "Open Confirmation", MessageBoxButtons.YesNo);
+                DialogResult answer = MessageBox.Show("You try to open more than 10 items. Are you sure?", "Open Confirmation", MessageBoxButtons.YesNo);
 
 
-                if (diaG_ == DialogResult.No)
+                if (answer == DialogResult.No)
                     return;
 
             }
@@ -1514,10 +1514,10 @@ namespace ObroNix
            }
            if (listView1.SelectedItems.Count > 11)
            {
-               DialogResult diaG_ = MessageBox.Show("You try to open more than 10 items. Are you sure?", "Open Confirmation", MessageBoxButtons.YesNo);
+               DialogResult answer = MessageBox.Show("You try to open more than 10 items. Are you sure?", "Open Confirmation", MessageBoxButtons.YesNo);
 
 
-               if (diaG_ == DialogResult.No)
+               if (answer == DialogResult.No)
                    return;
 
            }
@@ -1646,18 +1646,18 @@ namespace ObroNix
 
             DataObject d = new DataObject();
             String filenam = null;
-            string tempfile = null;
+            string html = null;
             #region places files into a file drop list
             if (localfiletoCopy.Count > 0)
             {
-                String[] fA = new String[localfiletoCopy.Count];
+                String[] files = new String[localfiletoCopy.Count];
                 for (int x = 0; x < localfiletoCopy.Count; x++)
                 {
-                    fA[x] = (String)localfiletoCopy[x];
+                    files[x] = (String)localfiletoCopy[x];
                 }
                 try
                 {
-                    d.SetData(DataFormats.FileDrop, fA);
+                    d.SetData(DataFormats.FileDrop, files);
 
                     Clipboard.SetDataObject(d);
                 }
@@ -1668,22 +1668,22 @@ namespace ObroNix
             }
             else if (websitetoCopy.Count > 0)
             {
-                tempfile = "<html><meta http-equiv=\"Content-Type\" content=\"text/html; charset=UTF-8\" /> <body>";
+                html = "<html><meta http-equiv=\"Content-Type\" content=\"text/html; charset=UTF-8\" /> <body>";
                 try
                 {
                     foreach (String item in websitetoCopy)
                     {
-                        tempfile += "<a href=\"" + item + "\">" + item + "</a> <br/>";
+                        html += "<a href=\"" + item + "\">" + item + "</a> <br/>";
                     }
-                    tempfile += "</body></html>";
-                    d.SetData(DataFormats.Html, clipboardHtml(tempfile));
+                    html += "</body></html>";
+                    d.SetData(DataFormats.Html, clipboardHtml(html));
 
 
                     Clipboard.SetDataObject(d);
                 }
                 catch
                 {
-                    MessageBox.Show("Encountered an issue when trying to copy " + tempfile + " to the Clipboard");
+                    MessageBox.Show("Encountered an issue when trying to copy " + html + " to the Clipboard");
                 }
 
             }
@@ -1931,10 +1931,10 @@ namespace ObroNix
             // This handler, wired to the menu, asks above 5 items, unlike the older handler's 11.
             if (listView1.SelectedItems.Count > 5)
             {
-                DialogResult diaG_ = MessageBox.Show("You try to find more than 5 forders. Are you sure?", "Open Confirmation", MessageBoxButtons.YesNo);
+                DialogResult answer = MessageBox.Show("You try to find more than 5 forders. Are you sure?", "Open Confirmation", MessageBoxButtons.YesNo);
 
 
-                if (diaG_ == DialogResult.No)
+                if (answer == DialogResult.No)
                     return;
 
             }
