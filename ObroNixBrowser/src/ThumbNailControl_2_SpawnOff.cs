@@ -388,10 +388,6 @@ namespace ObroNix
         {
             string filename = e.Item.Tag.ToString(); 
             string bodytext,headertext, emailbodypath,emailheaderpath  ;
-            Point p = Control.MousePosition;
-            int mouse_x = p.X;
-            p = Control.MousePosition;
-            int mouse_y = p.Y;
             headertext = "";
             bodytext ="";
             
@@ -1233,7 +1229,6 @@ namespace ObroNix
                 String filenam = null;
                 try
                 {
-                    System.Diagnostics.Process prs = new System.Diagnostics.Process();
 
                     if (item_.Tag == null) continue;
                     if (item_.Tag.ToString() == "") continue;
@@ -1361,7 +1356,6 @@ namespace ObroNix
                     else if (!System.IO.File.Exists(filenam) && !Directory.Exists(filenam)) continue;//Neither File nor directory nor???
 
 
-                    ArrayList processedList = new ArrayList();
                     // "/select," makes Explorer open the parent folder with the item highlighted.
                     // Quotes are stripped so the path cannot end the quoted argument early.
                     prs.StartInfo = new System.Diagnostics.ProcessStartInfo("explorer.exe", @"/select,""" + filenam.Replace("\"", "") + "\"");
@@ -1527,7 +1521,6 @@ namespace ObroNix
                String filenam = null;
                try
                {
-                   System.Diagnostics.Process prs = new System.Diagnostics.Process();
 
                    if (item_.Tag == null) continue;
                    if (item_.Tag.ToString() == "") continue;
@@ -1615,7 +1608,6 @@ namespace ObroNix
         private void copyToolStripMenuItem_Click(object sender, EventArgs e)
         {
             
-            int cntr = listView1.SelectedItems.Count;
             if (listView1.SelectedItems.Count <= 0)
             {
                 return;
@@ -1973,7 +1965,6 @@ namespace ObroNix
                     else if (!System.IO.File.Exists(filenam) && !Directory.Exists(filenam)) continue;//Neither File nor directory nor???
 
 
-                    ArrayList processedList = new ArrayList();
                     prs.StartInfo = new System.Diagnostics.ProcessStartInfo("explorer.exe", @"/select,""" + filenam.Replace("\"", "") + "\"");
                     prs.StartInfo.UseShellExecute = true;
                     prs.StartInfo.Verb = "open";
