@@ -12,7 +12,7 @@ using Xunit;
 
 namespace Ralvavan.Tests
 {
-    // ObroNix browser library (016): the browser window the tray program drives, and the portfolio list.
+    // ObroNix browser library: the browser window the tray program drives, and the portfolio list.
     public class ObroNixBrowserTests
     {
         static object Call(object o, string name, params object[] args)
