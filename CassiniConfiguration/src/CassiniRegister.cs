@@ -22,17 +22,17 @@ public class CassiniRegister : Metabase
 	/// The root changes only for a rooted path to an existing folder. Otherwise a message is shown
 	/// and the previous root is kept for later register calls.
 	/// </summary>
-	static public void setRalvavanRoot_Registration(string url)
+	static public void setRalvavanRoot_Registration(string folder)
 		{
-		if (Path.IsPathRooted(url))
+		if (Path.IsPathRooted(folder))
 			{
-			if (Directory.Exists(url))
-				ralvavan_root = url;
+			if (Directory.Exists(folder))
+				ralvavan_root = folder;
 			else
-				MessageBox.Show("Error: Failed to register RALVAVAN application in Cassini server. \nThe location \"" + url + "\" does not exist. ");
+				MessageBox.Show("Error: Failed to register RALVAVAN application in Cassini server. \nThe location \"" + folder + "\" does not exist. ");
 			}
 		else
-			MessageBox.Show("Error: Failed to register RALVAVAN application in Cassini server. \nThe location \"" + url + "\" is not a valid path for RALVAVAN server.");
+			MessageBox.Show("Error: Failed to register RALVAVAN application in Cassini server. \nThe location \"" + folder + "\" is not a valid path for RALVAVAN server.");
 		}
 	
 	static string casini_exploreLocation = @"\UltiDev\Cassini Web Server for ASP.NET 2.0\UltiDevCassinWebServer2.exe";
