@@ -1,4 +1,4 @@
-// registercassiniexe.cs imports the namespace FinalTest and uses nothing from it.
+// RegisterCassiniExe.cs imports the namespace FinalTest and uses nothing from it.
 namespace FinalTest
 {
 }
