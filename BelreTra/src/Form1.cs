@@ -224,13 +224,13 @@ namespace BelreTra
                         webBrowser1.Refresh();
                 }
                 // bring the focus to the top of the form
-                Process[] pName = Process.GetProcessesByName("BelreTra");
-                for (int i = 0; i < pName.Length; i++)
+                Process[] processes = Process.GetProcessesByName("BelreTra");
+                for (int i = 0; i < processes.Length; i++)
                 {
                     try
                     {
-                        IntPtr impName = pName[i].MainWindowHandle;
-                        SetForegroundWindow(impName);
+                        IntPtr windowHandle = processes[i].MainWindowHandle;
+                        SetForegroundWindow(windowHandle);
                     }
                     catch
                     {
