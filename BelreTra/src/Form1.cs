@@ -248,17 +248,17 @@ namespace BelreTra
         /// <remarks>
         /// save the given local path as note location; empty values and http addresses are rejected
         /// </remarks>
-        public bool setNoteLocation(string url)
+        public bool setNoteLocation(string location)
         {
             try
             {
-                if (url == null || url == "" || url.ToLower().StartsWith("http://"))
+                if (location == null || location == "" || location.ToLower().StartsWith("http://"))
                 {
                     return false;
                 }
                 else
                 {
-                    noteLocation_ = url;
+                    noteLocation_ = location;
                     Registry2.SetValue(regKey_, "NoteLocation", noteLocation_);
                 }
             }
