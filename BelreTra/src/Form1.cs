@@ -546,20 +546,20 @@ namespace BelreTra
             // get the reference of the root document
             System.Xml.XmlNode root = doc.DocumentElement;
             // load the root's child tag
-            System.Xml.XmlElement e1 = doc.CreateElement("Item");
-            root.AppendChild(e1);
+            System.Xml.XmlElement item = doc.CreateElement("Item");
+            root.AppendChild(item);
             // add the item name and value
-            System.Xml.XmlElement e2 = doc.CreateElement("Type");
-            e2.InnerText = "254";
-            e1.AppendChild(e2);
+            System.Xml.XmlElement field = doc.CreateElement("Type");
+            field.InnerText = "254";
+            item.AppendChild(field);
             // add the item name and value
-            e2 = doc.CreateElement("LocalID");
-            e2.InnerText = noteID;
-            e1.AppendChild(e2);
+            field = doc.CreateElement("LocalID");
+            field.InnerText = noteID;
+            item.AppendChild(field);
             // add the item name and value
-            e2 = doc.CreateElement("Description");
-            e2.InnerText = "";
-            e1.AppendChild(e2);
+            field = doc.CreateElement("Description");
+            field.InnerText = "";
+            item.AppendChild(field);
 
 
             // load the XML string to the dialog box for inquiry    
