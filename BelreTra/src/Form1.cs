@@ -71,7 +71,6 @@ namespace BelreTra
             textBox1.TextChanged += new EventHandler(textBox1_TextChanged);
             RalvavanRemoteInterface.NoteRemotable.loadNote += new RalvavanRemoteInterface.NoteRemotable.LoadNoteDelegate(noteRemotable_loadNote);
             RalvavanRemoteInterface.NoteRemotable.killNote += new RalvavanRemoteInterface.NoteRemotable.NoteExitDelegate(NoteRemotable_killNote);
-            RalvavanRemoteInterface.RemotingClass rc = new RalvavanRemoteInterface.RemotingClass();
             try
             {
                 chan = new TcpChannel(RalvavanRemoteInterface.RemotingClass.NoteRemotingPort);
