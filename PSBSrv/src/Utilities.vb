@@ -80,8 +80,8 @@ Public Module Utilities
     ''' </summary>
     Public Function HlpPath(ByVal path As String) As String
 
-        Dim LogFilePath As String
-        LogFilePath = _HlpPath
+        Dim oldHlp As String
+        oldHlp = _HlpPath
         _HlpPath = path
         Dim iFNumMain As Int32 = FreeFile( )
         Try
@@ -150,14 +150,14 @@ Public Module Utilities
     ''' </summary>
     Public Function RptPath(ByVal _path As String) As String
 
-        Dim LogFilePath As String
-        Dim [iF] As Int32
+        Dim oldRpt As String
+        Dim i As Int32
         Dim sw As StreamWriter = Nothing
-        LogFilePath = _RptPath
+        oldRpt = _RptPath
 
-        For [iF] = 0 To 10
+        For i = 0 To 10
             Try
-                _RptPath = IIf([iF] = 0, Path.ChangeExtension(_path, ".rpt"), Path.ChangeExtension(_path, ".r" & [iF].ToString("d2")))
+                _RptPath = IIf(i = 0, Path.ChangeExtension(_path, ".rpt"), Path.ChangeExtension(_path, ".r" & i.ToString("d2")))
                 sw = New StreamWriter(_RptPath, False)
                 ' Exit For still runs the Finally block, so the writer is closed before leaving
                 ' the loop.
@@ -430,7 +430,7 @@ Public Module Utilities
     Public Function GetKeyByteArray(ByVal sPassword As String) As Byte()
         Dim lNumKeys As Integer
         Dim TempByteArray() As Byte
-        Dim i, j, lLen, lLen2Pad As Integer
+        Dim i, lLen, lLen2Pad As Integer
 
         lLen = sPassword.Length
         lNumKeys = sPassword.Length / 16
