@@ -15,8 +15,8 @@ Public Class FormMain
         ' PSBSrv Instalator's executable path and log file
         Dim appDataPath As String = Environment.GetFolderPath _
             (Environment.SpecialFolder.CommonApplicationData) & "\RALVAVAN\"
-        Dim ext As String = Application.ExecutablePath.ToLower
-        Dim appName As String = System.IO.Path.GetFileNameWithoutExtension(ext)
+        Dim exePath As String = Application.ExecutablePath.ToLower
+        Dim appName As String = System.IO.Path.GetFileNameWithoutExtension(exePath)
 
         ' Define the log file path
         Utilities.LogPath(appDataPath & appName & ".log")
