@@ -12,7 +12,7 @@ Module ModuleMain
     ''' </summary>
     Public ralvavandb As New ArrayList()
     ''' <summary>
-    ''' Main keeps these in nRetCode, and a few places there assign the raw numbers 1 and 2.
+    ''' Main keeps these in nRetCode.
     ''' </summary>
     Public Enum RetCode As Integer
         RET_SUCCESS = 0
@@ -98,29 +98,29 @@ Module ModuleMain
                 cmd2.ExecuteNonQuery()
                 cmd2 = New SqlCommand("exec sp_helpfile", sql2)
 
-                Dim sq1DataReader As SqlDataReader
+                Dim helpFileReader As SqlDataReader
 
                 Dim bIsRalvavanDb As Boolean = False
                 Dim infoDb As DBase
 
-                sq1DataReader = cmd2.ExecuteReader()
-                While (sq1DataReader.Read())
+                helpFileReader = cmd2.ExecuteReader()
+                While (helpFileReader.Read())
                     ' The sp_helpfile columns used are 2 for the physical file path, 4 for the
                     ' size text and 7 for the usage text.
-                    Dim f0 As String = sq1DataReader.GetString(2)
-                    Dim f1 As String = sq1DataReader.GetString(4)
-                    Dim f2 As String = sq1DataReader.GetString(7)
+                    Dim sFilePath As String = helpFileReader.GetString(2)
+                    Dim sSize As String = helpFileReader.GetString(4)
+                    Dim sUsage As String = helpFileReader.GetString(7)
 
-                    f0 = f0.Trim()
-                    f2 = f2.Trim()
+                    sFilePath = sFilePath.Trim()
+                    sUsage = sUsage.Trim()
 
-                    Dim sLogName As String = System.IO.Path.GetFileName(f0)
+                    Dim sFileName As String = System.IO.Path.GetFileName(sFilePath)
 
                     ' The name must be strictly longer than the prefix, and only the prefix is
                     ' lowercased, so "PCSEC_Data.MDF" gives "pcsec" and matches, while a file
                     ' named exactly "pcsec" does not.
-                    If sLogName.Length > nLen Then
-                        Dim sPref As String = sLogName.Substring(0, nLen)
+                    If sFileName.Length > nLen Then
+                        Dim sPref As String = sFileName.Substring(0, nLen)
                         sPref = sPref.ToLower()
 
                         If sPref = sInfomadb Then
@@ -135,16 +135,16 @@ Module ModuleMain
                             Dim bFile As New DBFile()
                             ' Any usage other than "data only", such as "log only", marks the file
                             ' as a log file.
-                            bFile.Logfile = CType(IIf(f2 = "data only", False, True), Boolean)
-                            bFile.FileName = f0
+                            bFile.Logfile = CType(IIf(sUsage = "data only", False, True), Boolean)
+                            bFile.FileName = sFilePath
                             ' The size arrives as text with a unit, and Val keeps the leading
                             ' number, so "1024 KB" is stored as 1024.
-                            bFile.FileSize = CLng(Val(f1))
+                            bFile.FileSize = CLng(Val(sSize))
                             infoDb.Add(bFile)
                         End If
                     End If
                 End While
-                sq1DataReader.Close()
+                helpFileReader.Close()
                 If bIsRalvavanDb Then
                     ralvavandb.Add(infoDb)
                 End If
@@ -192,9 +192,6 @@ Module ModuleMain
                 LogWrite(LogEventType.SingleError, "Backup: @@SPID: " + ex.Message)
                 Return RetCode.RET_WRONG_SPID
             End Try
-
-            Dim dbs As DBase = Nothing
-            Dim nIdx As Integer = 0
 
             For Each db0 As DBase In ralvavandb
 
@@ -255,7 +252,7 @@ Module ModuleMain
                         Dim sStatus As String = "KILL " + ses.spid.ToString() + " WITH STATUSONLY"
 
                         Dim KillSp As New SqlCommand(sKill, sql2)
-                        Dim Err As Boolean = False
+                        Dim bKilled As Boolean = False
                         Try
                             Dim Wait As Integer
                             KillSp.ExecuteNonQuery()
@@ -273,7 +270,7 @@ Module ModuleMain
                                         Exit While
                                     End If
                                 Catch ex10 As Exception
-                                    Err = True ' Session does not exist
+                                    bKilled = True ' Session does not exist
                                     Exit While
                                 End Try
                             End While
@@ -281,9 +278,9 @@ Module ModuleMain
                             LogWrite(LogEventType.SingleError, "Backup: KILL: " + ex9.Message)
                             Return RetCode.RET_WRONG_SP_WHO
                         End Try
-                        ' Err is True only when a status check failed, which is the case logged
-                        ' as killed.
-                        If Not Err Then
+                        ' bKilled is True only when a status check failed, which is the case
+                        ' logged as killed.
+                        If Not bKilled Then
                             LogWrite(LogEventType.SingleError, "Backup: KILL: Can't kill session " + ses.spid.ToString() + " for database " + db0.Database)
                         Else
                             LogWrite(LogEventType.Information, "Backup: KILL: Session " + ses.spid.ToString() + " for database " + db0.Database + " was killed")
@@ -311,9 +308,9 @@ Module ModuleMain
                 ' The year is padded to four digits and the month and day to two, so folder names
                 ' sort by date; a second run on the same day reuses the folder.
                 sDBFolder += db0.Database + "_" + _
-                CType(dtNow.Year(), Integer).ToString("d4") + "_" + _
-                CType(dtNow.Month(), Integer).ToString("d2") + "_" + _
-                CType(dtNow.Day(), Integer).ToString("d2")
+                dtNow.Year().ToString("d4") + "_" + _
+                dtNow.Month().ToString("d2") + "_" + _
+                dtNow.Day().ToString("d2")
                 If Not System.IO.Directory.Exists(sDBFolder) Then
                     Try
                         System.IO.Directory.CreateDirectory(sDBFolder)
@@ -395,10 +392,9 @@ lAttach:
 
         If Not RunningInstance() Is Nothing Then
             'Already running
-            nRetCode = 1
+            nRetCode = RetCode.RET_ALREADY_RUNNING
             LogWrite(LogEventType.SingleError, "Initialization: Ralvavan backup already running")
-            ' nRetCode 1 is RET_ALREADY_RUNNING; jumping here skips the success block, so the
-            ' backup date is not advanced.
+            ' Jumping here skips the success block, so the backup date is not advanced.
             GoTo lFinalize
         End If
 
@@ -457,9 +453,8 @@ lAttach:
                         bSettings.sSQLServer = "(local)\SQLExpress"
                     Else
                         LogWrite(LogEventType.SingleError, "Not found installed SQL Express 2005 or MSDE server!")
-                        ' nRetCode 2 equals RET_WRONG_DB_STRING; the jump saves settings without
-                        ' running a backup.
-                        nRetCode = 2
+                        ' The jump saves settings without running a backup.
+                        nRetCode = RetCode.RET_WRONG_DB_STRING
                         GoTo lSave
                     End If
                 End If
@@ -477,7 +472,7 @@ lAttach:
                 bTestServerConnection = True
             Catch ex As Exception
                 LogWrite(LogEventType.SingleError, "SQL server doesn't exists")
-                nRetCode = 2
+                nRetCode = RetCode.RET_WRONG_DB_STRING
                 GoTo lSave
             End Try
 
@@ -526,7 +521,7 @@ lAttach:
 
 
         'Start backup
-        nRetCode = CInt(Backup(bSettings))
+        nRetCode = Backup(bSettings)
 
 lFinalize:
 

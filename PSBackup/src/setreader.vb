@@ -104,7 +104,6 @@ Public Class SetReader
         ' Verify key
         Dim settingsNode As XmlNode
         settingsNode = xmlDoc.SelectSingleNode("configuration/appSettings")
-        Dim n As XmlNode
 
         ' Every entry with a matching key is updated, not only the first.
         For Each childNode As XmlNode In settingsNode
