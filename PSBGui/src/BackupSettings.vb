@@ -239,7 +239,6 @@ Public Class BackupSettings
             'NOTE: first token is default day on next alghorithm
             sBackupDays = CType(IIf(sBackupDays Is Nothing, "", sBackupDays), String)
             sBackupDays = sBackupDays.Trim
-            Dim i As Integer = 0
             ' Each ';'-separated name is trimmed and compared ignoring case, and empty pieces are
             ' skipped, so "monday;;Friday;" passes. One unknown name rejects the whole string, and
             ' the text is kept as entered, not normalised.
@@ -292,8 +291,8 @@ Public Class BackupSettings
                 ' The previous date, written in the save format, is the default, so a missing key
                 ' parses back to the value held before the call. A parse failure restores it as
                 ' well.
-                Dim dDate__ As String = ReadString(cfgAppSettings, "Backup.BackupDate", dBackupDate__.ToString(sDateFormat, InvC), bLogValues, bReportValues)
-                dBackupDate = DateTime.Parse(dDate__, InvC)
+                Dim sDate As String = ReadString(cfgAppSettings, "Backup.BackupDate", dBackupDate__.ToString(sDateFormat, InvC), bLogValues, bReportValues)
+                dBackupDate = DateTime.Parse(sDate, InvC)
             Catch ex As Exception
                 LogWrite(LogEventType.SingleError, "  *** Wrong backup date string: " & CStr(dBackupDate))
                 If bReportValues Then ReportWrite(LogEventType.SingleError, "  *** Wrong backup date string: " & CStr(dBackupDate))

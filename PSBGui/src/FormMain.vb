@@ -113,7 +113,6 @@ Public Class FormMain
         End If
         Dim CopyFrom As System.IO.FileStream = Nothing
         Dim CopyTo As System.IO.FileStream = Nothing
-        Dim amt As Long = 0
         progressDialog.StepTo(iPos)
         progressDialog.SetText(System.IO.Path.GetFileName(source))
         ' The abort flag is checked before the files are opened and again before each chunk, so a
@@ -130,12 +129,12 @@ Public Class FormMain
             ' The buffer holds 65536 bytes, but at most 65535 are read each pass.
             Dim dataBuffer(65535) As Byte
             Dim DataRead As Integer
-            Dim fs As Long = 0
+            Dim nCopied As Long = 0
             Dim fPercent As Double
-            While fs < length
+            While nCopied < length
                 ' Percent done before this chunk. For example, 65535 of 1,000,000 bytes shows
                 ' 6.55%. A zero-length file skips the loop entirely.
-                fPercent = (fs * 100.0) / length
+                fPercent = (nCopied * 100.0) / length
                 progressDialog.StepTo(iPos)
                 progressDialog.SetText(System.IO.Path.GetFileName(source) + ": " + fPercent.ToString("F2") + "%")
                 bCancel = progressDialog.IsAborting
@@ -153,7 +152,7 @@ Public Class FormMain
                 Else
                     CopyTo.Write(dataBuffer, 0, DataRead)
                 End If
-                fs += DataRead
+                nCopied += DataRead
             End While
             Return True
         Catch ex As Exception
@@ -335,9 +334,7 @@ Public Class FormMain
     End Sub
 
     Public Sub browHelpClick()
-        Dim t As String
-        t = sHelpURL
-        System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(t))
+        System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(sHelpURL))
         Me.Select()
         Exit Sub
     End Sub
@@ -435,11 +432,11 @@ Public Class FormMain
             Dim bkpDate As Date = Now
             Dim iSPID As Integer
             Dim dbList As SqlDataReader
-            Dim objs As DBSession
-            Dim obs As DBSession
+            Dim ses As DBSession
+            Dim curSession As DBSession
             Dim dbcmGetSPID As SqlCommand
             Dim dbcUseMaster As SqlCommand
-            Dim dbcmGetSPID2 As SqlCommand
+            Dim dbcmSpWho As SqlCommand
             Dim bkpCopyFolder As String
 
             If bkpFolder = String.Empty Then
@@ -473,27 +470,25 @@ Public Class FormMain
             End Try
             'Loop to kill all sessions with ralvavan db
             'Loop to detach all ralvavan databases
-            Dim oDB As DBase = Nothing
-            Dim i As Integer = 0
             Dim j As Integer = 0
             For Each db In ralvavandb
                 'Loop for spid, while session don't kill
                 'Message: core\objmgr\sqlmgr.cpp, line 3235, Timeout during connection kill
-                Dim s As New ArrayList
-                dbcmGetSPID2 = New SqlCommand("exec sp_who", conn)
+                Dim sessions As New ArrayList
+                dbcmSpWho = New SqlCommand("exec sp_who", conn)
                 Try
 
-                    dbList = dbcmGetSPID2.ExecuteReader
+                    dbList = dbcmSpWho.ExecuteReader
                     While dbList.Read
-                        obs = New DBSession
+                        curSession = New DBSession
                         'sp_who return null for dbname
                         If Not dbList.IsDBNull(6) Then
-                            obs.spid = dbList.GetInt16(0)
-                            obs.dbname = dbList.GetString(6)
-                            obs.cmd = dbList.GetString(7)
+                            curSession.spid = dbList.GetInt16(0)
+                            curSession.dbname = dbList.GetString(6)
+                            curSession.cmd = dbList.GetString(7)
                             ' Background system tasks and sessions already in KILLED/ROLLBACK are
                             ' never queued for KILL.
-                            Select Case obs.cmd.Trim().ToUpper()
+                            Select Case curSession.cmd.Trim().ToUpper()
                                 Case "CHECKPOINT SLEEP"
                                     Continue While
                                 Case "LAZY WRITER"
@@ -505,40 +500,40 @@ Public Class FormMain
                                 Case "KILLED/ROLLBACK"
                                     Continue While
                             End Select
-                            If obs.spid <> iSPID AndAlso obs.dbname.Trim().ToLower() = db.Database.Trim.ToLower() Then
-                                s.Add(obs)
+                            If curSession.spid <> iSPID AndAlso curSession.dbname.Trim().ToLower() = db.Database.Trim.ToLower() Then
+                                sessions.Add(curSession)
                             End If
                         End If
                     End While
                     dbList.Close()
-                    dbcmGetSPID2.Dispose()
+                    dbcmSpWho.Dispose()
                 Catch exFld As Exception
                     RLogWrite(LogEventType.SingleError, "Backup: sp_who: " + exFld.Message)
                     rCode = FormMain.RetCode.RET_WRONG_SP_WHO
                     Exit Sub
                 End Try
 
-                If s.Count > 0 Then
-                    For Each objs In s
+                If sessions.Count > 0 Then
+                    For Each ses In sessions
                         Dim sKillScript As String
-                        Dim sKillScript2 As String
-                        sKillScript = "KILL " + objs.spid.ToString()
-                        sKillScript2 = "KILL " + objs.spid.ToString() + " WITH STATUSONLY"
+                        Dim sStatusScript As String
+                        sKillScript = "KILL " + ses.spid.ToString()
+                        sStatusScript = "KILL " + ses.spid.ToString() + " WITH STATUSONLY"
                         Dim dbKill As New SqlCommand(sKillScript, conn)
-                        Dim bError As Boolean = False
+                        Dim bKilled As Boolean = False
 
                         Try
                             dbKill.ExecuteNonQuery()
 
                             Dim k As Integer = 0
                             ' A failing status check is taken to mean the session is gone, and
-                            ' bError then means the kill succeeded. After 100 checks at 500 ms,
+                            ' bKilled then means the kill succeeded. After 100 checks at 500 ms,
                             ' about 50 seconds, with no failure, the session is logged as not
                             ' killed.
                             While True
-                                Dim dbKill1 As New SqlCommand(sKillScript2, conn)
+                                Dim dbKillStatus As New SqlCommand(sStatusScript, conn)
                                 Try
-                                    dbKill1.ExecuteNonQuery()
+                                    dbKillStatus.ExecuteNonQuery()
                                     Thread.Sleep(500)
                                     k += 1
                                     If k = 100 Then
@@ -546,7 +541,7 @@ Public Class FormMain
                                     End If
 
                                 Catch exFldLoop As Exception
-                                    bError = True
+                                    bKilled = True
                                     Exit While
                                 End Try
                             End While
@@ -555,11 +550,11 @@ Public Class FormMain
                             rCode = FormMain.RetCode.RET_CANT_KILL_SESSION
                             Exit Sub
                         End Try
-                        If Not bError Then
-                            RLogWrite(LogEventType.SingleError, "Backup: KILL: Can't kill session " + objs.spid.ToString() + " for database " + db.Database)
+                        If Not bKilled Then
+                            RLogWrite(LogEventType.SingleError, "Backup: KILL: Can't kill session " + ses.spid.ToString() + " for database " + db.Database)
 
                         Else
-                            RLogWrite(LogEventType.Warning, "Backup: KILL: Session " + objs.spid.ToString() + " for database " + db.Database + " was killed")
+                            RLogWrite(LogEventType.Warning, "Backup: KILL: Session " + ses.spid.ToString() + " for database " + db.Database + " was killed")
                         End If
                     Next
                 End If
@@ -641,7 +636,7 @@ AttachDatabase:
     End Sub
 
     Public Function browBackupClick() As FormMain.RetCode
-        Dim ahead As Integer
+        Dim nPrefixLen As Integer
 
         '-------------------------- Backup allow only one session - start
 
@@ -658,10 +653,9 @@ AttachDatabase:
             Dim prgBar As New ProgressBar
             conn = New SqlConnection
             Dim strconn As String = "packet size=4096;integrated security=SSPI;persist security info=True;data source=""" + Main.m_Settings.sSQLServer + """;"
-            Dim iPos As Integer = -1
-            Dim objs As New ArrayList
-            Dim sd As String = "pcsec"
-            ahead = sd.Length
+            Dim allDbs As New ArrayList
+            Dim sPrefix As String = "pcsec"
+            nPrefixLen = sPrefix.Length
             RLogWrite(LogEventType.Information, "Ralvavan backup 1.0 started" + vbCrLf)
 
             ' connection string moved UP - start
@@ -684,19 +678,19 @@ AttachDatabase:
                 While dbList.Read
                     dbDsv = New DBase
                     dbDsv.Database = dbList.GetString(0)
-                    objs.Add(dbDsv)
+                    allDbs.Add(dbDsv)
                 End While
                 dbList.Close()
                 dbcm.Dispose()
                 Dim dbcmUseDB As SqlCommand
                 Dim db As DBase
                 Dim dbcmsp_helpfile As SqlCommand
-                Dim bFlag As Boolean
+                Dim bIsRalvavanDb As Boolean
                 Dim dbo As DBase
-                Dim dbList1 As SqlDataReader
-                Dim fName, sLength, sType, fName1, fpref As String
+                Dim helpFileReader As SqlDataReader
+                Dim fName, sLength, sType, sName, fpref As String
                 Dim dbFileDsv As DBFile
-                For Each db In objs
+                For Each db In allDbs
                     ' A closing bracket inside the name is doubled so the name stays one quoted
                     ' identifier.
                     dbcmUseDB = New SqlCommand("use [" + db.Database.Replace("]", "]]") + "]", conn)
@@ -704,28 +698,28 @@ AttachDatabase:
 
                     'Then generate list of files for ralvavan database
                     dbcmsp_helpfile = New SqlCommand("exec sp_helpfile", conn)
-                    bFlag = False
+                    bIsRalvavanDb = False
                     dbo = Nothing
-                    dbList1 = dbcmsp_helpfile.ExecuteReader
-                    While dbList1.Read
-                        fName = dbList1.GetString(2)
-                        sLength = dbList1.GetString(4)
-                        sType = dbList1.GetString(7)
+                    helpFileReader = dbcmsp_helpfile.ExecuteReader
+                    While helpFileReader.Read
+                        fName = helpFileReader.GetString(2)
+                        sLength = helpFileReader.GetString(4)
+                        sType = helpFileReader.GetString(7)
                         fName = fName.Trim
                         sType = sType.Trim
-                        fName1 = IO.Path.GetFileName(fName)
+                        sName = IO.Path.GetFileName(fName)
 
                         ' A database qualifies if any of its file names is longer than the prefix
                         ' and starts with "pcsec", ignoring case. Only the matching files are
                         ' recorded for copying.
-                        If fName1.Length > ahead Then
-                            fpref = fName1.Substring(0, ahead)
+                        If sName.Length > nPrefixLen Then
+                            fpref = sName.Substring(0, nPrefixLen)
                             fpref = fpref.ToLower()
-                            If fpref = sd Then
-                                If bFlag = False Then
+                            If fpref = sPrefix Then
+                                If bIsRalvavanDb = False Then
                                     dbo = New DBase
                                     dbo.Database = db.Database
-                                    bFlag = True
+                                    bIsRalvavanDb = True
                                 End If
                                 dbFileDsv = New DBFile
                                 ' Any usage other than "data only" is marked as a log file.
@@ -738,8 +732,8 @@ AttachDatabase:
                             End If
                         End If
                     End While
-                    dbList1.Close()
-                    If bFlag = True Then
+                    helpFileReader.Close()
+                    If bIsRalvavanDb = True Then
                         ralvavandb.Add(dbo)
                     End If
                 Next
@@ -752,7 +746,7 @@ AttachDatabase:
                     Return FormMain.RetCode.RET_NO_DB_FOUND
                 End If
 
-                objs.Clear()
+                allDbs.Clear()
 
                 progressDialog = New FormProgress
                 progressDialog.Text = "Ralvavan backup"
@@ -792,24 +786,24 @@ AttachDatabase:
             Dim sLine As String
             fRead = New IO.StreamReader(sFileName)
             Dim sublines() As String
-            Dim sc As String
-            Dim scLen As String
+            Dim sTime As String
+            Dim sCode As String
             Do
                 sLine = fRead.ReadLine
                 ' A report line looks like "[time] [c] message". Splitting on "] " gives "[time",
-                ' "[c" and "message", so sc becomes the time and scLen becomes the single code
+                ' "[c" and "message", so sTime becomes the time and sCode becomes the single code
                 ' letter.
                 sublines = Split(sLine, "] ")
                 If sublines.Length > 2 Then
-                    sc = sublines(0).Replace("[", "")
-                    scLen = sublines(1)
-                    If scLen.Length > 1 Then scLen = scLen.Substring(1)
+                    sTime = sublines(0).Replace("[", "")
+                    sCode = sublines(1)
+                    If sCode.Length > 1 Then sCode = sCode.Substring(1)
 
                     ' Codes i, !, e and x pick images 0, 1, 2 and 2. Lines whose code is not a
                     ' single character are not listed.
-                    If scLen.Length = 1 Then
+                    If sCode.Length = 1 Then
                         Dim lLine As New System.Windows.Forms.ListViewItem(sublines(2).Trim)
-                        Select Case scLen
+                        Select Case sCode
                             Case "i"
                                 lLine.ImageIndex = 0
                             Case "!"
@@ -821,7 +815,7 @@ AttachDatabase:
                                 lLine.ImageIndex = 2
                                 rCode = FormMain.ReportCode.WithErrors
                         End Select
-                        lLine.SubItems.Add(sc)
+                        lLine.SubItems.Add(sTime)
                         ListView1.Items.Add(lLine)
 
                         If sublines(2).Trim = "Backup succesfully completed" Then
@@ -831,7 +825,7 @@ AttachDatabase:
                                 rCode = FormMain.ReportCode.Successfull
                             End If
                         End If
-                    End If  'If scLen.Length = 1 Then
+                    End If  'If sCode.Length = 1 Then
                 End If  'If sublines.Length > 2 Then
             Loop While Not sLine Is Nothing
             fRead.Close()
