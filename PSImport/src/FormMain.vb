@@ -133,9 +133,9 @@ Public Class FormMain
                     ' either "data only" or "log only".
                     Dim sFileName As String = sqlReader2.GetString(2)
                     Dim sSize As String = sqlReader2.GetString(4)
-                    Dim sGroup As String = sqlReader2.GetString(7)
+                    Dim sUsage As String = sqlReader2.GetString(7)
                     sFileName = sFileName.Trim
-                    sGroup = sGroup.Trim()
+                    sUsage = sUsage.Trim()
                     Dim sName As String = Path.GetFileName(sFileName)
                     ' Matching is on the physical file name, not the database name. The name must
                     ' be longer than the prefix, so "pcsec12.mdf" is checked by its first five
@@ -153,7 +153,7 @@ Public Class FormMain
                             End If
                             Dim DbFile1 As New DBFile
                             ' Any usage other than "data only" counts as a log file.
-                            DbFile1.Logfile = IIf(sGroup = "data only", False, True)
+                            DbFile1.Logfile = IIf(sUsage = "data only", False, True)
                             DbFile1.FileName = sFileName
                             DbFile1.FileSize = Val(sSize)
                             infoDB.Add(DbFile1)
@@ -206,19 +206,19 @@ Public Class FormMain
                            ByRef db As DBase) As RetCode
         Dim ret As RetCode = RetCode.RET_SUCCESS
         Dim sqlCmd As SqlCommand
-        Dim dblist As New ArrayList()
+        Dim sessions As New ArrayList()
         sqlCmd = New SqlCommand("exec sp_who", conn)
         Try
             Dim sqlReader As SqlDataReader
             Dim spid As Int32 = -1
-            Dim sqlCmd2 As New SqlCommand("select @@spid", conn)
-            Dim sqlCmd3 = New SqlCommand("use master", conn)
+            Dim sqlGetSpid As New SqlCommand("select @@spid", conn)
+            Dim sqlUseMaster = New SqlCommand("use master", conn)
             Try
                 'Get my spid
-                spid = Convert.ToInt16(sqlCmd2.ExecuteScalar())
+                spid = Convert.ToInt16(sqlGetSpid.ExecuteScalar())
                 ' Moves this connection to master so that it is not itself a session in the
                 ' database about to be detached.
-                sqlCmd3.ExecuteNonQuery()
+                sqlUseMaster.ExecuteNonQuery()
             Catch e As Exception
                 Utilities.LogWrite(Utilities.LogEventType.SingleError, "KillSessions: @@SPID: " + e.Message())
                 Return (RetCode.RET_WRONG_SPID)
@@ -253,7 +253,7 @@ Public Class FormMain
                     If dbsession.spid <> spid Then
                         ' Database names are compared trimmed and case-insensitively.
                         If dbsession.dbname.Trim.ToLower = db.Database.Trim.ToLower Then
-                            dblist.Add(dbsession)
+                            sessions.Add(dbsession)
                         End If
                     End If
                 End If
@@ -264,8 +264,8 @@ Public Class FormMain
             Utilities.LogWrite(Utilities.LogEventType.SingleError, "KillSessions: sp_who: " + e.Message())
             Return (RetCode.RET_WRONG_SP_WHO)
         End Try
-        If dblist.Count > 0 Then
-            For Each dbsession As DBSession In dblist
+        If sessions.Count > 0 Then
+            For Each dbsession As DBSession In sessions
                 ' The spid is a number from sp_who, and KILL takes no parameters, so it is built
                 ' into the text.
                 Dim sKillCmd As String = "KILL " + dbsession.spid.ToString()
@@ -274,7 +274,6 @@ Public Class FormMain
                 Dim bWasException As Boolean = False
                 Try
                     sqlKill.ExecuteNonQuery()
-                    Dim nTimeout As Int32 = 0
                     While True
                         Dim sqlCheck As New SqlCommand(sCheckCmd, conn)
                         Dim nTries As Int32
@@ -337,8 +336,6 @@ Public Class FormMain
             If Not sDirectory.EndsWith("\") Then
                 sDirectory += "\"
             End If
-            Dim inf As DBase = Nothing
-            Dim i As Int32 = 0
             ' Requires RalvavanUserChoice to be a valid index into RalvavanUsers, which is set in
             ' wpEnum_CloseFromNext.
             Dim dbuser As DbUser = RalvavanUsers(RalvavanUserChoice)
@@ -482,7 +479,6 @@ Reattach:
         Dim dblist As New ArrayList()
         Dim users As New ArrayList()
         Dim databases As New ArrayList()
-        Dim nUserId As Int32 = -1
 
         SQLconn.ConnectionString = sConnStr
         ' Cleared first so that going Back and Next again does not duplicate users.
@@ -498,28 +494,28 @@ Reattach:
             sqlUse.ExecuteNonQuery()
 
             'User account
-            Dim sql1 As String = "SELECT UserID, Email, FirstName, LastName FROM UserTable with (nolock) order by UserID"
-            Dim sql2 As New SqlCommand(sql1, SQLconn)
-            Dim as1 As SqlDataReader
-            as1 = sql2.ExecuteReader()
-            While as1.Read()
+            Dim sUserQuery As String = "SELECT UserID, Email, FirstName, LastName FROM UserTable with (nolock) order by UserID"
+            Dim sqlUsers As New SqlCommand(sUserQuery, SQLconn)
+            Dim userReader As SqlDataReader
+            userReader = sqlUsers.ExecuteReader()
+            While userReader.Read()
                 Dim OneUser As New DbUser
                 ' GetInt64 requires UserID to be a bigint column. Email and names may be NULL and
                 ' then stay unset.
-                OneUser.UserId = as1.GetInt64(0)
-                If Not as1.IsDBNull(1) Then
-                    OneUser.Email = as1.GetString(1)
+                OneUser.UserId = userReader.GetInt64(0)
+                If Not userReader.IsDBNull(1) Then
+                    OneUser.Email = userReader.GetString(1)
                 End If
-                If Not as1.IsDBNull(2) Then
-                    OneUser.FirstName = as1.GetString(2)
+                If Not userReader.IsDBNull(2) Then
+                    OneUser.FirstName = userReader.GetString(2)
                 End If
-                If Not as1.IsDBNull(3) Then
-                    OneUser.LastName = as1.GetString(3)
+                If Not userReader.IsDBNull(3) Then
+                    OneUser.LastName = userReader.GetString(3)
                 End If
                 users.Add(OneUser)
             End While
-            as1.Close()
-            sql2.Dispose()
+            userReader.Close()
+            sqlUsers.Dispose()
             If (users.Count = 0) Then
                 ErrorMessage("wpConnect_CloseFromNext", "Can't find any user account!")
                 ComboBox1.Focus()
@@ -554,9 +550,9 @@ Reattach:
                     ' text, 7 the usage ("data only" or "log only").
                     Dim sFileName As String = sqlReader2.GetString(2)
                     Dim sSize As String = sqlReader2.GetString(4)
-                    Dim sGroup As String = sqlReader2.GetString(7)
+                    Dim sUsage As String = sqlReader2.GetString(7)
                     sFileName = sFileName.Trim()
-                    sGroup = sGroup.Trim()
+                    sUsage = sUsage.Trim()
                     Dim sName As String = Path.GetFileName(sFileName)
                     If sName.Length > nPicture Then
                         Dim sSmallName As String = sName.Substring(0, nPicture)
@@ -568,7 +564,7 @@ Reattach:
                                 bIsRalvavan = True
                             End If
                             Dim DbFile1 As New DBFile()
-                            DbFile1.Logfile = IIf(sGroup = "data only", False, True)
+                            DbFile1.Logfile = IIf(sUsage = "data only", False, True)
                             DbFile1.FileName = sFileName
                             DbFile1.FileSize = Val(sSize)
                             infoDB.Add(DbFile1)
