@@ -103,7 +103,7 @@ Dim sLogString As String
 ''' Tokens(DefaultValue) is read for the messages, including inside the Catch.
 ''' </summary>
 Private Function ReadValue(ByRef cfgAppSettings As SetReader, ByVal Name As String, ByRef Tokens() As String, ByVal DefaultValue As Integer, ByVal bLog As Boolean, ByVal bReport As Boolean) As Integer
-Dim iReadValue As Integer, iDefaultValue As Integer, iValue As Integer
+Dim iReadValue As Integer, iToken As Integer, iValue As Integer
 Dim sValue As String
 Dim sLogString As String
 
@@ -111,9 +111,9 @@ Dim sLogString As String
         Try
             sValue = Trim(cfgAppSettings.GetValue(Name))
             iValue = -1
-            For iDefaultValue = LBound(Tokens) To UBound(Tokens)
-                If UCase(Trim(sValue)) = UCase(Trim(Tokens(iDefaultValue))) Then
-                    iValue = iDefaultValue
+            For iToken = LBound(Tokens) To UBound(Tokens)
+                If UCase(Trim(sValue)) = UCase(Trim(Tokens(iToken))) Then
+                    iValue = iToken
                     Exit For
                 End If
             Next
@@ -307,7 +307,6 @@ Dim bReturn As Boolean = True
             sBackupDays = ReadString(cfgAppSettings, "Backup.BackupDays", sBackupDaysDefault, bLogValues, bReportValues)
             sBackupDays = CStr(IIf(sBackupDays Is Nothing, "", sBackupDays))
             sBackupDays = sBackupDays.Trim
-            Dim iAppointLen As Integer = 0
             Dim ok As Boolean, iok As Integer
             Dim elem As String
 

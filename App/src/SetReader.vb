@@ -30,13 +30,13 @@ Public Class SetReader
 
     Public Function KeyExists(ByVal strKey As String) As Boolean
         Dim root As XmlNode = xmlDoc.SelectSingleNode("configuration/appSettings")
-        Dim xmlNode1 As XmlNode
-        For Each xmlNode1 In root
+        Dim childNode As XmlNode
+        For Each childNode In root
             ' Nodes without attributes, such as comments, and entries without a key, such as
             ' <clear/>, are skipped; the first entry whose key
             ' matches decides the result.
-            If Not xmlNode1.Attributes Is Nothing Then
-                If xmlNode1.Attributes("key")?.Value = strKey Then
+            If Not childNode.Attributes Is Nothing Then
+                If childNode.Attributes("key")?.Value = strKey Then
                     Return True
                 End If
             End If
@@ -52,18 +52,18 @@ Public Class SetReader
             UpdateKey(strKey, strValue)
             Return
         End If
-        Dim xmlNode1 As XmlElement
-        xmlNode1 = root.SelectSingleNode("*[@key]")
-        If Not xmlNode1 Is Nothing Then
+        Dim xmlElem As XmlElement
+        xmlElem = root.SelectSingleNode("*[@key]")
+        If Not xmlElem Is Nothing Then
             ' A copy of the first entry serves as the template, so the new entry has the same
             ' element name and attribute set.
-            xmlNode1 = xmlNode1.Clone()
+            xmlElem = xmlElem.Clone()
         Else
-            xmlNode1 = xmlDoc.CreateElement("add")
+            xmlElem = xmlDoc.CreateElement("add")
         End If
-        xmlNode1.SetAttribute("key", strKey)
-        xmlNode1.SetAttribute("value", strValue)
-        root.AppendChild(xmlNode1)
+        xmlElem.SetAttribute("key", strKey)
+        xmlElem.SetAttribute("value", strValue)
+        root.AppendChild(xmlElem)
         Try
             ' Only this method writes to disk at once; UpdateKey and DeleteKey change the document
             ' in memory until saveToConfig is called.
@@ -76,13 +76,13 @@ Public Class SetReader
     Public Sub DeleteKey(ByVal strKey As String)
         If KeyExists(strKey) Then
             Dim root As XmlNode = xmlDoc.SelectSingleNode("configuration/appSettings")
-            Dim xmlNode1 As XmlNode
+            Dim childNode As XmlNode
             ' Backwards by index: removing a node ends a For Each over the live list.
             For i As Integer = root.ChildNodes.Count - 1 To 0 Step -1
-                xmlNode1 = root.ChildNodes(i)
-                If Not xmlNode1.Attributes Is Nothing Then
-                    If xmlNode1.Attributes("key")?.Value = strKey Then
-                        root.RemoveChild(xmlNode1)
+                childNode = root.ChildNodes(i)
+                If Not childNode.Attributes Is Nothing Then
+                    If childNode.Attributes("key")?.Value = strKey Then
+                        root.RemoveChild(childNode)
                     End If
                 End If
             Next
@@ -94,12 +94,12 @@ Public Class SetReader
             AddKey(strKey, newValue)
         Else
             Dim root As XmlNode = xmlDoc.SelectSingleNode("configuration/appSettings")
-            Dim xmlNode1 As XmlNode
-            For Each xmlNode1 In root
-                If Not xmlNode1.Attributes Is Nothing Then
+            Dim childNode As XmlNode
+            For Each childNode In root
+                If Not childNode.Attributes Is Nothing Then
                     ' Every entry with this key gets the new value, not only the first.
-                    If xmlNode1.Attributes("key")?.Value = strKey Then
-                        xmlNode1.Attributes("value").Value = newValue
+                    If childNode.Attributes("key")?.Value = strKey Then
+                        childNode.Attributes("value").Value = newValue
                     End If
                 End If
             Next
@@ -116,11 +116,11 @@ Public Class SetReader
 
     Public Function GetValue(ByVal strKey As String) As String
         Dim root As XmlNode = xmlDoc.SelectSingleNode("configuration/appSettings")
-        Dim xmlNode1 As XmlNode
-        For Each xmlNode1 In root
-            If Not xmlNode1.Attributes Is Nothing Then
-                If xmlNode1.Attributes("key")?.Value = strKey Then
-                    Return xmlNode1.Attributes("value").Value
+        Dim childNode As XmlNode
+        For Each childNode In root
+            If Not childNode.Attributes Is Nothing Then
+                If childNode.Attributes("key")?.Value = strKey Then
+                    Return childNode.Attributes("value").Value
                 End If
             End If
         Next
