@@ -431,7 +431,7 @@ Public Class FormMain
             Dim bkpFolder As String = Main.m_Settings.sBackupFolder
             Dim bkpDate As Date = Now
             Dim iSPID As Integer
-            Dim dbList As SqlDataReader
+            Dim whoReader As SqlDataReader
             Dim ses As DBSession
             Dim curSession As DBSession
             Dim dbcmGetSPID As SqlCommand
@@ -478,14 +478,14 @@ Public Class FormMain
                 dbcmSpWho = New SqlCommand("exec sp_who", conn)
                 Try
 
-                    dbList = dbcmSpWho.ExecuteReader
-                    While dbList.Read
+                    whoReader = dbcmSpWho.ExecuteReader
+                    While whoReader.Read
                         curSession = New DBSession
                         'sp_who return null for dbname
-                        If Not dbList.IsDBNull(6) Then
-                            curSession.spid = dbList.GetInt16(0)
-                            curSession.dbname = dbList.GetString(6)
-                            curSession.cmd = dbList.GetString(7)
+                        If Not whoReader.IsDBNull(6) Then
+                            curSession.spid = whoReader.GetInt16(0)
+                            curSession.dbname = whoReader.GetString(6)
+                            curSession.cmd = whoReader.GetString(7)
                             ' Background system tasks and sessions already in KILLED/ROLLBACK are
                             ' never queued for KILL.
                             Select Case curSession.cmd.Trim().ToUpper()
@@ -505,7 +505,7 @@ Public Class FormMain
                             End If
                         End If
                     End While
-                    dbList.Close()
+                    whoReader.Close()
                     dbcmSpWho.Dispose()
                 Catch exFld As Exception
                     RLogWrite(LogEventType.SingleError, "Backup: sp_who: " + exFld.Message)
@@ -673,20 +673,20 @@ AttachDatabase:
             Try
                 'First - generate list of ralvavan database
                 Dim dbcm As SqlCommand = New SqlCommand("exec sp_databases", conn)
-                Dim dbList As SqlDataReader = dbcm.ExecuteReader
+                Dim dbReader As SqlDataReader = dbcm.ExecuteReader
                 Dim dbDsv As DBase
-                While dbList.Read
+                While dbReader.Read
                     dbDsv = New DBase
-                    dbDsv.Database = dbList.GetString(0)
+                    dbDsv.Database = dbReader.GetString(0)
                     allDbs.Add(dbDsv)
                 End While
-                dbList.Close()
+                dbReader.Close()
                 dbcm.Dispose()
                 Dim dbcmUseDB As SqlCommand
                 Dim db As DBase
                 Dim dbcmsp_helpfile As SqlCommand
                 Dim bIsRalvavanDb As Boolean
-                Dim dbo As DBase
+                Dim infoDb As DBase
                 Dim helpFileReader As SqlDataReader
                 Dim fName, sLength, sType, sName, fpref As String
                 Dim dbFileDsv As DBFile
@@ -699,7 +699,7 @@ AttachDatabase:
                     'Then generate list of files for ralvavan database
                     dbcmsp_helpfile = New SqlCommand("exec sp_helpfile", conn)
                     bIsRalvavanDb = False
-                    dbo = Nothing
+                    infoDb = Nothing
                     helpFileReader = dbcmsp_helpfile.ExecuteReader
                     While helpFileReader.Read
                         fName = helpFileReader.GetString(2)
@@ -717,8 +717,8 @@ AttachDatabase:
                             fpref = fpref.ToLower()
                             If fpref = sPrefix Then
                                 If bIsRalvavanDb = False Then
-                                    dbo = New DBase
-                                    dbo.Database = db.Database
+                                    infoDb = New DBase
+                                    infoDb.Database = db.Database
                                     bIsRalvavanDb = True
                                 End If
                                 dbFileDsv = New DBFile
@@ -728,13 +728,13 @@ AttachDatabase:
                                 ' Val reads only the leading number of the size text. For example,
                                 ' "10240 KB" gives 10240.
                                 dbFileDsv.FileSize = Val(sLength)
-                                dbo.Add(dbFileDsv)
+                                infoDb.Add(dbFileDsv)
                             End If
                         End If
                     End While
                     helpFileReader.Close()
                     If bIsRalvavanDb = True Then
-                        ralvavandb.Add(dbo)
+                        ralvavandb.Add(infoDb)
                     End If
                 Next
 
