@@ -151,12 +151,12 @@ Public Class FormMain
                                 infoDB.Database = dbase.Database
                                 bIsRalvavan = True
                             End If
-                            Dim DbFile1 As New DBFile
+                            Dim newFile As New DBFile
                             ' Any usage other than "data only" counts as a log file.
-                            DbFile1.Logfile = IIf(sUsage = "data only", False, True)
-                            DbFile1.FileName = sFileName
-                            DbFile1.FileSize = Val(sSize)
-                            infoDB.Add(DbFile1)
+                            newFile.Logfile = IIf(sUsage = "data only", False, True)
+                            newFile.FileName = sFileName
+                            newFile.FileSize = Val(sSize)
+                            infoDB.Add(newFile)
                         End If
                     End If
                 End While
@@ -563,11 +563,11 @@ Reattach:
                                 infoDB.Database = dbase.Database
                                 bIsRalvavan = True
                             End If
-                            Dim DbFile1 As New DBFile()
-                            DbFile1.Logfile = IIf(sUsage = "data only", False, True)
-                            DbFile1.FileName = sFileName
-                            DbFile1.FileSize = Val(sSize)
-                            infoDB.Add(DbFile1)
+                            Dim newFile As New DBFile()
+                            newFile.Logfile = IIf(sUsage = "data only", False, True)
+                            newFile.FileName = sFileName
+                            newFile.FileSize = Val(sSize)
+                            infoDB.Add(newFile)
                         End If
                     End If
                 End While
