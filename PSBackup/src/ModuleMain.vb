@@ -132,15 +132,15 @@ Module ModuleMain
                                 infoDb.Database = curdb.Database
                                 bIsRalvavanDb = True
                             End If
-                            Dim bFile As New DBFile()
+                            Dim newFile As New DBFile()
                             ' Any usage other than "data only", such as "log only", marks the file
                             ' as a log file.
-                            bFile.Logfile = CType(IIf(sUsage = "data only", False, True), Boolean)
-                            bFile.FileName = sFilePath
+                            newFile.Logfile = CType(IIf(sUsage = "data only", False, True), Boolean)
+                            newFile.FileName = sFilePath
                             ' The size arrives as text with a unit, and Val keeps the leading
                             ' number, so "1024 KB" is stored as 1024.
-                            bFile.FileSize = CLng(Val(sSize))
-                            infoDb.Add(bFile)
+                            newFile.FileSize = CLng(Val(sSize))
+                            infoDb.Add(newFile)
                         End If
                     End If
                 End While
