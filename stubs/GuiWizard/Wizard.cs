@@ -1,5 +1,5 @@
 // Stand-in for the third-party Gui.Wizard control (not served by any registry), written from its
-// caller PSImport (012): a Wizard shows one WizardPage of its Pages at a time above a row of Back,
+// caller PSImport: a Wizard shows one WizardPage of its Pages at a time above a row of Back,
 // Next, Finish and Cancel buttons. Next raises the page's CloseFromNext with the next page; a
 // handler that sets e.Page to another page (e.g. the current one) decides where the wizard goes.
 // Finish (on a page with IsFinishPage) and Cancel close the form. InfoContainer and Header are the

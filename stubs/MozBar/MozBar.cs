@@ -1,5 +1,5 @@
 // Stand-in for the third-party Pabo.MozBar control (not served by any registry), written from
-// its callers in PSBGui (011) and PSUmgr (013): a vertical bar (MozPane) of items (MozItem), each
+// its callers in PSBGui and PSUmgr: a vertical bar (MozPane) of items (MozItem), each
 // drawn as its image over its text; a click selects the item and raises ItemClick, every change of
 // selection raises ItemSelected. Only the members those callers use.
 using System;

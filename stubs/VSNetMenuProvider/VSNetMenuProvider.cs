@@ -1,5 +1,5 @@
 // Stand-in for the third-party vbWindowsUI.VSNetMenuProvider component (not served by any registry),
-// written from its caller PSUmgr (013): it gives owner-drawn menu items an image from its ImageList
+// written from its caller PSUmgr: it gives owner-drawn menu items an image from its ImageList
 // (SetImageIndex, -1 = none) and measures and draws each item: image column, text with its mnemonic,
 // shortcut at the right, "-" as a separator line, the selected item highlighted. Only the members
 // that caller uses.

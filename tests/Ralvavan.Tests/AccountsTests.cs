@@ -19,7 +19,7 @@ namespace Ralvavan.Tests
     [CollectionDefinition("Accounts", DisableParallelization = true)]
     public class AccountsCollection { }
 
-    // LocalRalvavanAccounts.exe (Form2.getUserIDs) and TerminateProcesses.exe (004), against the SQL Server
+    // LocalRalvavanAccounts.exe (Form2.getUserIDs) and TerminateProcesses.exe, against the SQL Server
     // stand-in started by test.sh.
     [Collection("Accounts")]
     public class AccountsTests

@@ -19,7 +19,7 @@ using Xunit;
 
 namespace Ralvavan.Tests
 {
-    // BelreTra.exe (007), the Ralvavan Notebook, with RalvavanRemoteInterface.dll. A Form1 registers the notebook's
+    // BelreTra.exe, the Ralvavan Notebook, with RalvavanRemoteInterface.dll. A Form1 registers the notebook's
     // Remoting services, once in a process: each test's notebook is a test process of its own.
     [Collection("PCSecretary registry")]
     public class BelreTraTests

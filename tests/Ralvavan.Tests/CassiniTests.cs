@@ -12,7 +12,7 @@ namespace Ralvavan.Tests
     [CollectionDefinition("PCSecretary registry", DisableParallelization = true)]
     public class PCSecretaryRegistryCollection { }
 
-    // RegisterCasini.exe (014) and CassiniConfiguration.dll (015) over the Cassini stand-in.
+    // RegisterCasini.exe and CassiniConfiguration.dll over the Cassini stand-in.
     [Collection("PCSecretary registry")]
     public class CassiniTests
     {

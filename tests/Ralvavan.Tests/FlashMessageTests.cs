@@ -9,7 +9,7 @@ using Xunit;
 
 namespace Ralvavan.Tests
 {
-    // RALVAVAN.FlashMessage (005): the topmost notice hides itself after its time; a user close only hides it.
+    // RALVAVAN.FlashMessage: the topmost notice hides itself after its time; a user close only hides it.
     public class FlashMessageTests
     {
         static bool PumpUntil(Func<bool> done, int ms)

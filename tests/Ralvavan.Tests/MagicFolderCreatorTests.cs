@@ -13,7 +13,7 @@ using Xunit;
 
 namespace Ralvavan.Tests
 {
-    // MagicFolderCreator.dll (009 + 017) against the SQL Server stand-in: magic folders with topics,
+    // MagicFolderCreator.dll against the SQL Server stand-in: magic folders with topics,
     // and the importer's upload of a magic-folder report into pcsec<UserID>.
     public class MagicFolderCreatorTests
     {

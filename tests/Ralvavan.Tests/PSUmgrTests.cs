@@ -19,7 +19,7 @@ namespace Ralvavan.Tests
     [CollectionDefinition("PSUmgr", DisableParallelization = true)]
     public class PSUmgrCollection { }
 
-    // PSUmgr.exe (013): the account management's six jobs against the SQL Server stand-in. Dialogs are
+    // PSUmgr.exe: the account management's six jobs against the SQL Server stand-in. Dialogs are
     // answered by a timer, as a user would answer them; message boxes are recorded and closed.
     [Collection("PSUmgr")]
     public class PSUmgrTests

@@ -5,7 +5,7 @@ using Xunit;
 
 namespace Ralvavan.Tests
 {
-    // Ralvavan.dll (001): registry settings, the config XML and the connection strings.
+    // Ralvavan.dll: registry settings, the config XML and the connection strings.
     [Collection("PCSecretary registry")]
     public class RalvavanLibraryTests
     {

@@ -15,7 +15,7 @@ using Xunit;
 
 namespace Ralvavan.Tests
 {
-    // ObroNix.exe (006), the tray program "RALVAVAN Control Center", with its browser (ObroNixBrowser.dll) and
+    // ObroNix.exe, the tray program "RALVAVAN Control Center", with its browser (ObroNixBrowser.dll) and
     // the licence-server stand-in. It kills the suite's processes by name: run alone, with the registry tests.
     // Each start of the tray program is a test process of its own (its first load, its one browser and its
     // Remoting services), in bin/ beside the programs it starts.

@@ -13,7 +13,7 @@ using Xunit;
 
 namespace Ralvavan.Tests
 {
-    // RALVAVANWindowsImporter (003): the folder scan report (FileExtractor), and fmMain's scan, account and
+    // RALVAVANWindowsImporter: the folder scan report (FileExtractor), and fmMain's scan, account and
     // upload jobs against the SQL Server stand-in. Shares UploadToRalvavan's static events with
     // MagicFolderCreatorTests, so it runs apart from the other tests.
     [CollectionDefinition("UploadToRalvavan", DisableParallelization = true)]

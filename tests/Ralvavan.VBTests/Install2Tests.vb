@@ -1,6 +1,6 @@
 Imports System.IO
 
-' install2.exe (008), started as the README says (./run install2) beside PSBSrv.exe and PSBackup.exe: InstallUtil on
+' install2.exe, started as the README says (./run install2) beside PSBSrv.exe and PSBackup.exe: InstallUtil on
 ' PSBSrv.exe, "psbackup.exe -install" and net start, in that order, logged to CommonApplicationData\RALVAVAN\install2.log.
 ' The service it started is ended here before its first check, so it backs up nothing on the shared SQL stand-in.
 Public Class Install2Tests

@@ -4,7 +4,7 @@ Imports System.Data.SqlClient
 Imports System.Windows.Forms
 Imports PSBGui
 
-' PSBGui.exe (011, with App.dll from 018 and the Pabo.MozBar stand-in): start and status, Scheduler,
+' PSBGui.exe (with App.dll and the Pabo.MozBar stand-in): start and status, Scheduler,
 ' Backup Now against the SQL Server stand-in, log/help/about/refresh/close.
 Public Class PSBGuiTests
 

@@ -1,6 +1,6 @@
 Imports System.IO
 
-' PSBSrv.exe (002), the "Ralvavan Backup Service" under Mono's mono-service, each in its own folder with
+' PSBSrv.exe, the "Ralvavan Backup Service" under Mono's mono-service, each in its own folder with
 ' PSBackup.exe: on its first check (a minute after the start) it runs PSBackup when today is listed, the time
 ' has come and no backup was made today; otherwise it runs nothing. The backups go to a stand-in of its own.
 Public Class PSBSrvTests

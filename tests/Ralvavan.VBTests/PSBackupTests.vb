@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.IO
 Imports PSBackup
 
-' PSBackup.exe (010), started as a process: -install writes the initial settings; a plain start backs up
+' PSBackup.exe, started as a process: -install writes the initial settings; a plain start backs up
 ' every pcsec* database. The settings it reads back keep the previous value when a new one is wrong.
 ' The install test needs the SQL Server stand-in on (local) (test.sh starts it); the backup test runs
 ' its own stand-in on another port, so detaching does not touch the shared one.

@@ -9,7 +9,7 @@ Imports PSImport
 Public Class PSImportCollection
 End Class
 
-' PSImport.exe (012), the import wizard, driven page by page through its own Next handlers. The server
+' PSImport.exe, the import wizard, driven page by page through its own Next handlers. The server
 ' search uses the SQL Server stand-in on (local) (test.sh starts it); the other jobs run their own stand-in
 ' on another port with users and pcsec<UserID> databases, since they kill sessions and detach databases.
 ' Message boxes are answered by a timer that runs inside their modal loop.
